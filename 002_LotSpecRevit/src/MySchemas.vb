@@ -8,6 +8,8 @@ Imports Autodesk.Revit.DB.ExtensibleStorage
 ''' and write access lets any add-in read and change these entities.
 ''' </summary>
 Public Module MySchemas
+    ' Name of the plan view parameter whose presence lets the solver add exterior auto-dimensions.
+    Public Const DocumentModelDimensionsProjectStandardIdParameter As String = "Project Standard Id"
 #Region "Generic"
     Public Function LotSpecProjectFolderSchema() As Schema
         Dim builder = New SchemaBuilder(New Guid("{f4bf937a-a44f-4668-8d4d-12217a48cb4b}"))
