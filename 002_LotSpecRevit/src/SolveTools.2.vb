@@ -30,7 +30,7 @@ Partial Public Module SolveTools
             Dim filter6 As New FilteredElementCollector(doc, view.Id)
             filter6.OfCategory(BuiltInCategory.OST_Lines).OfType(Of DetailLine)()
             Dim objects = (From dl In filter6
-                           Where dl.GetEntitySchemas().Contains(sd)
+                           Where dl.GetEntitySchemaGuids().Contains(sd.GUID)
                            Select dl).ToList
 
             ' Views with no marked lines are left untouched, and their view range is never

@@ -38,10 +38,10 @@ Partial Public Module SolveTools
 
         Dim ProjectAutoDimSpacing As Models.AutoDimSpacing = GetProjectAutoDimSpacing(doc)
 
-        Dim aec_MySchemaGuid As Guid = MySchemas.SolveViewSchema
+        Dim aec_MySchema = MySchemas.SolveViewSchema
         For Each vp As ViewPlan In (New FilteredElementCollector(doc).OfClass(GetType(ViewPlan)).Select(Function(e As Element) DirectCast(e, ViewPlan)).
             Where(Function(v As ViewPlan) Not v.LookupParameter(MySchemas.DocumentModelDimensionsProjectStandardIdParameter) Is Nothing).
-            Where(Function(v As ViewPlan) v.GetEntity(aec_MySchemaGuid).Get(Of Boolean)("Solve Details"))
+            Where(Function(v As ViewPlan) v.GetEntity(aec_MySchema).IsValid())
                                  )
 
             Dim vwm As New ViewModel(vp)

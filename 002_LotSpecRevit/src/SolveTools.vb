@@ -146,7 +146,7 @@ Partial Public Module SolveTools
 
                             Catch ex As Exception
                                 ExtApp.thisApp.sl.Failed = True
-                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.StackTrace, "Unable to create Option Selection Sheet: " & os.Code))
+                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Unable to create Option Selection Sheet: " & os.Code))
                             End Try
                         Next
                     End If
@@ -157,7 +157,7 @@ Partial Public Module SolveTools
                     t.Commit()
                 Catch ex As Exception
                     ExtApp.thisApp.sl.Failed = True
-                    ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.StackTrace, "Error solving project : " & ex.Message))
+                    ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Error solving project : " & ex.Message))
                 End Try
             End Using
 
@@ -214,11 +214,11 @@ Partial Public Module SolveTools
                             ' Any nonzero result from ExecuteDynamo is logged as a failed routine.
                             If rfr <> 0 Then
                                 ExtApp.thisApp.sl.Failed = False
-                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage("", "Error executing post-solve Dynamo Solve Routine '" & sr.RoutinePath & "'"))
+                                ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage("", "Error executing post-solve Dynamo Solve Routine '" & sr.RoutinePath & "'"))
                             End If
                         Catch ex As Exception
                             ExtApp.thisApp.sl.Failed = False
-                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.StackTrace, "Error executing post-solve Dynamo Solve Routine '" & sr.RoutinePath & "' : " & ex.Message))
+                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Error executing post-solve Dynamo Solve Routine '" & sr.RoutinePath & "' : " & ex.Message))
                         End Try
                     ElseIf sr.RoutineType = RevitSolveRoutine.SolveRoutineType.ApplicationMacro OrElse sr.RoutineType = RevitSolveRoutine.SolveRoutineType.DocumentMacro Then
                         ' macro
@@ -245,7 +245,7 @@ Partial Public Module SolveTools
                             Next
                         Catch ex As Exception
                             ExtApp.thisApp.sl.Failed = False
-                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New FailureMessage(ex.StackTrace, "Error executing post-solve Macro Solve Routine '" & sr.RoutinePath & "' : " & ex.Message))
+                            ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Error executing post-solve Macro Solve Routine '" & sr.RoutinePath & "' : " & ex.Message))
                         End Try
                     End If
                 End If

@@ -68,7 +68,7 @@ Public Class EditSettings
 
         'LAUNCH settings dialog
 
-        Dim settings = New Settings(doc)
+        Dim settings = New Views.Settings(doc)
 
         'get solvedprojects.xml
         Dim solvedProjectOptions As List(Of String) = SettingTools.GetSolvedProjectOptions(doc)

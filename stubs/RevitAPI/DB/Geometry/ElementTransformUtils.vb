@@ -30,6 +30,12 @@ Namespace Autodesk.Revit.DB
             Return New List(Of ElementId)
         End Function
 
+        ''' <summary>Types, views and missing elements cannot be mirrored.</summary>
+        Public Shared Function CanMirrorElement(document As Document, elementId As ElementId) As Boolean
+            Dim e As Element = document.GetElement(elementId)
+            Return e IsNot Nothing AndAlso Not TypeOf e Is ElementType AndAlso Not TypeOf e Is View
+        End Function
+
         Private Shared Function Resolve(document As Document, ids As ICollection(Of ElementId)) As List(Of Element)
             If ids Is Nothing OrElse ids.Count = 0 Then Throw New ArgumentException("No elements are given.", NameOf(ids))
             Return ids.Select(Function(id)
