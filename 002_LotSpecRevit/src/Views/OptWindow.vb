@@ -1,0 +1,142 @@
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Controls
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports LotSpec.Common.Models
+
+Namespace Views
+''' <summary>
+''' Base of the option selection and edit windows: the state ExtApp, the Option Browser and the
+''' handlers set, the raising of requests, and the checks before saving. The window is its own
+''' DataContext. Callers fill the window between the constructor and Show, so every binding is
+''' read again when it loads.
+''' </summary>
+Public Class OptWindow
+    Inherits Window
+    Implements INotifyPropertyChanged
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    Private _SelElemCount As Integer
+    Private _WaitingForRevit As Boolean
+
+    ''' <summary>
+    ''' The view that was active when the window opened; ExtApp.ViewActivated compares it.
+    ''' </summary>
+    Public Property ActiveView As View
+    ''' <summary>
+    ''' True when the Option Browser shows the window with ShowDialog: OK then only sets
+    ''' DialogResult and the caller saves; there is no external event.
+    ''' </summary>
+    Public Property IsModalDialog As Boolean
+    Public Property lspecFile As String
+
+    Public Sub New()
+        DataContext = Me
+    End Sub
+
+    Public Property SelElemCount As Integer
+        Get
+            Return _SelElemCount
+        End Get
+        Set(value As Integer)
+            _SelElemCount = value
+            Notify("SelElemCount")
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' True from raising a request until its handler has run. The content is disabled meanwhile;
+    ''' the window's own IsEnabled belongs to ExtApp.ViewActivated.
+    ''' </summary>
+    Public Property WaitingForRevit As Boolean
+        Get
+            Return _WaitingForRevit
+        End Get
+        Set(value As Boolean)
+            _WaitingForRevit = value
+            Dim c = TryCast(Content, UIElement)
+            If c IsNot Nothing Then c.IsEnabled = Not value
+        End Set
+    End Property
+
+    Protected Sub Notify(name As String)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
+    End Sub
+
+    Private Sub OptWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Notify(String.Empty)
+        ' A modal editor saves through its caller only, on OK.
+        Dim save = TryCast(FindName("btnSave"), UIElement)
+        If IsModalDialog AndAlso save IsNot Nothing Then save.Visibility = Visibility.Collapsed
+    End Sub
+
+    ''' <summary>
+    ''' Sets the handler's request and raises the event, unless a request is still waiting or the
+    ''' window has no event (modal).
+    ''' </summary>
+    Protected Sub Raise(handler As Object, ev As ExternalEvent, request As Object)
+        If WaitingForRevit OrElse ev Is Nothing Then Return
+        handler.request = request
+        WaitingForRevit = True
+        If ev.Raise() = ExternalEventRequest.Denied Then WaitingForRevit = False
+    End Sub
+
+    ''' <summary>
+    ''' Ends an edit window: a modal one returns ok as its DialogResult, a modeless one raises
+    ''' request (SaveAndClose or Close), whose handler closes it.
+    ''' </summary>
+    Protected Sub Finish(ok As Boolean, handler As Object, ev As ExternalEvent, request As Object)
+        If IsModalDialog Then
+            DialogResult = ok
+        Else
+            Raise(handler, ev, request)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Commits the cell being edited in the conditions grid, so its value reaches the option.
+    ''' </summary>
+    Protected Sub CommitEdits()
+        Dim dg = TryCast(FindName("dgConds"), DataGrid)
+        If dg IsNot Nothing Then dg.CommitEdit(DataGridEditingUnit.Row, True)
+    End Sub
+
+    ''' <summary>
+    ''' Checks every non-empty rule against the codes of lotspec.xml. For the first invalid rule
+    ''' the user decides whether to save anyway; True means go on.
+    ''' </summary>
+    Protected Function RulesOk(rules As IEnumerable(Of String)) As Boolean
+        Dim x = LotSpecXml.GetXdoc(lspecFile)
+        For Each r In rules.Where(Function(s) Not String.IsNullOrWhiteSpace(s))
+            Dim bad = New OptRule(x, r).ValidRule(x)
+            If bad IsNot Nothing Then Return Ask(String.Format("The rule ""{0}"" is not valid at ""{1}"". Save it anyway?", r, bad))
+        Next
+        Return True
+    End Function
+
+    Protected Function Ask(question As String) As Boolean
+        Return MessageBox.Show(question, Title, MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes
+    End Function
+
+    ''' <summary>
+    ''' Tells the user why the option cannot be saved; always False.
+    ''' </summary>
+    Protected Function Refuse(reason As String) As Boolean
+        MessageBox.Show(reason, Title, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Moves a condition one place up (-1) or down (+1) and keeps it selected; the solver applies
+    ''' the conditions in this order.
+    ''' </summary>
+    Protected Sub MoveItem(Of T)(items As ObservableCollection(Of T), item As T, delta As Integer)
+        Dim i = items.IndexOf(item)
+        If i < 0 OrElse i + delta < 0 OrElse i + delta >= items.Count Then Return
+        CommitEdits()
+        items.Move(i, i + delta)
+        DirectCast(FindName("dgConds"), DataGrid).SelectedItem = item
+    End Sub
+End Class
+End Namespace
