@@ -472,7 +472,7 @@ Public Class ExtApp
         FindandReplaceOptionRule.ToolTip = "Finds and replaces text within all project option rules."
         FindandReplaceOptionRule.SetContextualHelp(LotSpecHELP)
 
-        Dim LinkManager As PushButtonData = New PushButtonData("Link Manager", "Link Manager", executingAssemblyPathName, "LotSpec.Revit.Commands.LinkManager")
+        Dim LinkManager As PushButtonData = New PushButtonData("Link Manager", "Link Manager", executingAssemblyPathName, "LotSpec.Revit.Commands.ManageLinks")
         LinkManager.Image = GetEmbeddedImage("LotSpec.Revit.link-16.png")
         LinkManager.LargeImage = GetEmbeddedImage("LotSpec.Revit.link-32.png")
         LinkManager.ToolTip = "Opens the Link Manager utility that provides useful tools for managing link visibility inside project views and for repathing any Revit or CAD links that may be missing or must be relocated."

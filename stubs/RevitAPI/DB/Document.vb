@@ -135,6 +135,18 @@ Namespace Autodesk.Revit.DB
             Return deleted
         End Function
 
+        ''' <summary>Links a DWG file: a new CAD link type for it and an instance, owned by the view when ThisViewOnly.</summary>
+        Public Function Link(file As String, options As DWGImportOptions, pDBView As View, ByRef linkedId As ElementId) As Boolean
+            If Not IO.File.Exists(file) Then Throw New FileNotFoundException("The given file does not exist.", file)
+            If options IsNot Nothing AndAlso options.ThisViewOnly AndAlso pDBView Is Nothing Then Throw New ArgumentNullException(NameOf(pDBView))
+            Dim t As New CADLinkType With {.LinkPath = file, .Name = Path.GetFileName(file)}
+            AddElement(t)
+            Dim ii As New ImportInstance With {.typeId = t.Id}
+            If options IsNot Nothing AndAlso options.ThisViewOnly Then ii.OwnerViewId = pDBView.Id
+            linkedId = AddElement(ii)
+            Return True
+        End Function
+
         Public Sub Regenerate()
             EnsureModifiable()
         End Sub

@@ -205,6 +205,11 @@ Namespace Autodesk.Revit.DB
             Return GeometryObject.FindByReference(GeometryObjects, r)
         End Function
 
+        ''' <summary>Whether the element is hidden in the view (View.HideElements).</summary>
+        Public Function IsHidden(view As View) As Boolean
+            Return view.Hides(Id)
+        End Function
+
         Public Function RefersToExternalResourceReferences() As Boolean
             Return False
         End Function

@@ -483,9 +483,52 @@ Namespace Autodesk.Revit.DB
         End Sub
 
         Private genLevelId As ElementId
+        Private templateId As ElementId = ElementId.InvalidElementId
+        Private hiddenIds As New HashSet(Of ElementId)
         Public Property IsTemplate As Boolean
         Public Property ViewType As ViewType
         Public Property Scale As Integer = 96
+
+        Public Property ViewTemplateId As ElementId
+            Get
+                Return templateId
+            End Get
+            Set(value As ElementId)
+                Changing()
+                templateId = value
+            End Set
+        End Property
+
+        Public Function CanViewBeDuplicated(duplicateOption As ViewDuplicateOption) As Boolean
+            Return Not IsTemplate
+        End Function
+
+        ''' <summary>A copy of the view, its parameters and entities included, named "name Copy n".</summary>
+        Public Function Duplicate(duplicateOption As ViewDuplicateOption) As ElementId
+            If Not CanViewBeDuplicated(duplicateOption) Then Throw New InvalidOperationException("The view cannot be duplicated.")
+            Dim c = CType(CopyTo(Document), View)
+            Document.AddElement(c)
+            c.SetFreeName(Name & " Copy")
+            Return c.Id
+        End Function
+
+        ''' <summary>Names the view "prefix n" with the lowest n no other view of its class has.</summary>
+        Friend Sub SetFreeName(prefix As String)
+            Dim n = 1
+            Do While Document.Elements.Any(Function(e) e IsNot Me AndAlso e.GetType() Is [GetType]() AndAlso e.Name = prefix & " " & n)
+                n += 1
+            Loop
+            Name = prefix & " " & n
+        End Sub
+
+        Public Sub HideElements(elementIds As ICollection(Of ElementId))
+            Changing()
+            hiddenIds.UnionWith(elementIds)
+        End Sub
+
+        Friend Function Hides(id As ElementId) As Boolean
+            Return hiddenIds.Contains(id)
+        End Function
 
         Public Property GenLevel As Level
             Get
@@ -506,6 +549,12 @@ Namespace Autodesk.Revit.DB
                 MyBase.Name = value
             End Set
         End Property
+
+        Friend Overrides Function Snapshot() As Element
+            Dim c = CType(MyBase.Snapshot(), View)
+            c.hiddenIds = New HashSet(Of ElementId)(hiddenIds)
+            Return c
+        End Function
     End Class
 
     Public Class View3D
@@ -518,6 +567,22 @@ Namespace Autodesk.Revit.DB
 
     Public Class ViewDrafting
         Inherits View
+
+        ''' <summary>An empty drafting view of the drafting type, named "Drafting View n".</summary>
+        Public Shared Function Create(doc As Document, viewFamilyTypeId As ElementId) As ViewDrafting
+            Dim vft = TryCast(doc.GetElement(viewFamilyTypeId), ViewFamilyType)
+            If vft Is Nothing OrElse vft.ViewFamily <> ViewFamily.Drafting Then Throw New ArgumentException("viewFamilyTypeId is not a drafting view type.")
+            Dim v As New ViewDrafting With {.typeId = viewFamilyTypeId, .ViewType = ViewType.DraftingView}
+            doc.AddElement(v)
+            v.SetFreeName("Drafting View")
+            Return v
+        End Function
+    End Class
+
+    Public Class ViewFamilyType
+        Inherits ElementType
+
+        Public Property ViewFamily As ViewFamily
     End Class
 
     Public Class PlanViewRange

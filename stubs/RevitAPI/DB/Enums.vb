@@ -7,14 +7,17 @@ Namespace Autodesk.Revit.DB
         INVALID = -1
         ELEM_FAMILY_AND_TYPE_PARAM = -1002052
         WALL_KEY_REF_PARAM = -1001122
+        SKETCH_PLANE_PARAM = -1002063
         VIEW_NAME = -1005112
         VIEW_ASSOCIATED_LEVEL_NAME = -1005113
         VIEW_DISCIPLINE = -1005163
         VIEWER_SHEET_NUMBER = -1005201
+        VIEWER_VOLUME_OF_INTEREST_CROP = -1006964
         TEXT_ALIGN_HORZ = -1006509
         TEXT_ALIGN_VERT = -1006510
         DATUM_TEXT = -1008000
         CLINE_SUBCATEGORY = -1012210
+        STRUCTURAL_ANALYTICAL_MODEL = -1018300
     End Enum
 
     Public Enum BuiltInCategory
@@ -66,7 +69,21 @@ Namespace Autodesk.Revit.DB
     Public Enum ViewType
         Undefined = 0
         ProjectBrowser = 7
+        DraftingView = 10
         SystemBrowser = 12
+    End Enum
+
+    Public Enum ViewFamily
+        Drafting = 110
+    End Enum
+
+    Public Enum ViewDuplicateOption
+        Duplicate = 0
+    End Enum
+
+    Public Enum ImportPlacement
+        Origin = 0
+        Centered = 1
     End Enum
 
     Public Enum PlanViewPlane

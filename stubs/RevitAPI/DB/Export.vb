@@ -19,6 +19,11 @@ Namespace Autodesk.Revit.DB
         End Function
     End Class
 
+    Public Class DWGImportOptions
+        Public Property ThisViewOnly As Boolean
+        Public Property Placement As ImportPlacement = ImportPlacement.Centered
+    End Class
+
     Public Class DWFExportOptions
         Public Property MergedViews As Boolean
     End Class

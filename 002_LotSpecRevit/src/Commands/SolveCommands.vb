@@ -1,0 +1,211 @@
+Imports System.Windows
+Imports System.Windows.Interop
+Imports Autodesk.Revit.Attributes
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports Autodesk.Revit.UI.Selection
+Imports LotSpec.Common.Models
+Imports LotSpec.Revit.Models
+
+Namespace Commands
+
+    ''' <summary>
+    ''' The solve window as SolveProject fills it, and the choices it returns.
+    ''' </summary>
+    Friend Module SolveDialog
+        ''' <summary>
+        ''' The per-user settings beside lotspec.xml, as SolveProject names them.
+        ''' </summary>
+        Private Function UserFile(lspecFile As String) As String
+            Return lspecFile.Replace("lotspec.xml", "lotspec-" & Environment.UserName & ".xml")
+        End Function
+
+        ''' <summary>
+        ''' Checks that the active project can be solved, then shows the solve window with the
+        ''' user's last choices. Nothing when solving is refused (after a message) or the window
+        ''' is cancelled.
+        ''' </summary>
+        Function ShowSolveWindow(uiApp As UIApplication, lspecFile As String) As Views.SolveProject
+            Dim doc As Document = uiApp.ActiveUIDocument.Document
+            Dim isSolveAvailable = SettingTools.IsSolveAvailable(doc, lspecFile)
+            If isSolveAvailable(0) = False Then
+                MessageBox.Show(isSolveAvailable(1), "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
+                Return Nothing
+            End If
+
+            Dim userLspecFile = UserFile(lspecFile)
+            Dim win As New Views.SolveProject(doc, ProjectTools.GetOptionRuleErrorCount(doc, lspecFile))
+            win.lspecFile = lspecFile
+            win.OptSets = LotSpecXml.GetOptSets(lspecFile)
+            win.OptGroups = LotSpecXml.GetOptGroups(lspecFile, Nothing, Nothing, True)
+            EvalSelections.LoadUserOptSels(userLspecFile, win.OptGroups)
+            win.ExportFBX = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportFBX")
+            win.ExportIFC = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportIFC")
+            win.ExportXray = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportXRAY")
+            win.Mirror = LotSpecXml.GetUserSolveSetting(userLspecFile, "Mirror")
+            If win.cbSolveRoutines.IsEnabled Then win.ExecuteRoutines = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExecuteSolveRoutines")
+
+            Dim helper As New WindowInteropHelper(win) With {.Owner = uiApp.MainWindowHandle}
+            If win.ShowDialog() = True Then Return win
+            win.DataContext = Nothing
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' The picked options plus ALWAYS, and MIRROR when mirroring is chosen.
+        ''' </summary>
+        Function SelOpts(win As Views.SolveProject) As List(Of OptSel)
+            Dim opts = win.OptGroups.SelectMany(Function(g) g.GetSelOpts()).ToList()
+            opts.Add(New OptSel("ALWAYS", "Always"))
+            If win.Mirror Then opts.Add(New OptSel("MIRROR", ""))
+            Return opts
+        End Function
+
+        ''' <summary>
+        ''' Keeps the choices as the user's for the next solve and releases the window.
+        ''' </summary>
+        Sub SaveChoices(win As Views.SolveProject, lspecFile As String, opts As List(Of OptSel))
+            Dim userLspecFile = UserFile(lspecFile)
+            LotSpecXml.SaveUserOptSels(userLspecFile, opts)
+            LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportFBX", win.ExportFBX)
+            LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportIFC", win.ExportIFC)
+            LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportXRAY", win.ExportXray)
+            LotSpecXml.SaveUserSolveSetting(userLspecFile, "Mirror", win.Mirror)
+            LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExecuteSolveRoutines", win.ExecuteRoutines)
+            win.DataContext = Nothing
+        End Sub
+    End Module
+
+    ''' <summary>
+    ''' Solves the active project in place for the chosen options and shows the cached result.
+    ''' </summary>
+    <Transaction(TransactionMode.Manual), Regeneration(RegenerationOption.Manual)>
+    Public Class SolvePreview
+        Implements IExternalCommand
+
+        Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
+            Dim uiApp As UIApplication = commandData.Application
+            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(uiApp.ActiveUIDocument.Document)
+            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
+            If win Is Nothing Then Return Result.Succeeded
+            Dim opts = SolveDialog.SelOpts(win)
+            SolveDialog.SaveChoices(win, lspecFile, opts)
+            ExtApp.thisApp.ShowPreviewSolveProgress(uiApp, lspecFile, opts, win.Mirror, Nothing)
+            Return Result.Succeeded
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A preview solve limited to the options of the selected (else picked) scope boxes.
+    ''' </summary>
+    <Transaction(TransactionMode.Manual), Regeneration(RegenerationOption.Manual)>
+    Public Class SolvePartial
+        Implements IExternalCommand
+
+        Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
+            Dim uiApp As UIApplication = commandData.Application
+            Dim uidoc As UIDocument = uiApp.ActiveUIDocument
+            Dim doc As Document = uidoc.Document
+            Dim ids = uidoc.Selection.GetElementIds().Where(Function(id) SelectObjectsByScopeBox.IsScopeBox(doc.GetElement(id))).ToList()
+            If ids.Count = 0 Then
+                Try
+                    ids = uidoc.Selection.PickObjects(ObjectType.Element, New SelScopeBoxFilter(), "Select Scope Boxes", New List(Of Reference)).Select(Function(r) r.ElementId).ToList()
+                Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
+                    Return Result.Cancelled
+                End Try
+            End If
+            Dim sbos = SolveTools.GetScopeBoxOptions(doc).Where(Function(o) ids.Contains(o.ScopeBox.Id)).ToList()
+            If sbos.Count = 0 Then
+                MessageBox.Show("The selected scope boxes have no scope box options.", "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
+                Return Result.Succeeded
+            End If
+
+            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
+            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
+            If win Is Nothing Then Return Result.Succeeded
+            Dim opts = SolveDialog.SelOpts(win)
+            SolveDialog.SaveChoices(win, lspecFile, opts)
+            ExtApp.thisApp.ShowPreviewSolveProgress(uiApp, lspecFile, opts, win.Mirror, sbos)
+            Return Result.Succeeded
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Solves every project file of lotspec.xml for the chosen options. Of the records of one
+    ''' file, the first whose rule holds (or that has none) is used, as SolveProject picks its
+    ''' solved name.
+    ''' </summary>
+    <Transaction(TransactionMode.Manual), Regeneration(RegenerationOption.Manual)>
+    Public Class SolveMultipleProjects
+        Implements IExternalCommand
+
+        Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
+            Dim uiApp As UIApplication = commandData.Application
+            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(uiApp.ActiveUIDocument.Document)
+            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
+            If win Is Nothing Then Return Result.Succeeded
+            Dim opts = SolveDialog.SelOpts(win)
+            Dim projectFiles = SettingTools.GetProjectFiles(lspecFile).
+                Where(Function(pf) String.IsNullOrEmpty(pf.Rule) OrElse OptionRule.SolveRule(opts, pf.Rule)).
+                GroupBy(Function(pf) pf.FileName.ToLower()).Select(Function(g) g.First()).ToList()
+            If projectFiles.Count = 0 Then
+                MessageBox.Show("No project file record matches the selected options.", "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
+                win.DataContext = Nothing
+                Return Result.Succeeded
+            End If
+            SolveDialog.SaveChoices(win, lspecFile, opts)
+            ExtApp.thisApp.ShowSolveMultipleProjectsProgress(uiApp, lspecFile, opts, projectFiles, win.ExportFBX, win.ExportIFC, win.ExportXray, win.Mirror, win.ExecuteRoutines)
+            Return Result.Succeeded
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Solves the project files for each option set of lotspec.xml and exports the views marked
+    ''' for export (ExportViewSchema; none marked lets every view listed for a set go out).
+    ''' </summary>
+    <Transaction(TransactionMode.Manual), Regeneration(RegenerationOption.Manual)>
+    Public Class SolveOptionSets
+        Implements IExternalCommand
+
+        Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
+            Dim uiApp As UIApplication = commandData.Application
+            Dim doc As Document = uiApp.ActiveUIDocument.Document
+            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
+            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
+            If win Is Nothing Then Return Result.Succeeded
+            Dim optSets = LotSpecXml.GetOptSets(lspecFile)
+            If optSets.Count = 0 Then
+                MessageBox.Show("'lotspec.xml' defines no option sets.", "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
+                win.DataContext = Nothing
+                Return Result.Succeeded
+            End If
+            Dim exportSchema = MySchemas.ExportViewSchema
+            Dim exportViews = New FilteredElementCollector(doc).OfClass(GetType(View)).Cast(Of View).
+                Where(Function(v) v.GetEntity(exportSchema).IsValid).Select(Function(v) New ViewModel(v)).ToList()
+            SolveDialog.SaveChoices(win, lspecFile, SolveDialog.SelOpts(win))
+            ExtApp.thisApp.ShowSolveOptionSetsProgress(uiApp, lspecFile, optSets, SettingTools.GetProjectFiles(lspecFile), exportViews,
+                                                       win.ExportFBX, win.ExportIFC, win.ExportXray, win.Mirror, win.ExecuteRoutines)
+            Return Result.Succeeded
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Shows the remote server monitor, or brings the open one to the front.
+    ''' </summary>
+    <Transaction(TransactionMode.ReadOnly)>
+    Public Class ServerMonitor
+        Implements IExternalCommand
+
+        Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
+            If ExtApp.thisApp.ServerMonitor IsNot Nothing Then
+                ExtApp.thisApp.ServerMonitor.Activate()
+                Return Result.Succeeded
+            End If
+            ExtApp.thisApp.ServerMonitor = New Views.ServerMonitor()
+            Dim helper As New WindowInteropHelper(ExtApp.thisApp.ServerMonitor) With {.Owner = commandData.Application.MainWindowHandle}
+            ExtApp.thisApp.ServerMonitor.Show()
+            Return Result.Succeeded
+        End Function
+    End Class
+
+End Namespace
