@@ -122,7 +122,7 @@ Public Class IdleSolveHandler
                         'Reset active view.
                         uiApp.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
 
-                        SolveTools.SolveProject(docSolve, xmlFilePath, opts, New List(Of ViewModel), isMirror, Nothing, Nothing)
+                        SolveTools.SolveProject(docSolve, xmlFilePath, opts, isMirror, False, Nothing, Nothing, New List(Of ViewModel))
 
                         '' Export views
 
@@ -218,7 +218,7 @@ Public Class IdleSolveHandler
                         Try
 
                             If note.ExportXray AndAlso SettingTools.IsXrayInstalled() Then
-                                SolveTools.XrayCollect(docSolve, New FileStream($"{fiSolveFile.DirectoryName}\{Path.GetFileNameWithoutExtension(fiSolveFile.FullName)}.xml", FileMode.Create), Nothing)
+                                SolveTools.XrayCollect(docSolve, $"{fiSolveFile.DirectoryName}\{Path.GetFileNameWithoutExtension(fiSolveFile.FullName)}.xml", Nothing, LotSpecXml.GetProjectSettings(xmlFilePath))
                                 outputFiles.Add($"{fiSolveFile.DirectoryName}\{Path.GetFileNameWithoutExtension(fiSolveFile.FullName)}.xml")
                             End If
                         Catch ex As Exception
@@ -403,7 +403,7 @@ Public Class IdleSolveHandler
                             uiApp.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
 
 
-                            SolveTools.SolveProject(docSolve, fiXml, optSels, asExports, False, item.OptSet, Nothing)
+                            SolveTools.SolveProject(docSolve, fiXml, optSels, False, False, item.OptSet, Nothing, asExports)
 
                             docSolve.Save()
 
@@ -412,7 +412,7 @@ Public Class IdleSolveHandler
 
                                     If Not diXray.Exists Then diXray.Create
 
-                                    SolveTools.XrayCollect(docSolve, New FileStream($"{diXray.FullName}\{Path.GetFileNameWithoutExtension(fiSolveFile.FullName)}.xml", FileMode.Create), item.OptSet)
+                                    SolveTools.XrayCollect(docSolve, $"{diXray.FullName}\{Path.GetFileNameWithoutExtension(fiSolveFile.FullName)}.xml", item.OptSet, LotSpecXml.GetProjectSettings(fiXml))
 
                                 End If
                             Catch ex As Exception

@@ -1,45 +1,19 @@
-Imports System.Windows
 Imports LotSpec.Common.Models
 Imports LotSpec.Revit.Models
 
 Namespace Models
 ''' <summary>
-''' Derives from DependencyObject so both properties can be used as WPF binding sources.
+''' A plain class (no WPF DependencyObject), so the tests, which run without WPF, can load it;
+''' its properties still serve as WPF binding sources.
 ''' </summary>
 Public Class SolveItem
-    Inherits DependencyObject
-
-    ''' <summary>
-    ''' Registered without metadata, so the default is Nothing until the constructor assigns a
-    ''' value.
-    ''' </summary>
-    Public Shared OptSetProperty As DependencyProperty = _
-        DependencyProperty.Register("OptSet", _
-                                    GetType(OptSet), _
-                                    GetType(SolveItem))
 
     Public Property OptSet As OptSet
-        Get
-            Return GetValue(SolveItem.OptSetProperty)
-        End Get
-        Set(ByVal value As OptSet)
-            SetValue(SolveItem.OptSetProperty, value)
-        End Set
-    End Property
-
-    Public Shared ExportViewsProperty As DependencyProperty = _
-        DependencyProperty.Register("ExportViews", _
-                                    GetType(List(Of ViewModel)), _
-                                    GetType(SolveItem))
 
     Public Property ExportViews As List(Of ViewModel)
-        Get
-            Return GetValue(SolveItem.ExportViewsProperty)
-        End Get
-        Set(ByVal value As List(Of ViewModel))
-            SetValue(SolveItem.ExportViewsProperty, value)
-        End Set
-    End Property
+
+    ''' <summary>The project file the item solves (Blueprint jobs of the solve server).</summary>
+    Public Property SourceFile As FileModel
 
     ''' <summary>
     ''' Each instance gets its own OptSet and list here, so neither property starts as Nothing.

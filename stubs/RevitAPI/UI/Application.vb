@@ -111,6 +111,8 @@ Namespace Autodesk.Revit.UI
 
         Public Event DialogBoxShowing As EventHandler(Of Events.DialogBoxShowingEventArgs)
         Public Event ViewActivated As EventHandler(Of Events.ViewActivatedEventArgs)
+        ''' <summary>Revit raises it while it waits for user input; the stand-in never does.</summary>
+        Public Event Idling As EventHandler(Of Events.IdlingEventArgs)
 
         Public Sub CreateRibbonTab(tabName As String)
             If Tabs.ContainsKey(tabName) Then Throw New ArgumentException("A ribbon tab named " & tabName & " exists already.", NameOf(tabName))

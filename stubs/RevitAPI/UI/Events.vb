@@ -30,6 +30,10 @@ Namespace Autodesk.Revit.UI.Events
         End Sub
     End Class
 
+    Public Class IdlingEventArgs
+        Inherits EventArgs
+    End Class
+
     Public Class ViewActivatedEventArgs
         Inherits EventArgs
 
