@@ -19,6 +19,11 @@ Namespace Autodesk.Revit.DB
         End Function
     End Class
 
+    ''' <summary>A DWG export setup of the document (its name is the setup name).</summary>
+    Public Class ExportDWGSettings
+        Inherits Element
+    End Class
+
     Public Class DWFExportOptions
         Public Property MergedViews As Boolean
     End Class

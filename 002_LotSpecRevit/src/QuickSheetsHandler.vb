@@ -1,0 +1,59 @@
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+
+Public Enum QuickSheetsRequest
+    Refresh
+    OpenSheet
+End Enum
+
+''' <summary>
+''' Runs the Quick Sheets pane's requests on Revit's API thread: lists the master set sheets of the
+''' active project (sheets that carry MasterSetView or MasterSetData) and opens the chosen one. The
+''' pane sets request and vPanel before it raises the external event.
+''' </summary>
+Public Class QuickSheetsHandler
+    Implements IExternalEventHandler
+
+    Public request As QuickSheetsRequest
+    Public vPanel As Views.QuickSheetsPanel
+
+    Public Sub Execute(app As UIApplication) Implements IExternalEventHandler.Execute
+        Try
+            Dim uidoc = app.ActiveUIDocument
+            If request = QuickSheetsRequest.OpenSheet Then
+                If uidoc IsNot Nothing AndAlso vPanel.SelSheet IsNot Nothing Then
+                    Dim sheet = TryCast(uidoc.Document.GetElement(vPanel.SelSheet.Id), ViewSheet)
+                    If sheet IsNot Nothing Then
+                        uidoc.ActiveView = sheet
+                        Return
+                    End If
+                End If
+            End If
+            Refresh(uidoc)
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
+    End Sub
+
+    Private Sub Refresh(uidoc As UIDocument)
+        Dim sheets As New List(Of Views.QuickSheetsPanel.SheetItem)
+        If uidoc IsNot Nothing Then
+            Dim doc = uidoc.Document
+            Dim viewSchema = MySchemas.MasterSetViewSchema, dataSchema = MySchemas.MasterSetDataSchema
+            For Each vs As ViewSheet In New FilteredElementCollector(doc).OfClass(GetType(ViewSheet))
+                Dim data = vs.GetEntity(dataSchema)
+                If Not data.IsValid AndAlso Not vs.GetEntity(viewSchema).IsValid Then Continue For
+                sheets.Add(New Views.QuickSheetsPanel.SheetItem With {
+                    .Id = vs.Id, .Number = vs.SheetNumber, .Name = vs.Name,
+                    .OptionSetCode = If(data.IsValid, If(data.Get(Of String)("OptionSetCode"), ""), "")})
+            Next
+        End If
+        vPanel.Sheets = sheets.OrderBy(Function(s) s.OptionSetCode).ThenBy(Function(s) s.Number).ToList
+        vPanel.Status = If(uidoc Is Nothing, "No project is open.", If(sheets.Count = 0, "No master set sheets in this project.", sheets.Count & " master set sheet(s)"))
+        vPanel.ShowData()
+    End Sub
+
+    Public Function GetName() As String Implements IExternalEventHandler.GetName
+        Return "LotSpec Quick Sheets"
+    End Function
+End Class
