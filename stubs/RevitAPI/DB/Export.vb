@@ -24,6 +24,11 @@ Namespace Autodesk.Revit.DB
         Public Property Placement As ImportPlacement = ImportPlacement.Centered
     End Class
 
+    ''' <summary>A DWG export setup of the document (its name is the setup name).</summary>
+    Public Class ExportDWGSettings
+        Inherits Element
+    End Class
+
     Public Class DWFExportOptions
         Public Property MergedViews As Boolean
     End Class
