@@ -7,38 +7,7 @@ Imports LotSpec.Revit.Commands
 
 ''' <summary>The ribbon commands that open no window, run through Execute on a model in memory.</summary>
 Public Class CommandTests
-    Implements IDisposable
-
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "lotspec-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly doc As New Document(Path.Combine(dir, "Master.rvt"))
-    Private ReadOnly sel As Autodesk.Revit.UI.Selection.Selection = New UIDocument(doc).Selection
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
-    End Sub
-
-    Private Sub Edit(change As Action)
-        Using t As New Transaction(doc, "Test")
-            t.Start()
-            change()
-            t.Commit()
-        End Using
-    End Sub
-
-    Private Function Add(Of T As Element)(e As T) As T
-        Edit(Sub() doc.AddElement(e))
-        Return e
-    End Function
-
-    Private Function AddBox(cat As BuiltInCategory, x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Element
-        Dim e As New Element With {.Box = New BoundingBoxXYZ With {.Min = New XYZ(x0, y0, 0), .Max = New XYZ(x1, y1, 10)}}
-        e.SetCategory(cat)
-        Return Add(e)
-    End Function
-
-    Private Function Run(cmd As IExternalCommand) As Result
-        Return cmd.Execute(New ExternalCommandData(New UIApplication(doc)), "", Nothing)
-    End Function
+    Inherits ModelTest
 
     <Fact>
     Public Sub SelectObjectsByScopeBoxSelectsWhatLiesInsideTheBox()
