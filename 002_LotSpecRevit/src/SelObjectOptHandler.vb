@@ -81,6 +81,7 @@ Public Class SelObjectOptHandler
                     Next
                 Else
                     opt = New ObjectOpt
+                    opt.Elem = tmpopt.Elem
                     opt.Elems = New ObservableCollection(Of Element)(tmpopt.Elems.ToList)
                     ExtApp.thisApp.SelObjectOpt.Opts.Add(opt)
                 End If

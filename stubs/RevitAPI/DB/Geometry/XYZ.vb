@@ -66,6 +66,11 @@ Namespace Autodesk.Revit.DB
             Return DistanceTo(source) <= 0.000000001
         End Function
 
+        ''' <summary>"(x, y, z)" with nine decimals, as Revit formats a point.</summary>
+        Public Overrides Function ToString() As String
+            Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0:F9}, {1:F9}, {2:F9})", X, Y, Z)
+        End Function
+
         ''' <summary>The angle between the two vectors, 0 to pi radians.</summary>
         Public Function AngleTo(source As XYZ) As Double
             Return Math.Atan2(CrossProduct(source).GetLength(), DotProduct(source))
