@@ -66,6 +66,11 @@ Namespace Autodesk.Revit.DB
             Return DistanceTo(source) <= 0.000000001
         End Function
 
+        ''' <summary>"(X, Y, Z)" with 9 decimal places, as Revit gives it; the add-in compares points by this text.</summary>
+        Public Overrides Function ToString() As String
+            Return String.Format("({0:F9}, {1:F9}, {2:F9})", X, Y, Z)
+        End Function
+
         ''' <summary>The angle between the two vectors, 0 to pi radians.</summary>
         Public Function AngleTo(source As XYZ) As Double
             Return Math.Atan2(CrossProduct(source).GetLength(), DotProduct(source))

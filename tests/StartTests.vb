@@ -1,0 +1,81 @@
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports LotSpec.Common
+Imports LotSpec.Common.QLM
+Imports LotSpec.Revit
+Imports LotSpec.Revit.Commands
+
+''' <summary>The add-in's start: the licence gate, and whether a model lets LotSpec and its commands run.</summary>
+Public Class StartTests
+    Inherits ModelTest
+
+    ''' <summary>
+    ''' OnStartup itself cannot run here: its body creates the WPF panes after the check, so it does not
+    ''' compile on .NET 10. Its check is LicenseTools.IsValid on the settings file beside the add-in.
+    ''' </summary>
+    <Fact>
+    Public Sub LicenceStaysRefused()
+        Dim shipped = Path.Combine(Path.GetDirectoryName(GetType(ExtApp).Assembly.Location), "LotSpec for Revit 1.0.lw.xml")
+        Assert.True(File.Exists(shipped))
+        Dim keyed = Path.Combine(dir, "keyed.lw.xml")
+        File.Copy(shipped, keyed)
+        Dim lv As New LicenseValidator(keyed)
+        lv.SaveLicenseKey(keyed, "AAAA-BBBB-CCCC-DDDD")
+        For Each settings In {shipped, Path.Combine(dir, "missing.lw.xml"), keyed}
+            Assert.False(LicenseTools.IsValid(New LicenseValidator(settings), settings, IntPtr.Zero), settings)
+        Next
+        Assert.False(LicenseTools.IsValid(lv, keyed, IntPtr.Zero))
+        Assert.Equal("AAAA-BBBB-CCCC-DDDD", lv.LicenseKey)
+        Assert.False(lv.IsValid OrElse LicenseTools.IsFloating(lv))
+    End Sub
+
+    <Fact>
+    Public Sub LotSpecRunsOnSavedMasterModelsAndSolvesOnlyWithOptions()
+        Dim ui As New UIApplication(doc)
+        Dim states = Function(xml As String) (SettingTools.IsLotSpecAvailable(doc)(0), SettingTools.IsSolveAvailable(doc, xml)(0), LotSpecAvailable.IsAvailable(ui))
+        Assert.Equal((True, True, True), states(lspec))
+
+        ' Without lotspec.xml, or with one that lists no options, LotSpec runs but there is nothing to solve.
+        Dim other = Path.Combine(dir, "other.xml")
+        Assert.Equal((True, False, True), states(other))
+        Assert.Contains("lotspec.xml", SettingTools.IsSolveAvailable(doc, other)(1))
+        LotSpecXml.CreateNewFileIfDontExist(other)
+        Assert.Equal((True, False, True), states(other))
+
+        ' A solved copy is neither solved again nor edited.
+        SettingTools.SaveSolvedProjectOptions(doc, LotSpecXml.GetDefaultOptSetOptSels(lspec, True))
+        Assert.Equal((True, False, False), states(lspec))
+        Assert.Contains("A1", SettingTools.IsSolveAvailable(doc, lspec)(1))
+
+        Dim unsaved As New Document()
+        Assert.Equal((False, False, False), (SettingTools.IsLotSpecAvailable(unsaved)(0), SettingTools.IsSolveAvailable(unsaved, lspec)(0), LotSpecAvailable.IsAvailable(New UIApplication(unsaved))))
+    End Sub
+
+    ''' <summary>
+    ''' The classes that also read an ExtApp window field (ScopeBoxOption, ObjectOption, Solve...) do not
+    ''' compile on .NET 10 (the field's type is a WPF window); these are the ones that read none.
+    ''' </summary>
+    <Fact>
+    Public Sub CommandsAreAvailableInTheViewsTheyDrawIn()
+        Dim plan = Add(New ViewPlan())
+        Dim views As View() = {plan, Add(New View3D()), Add(New ViewDrafting()), Add(New View With {.ViewType = ViewType.ProjectBrowser})}
+        Dim avail = Function(c As IExternalCommandAvailability, v As View)
+                        doc.ActiveView = v
+                        Return c.IsCommandAvailable(New UIApplication(doc), New CategorySet())
+                    End Function
+        Assert.Equal({True, True, True, False}, views.Select(Function(v) avail(New InPlaceOptionLabelsAvailability(), v)))
+        Assert.Equal({True, False, False, False}, views.Select(Function(v) avail(New DisplaceOptionLabelsAvailability(), v)))
+
+        ' Cloud model settings only for cloud models; nothing on Revit's start page.
+        Assert.False(avail(New CloudModelSettingsAvailability(), plan))
+        doc.IsModelInCloud = True
+        Assert.True(avail(New CloudModelSettingsAvailability(), plan))
+        Assert.False(New LotSpecAvailability().IsCommandAvailable(New UIApplication(New Autodesk.Revit.ApplicationServices.Application()), New CategorySet()))
+
+        ' Settings stay open on a solved copy, options and labels do not.
+        SettingTools.SaveSolvedProjectOptions(doc, New List(Of Models.OptSel))
+        Assert.True(avail(New SettingsAvailability(), plan))
+        Assert.False(avail(New LotSpecAvailability(), plan))
+        Assert.False(avail(New InPlaceOptionLabelsAvailability(), plan))
+    End Sub
+End Class
