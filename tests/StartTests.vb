@@ -78,4 +78,21 @@ Public Class StartTests
         Assert.False(avail(New LotSpecAvailability(), plan))
         Assert.False(avail(New InPlaceOptionLabelsAvailability(), plan))
     End Sub
+
+    ''' <summary>A cloud model has no folder: Cloud Model Settings name its workspace and project folder.</summary>
+    <Fact>
+    Public Sub CloudModelKeepsLotSpecInItsWorkspaceFolder()
+        Dim appFile = LotSpecDefaults.AppSettingsFile
+        Dim saved = If(File.Exists(appFile), File.ReadAllText(appFile), Nothing)
+        Try
+            doc.IsModelInCloud = True
+            Assert.False(SettingTools.IsLotSpecAvailable(doc)(0))
+            SettingTools.SaveAppSetting("WorkspaceLocation", dir)
+            SettingTools.SaveGeneralProjectSetting(doc, MySchemas.LotSpecProjectFolderSchema, "Lots")
+            Assert.True(SettingTools.IsLotSpecAvailable(doc)(0))
+            Assert.Equal(Path.Combine(dir, "Lots", "lotspec.xml"), LotSpecDefaults.GetLotSpecXML(doc))
+        Finally
+            If saved Is Nothing Then File.Delete(appFile) Else File.WriteAllText(appFile, saved)
+        End Try
+    End Sub
 End Class

@@ -16,22 +16,15 @@ Public Module SettingTools
 
 #Region "App settings"
 
-    Private ReadOnly Property AppSettingsFile As String
-        Get
-            Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LotSpec", "settings.xml")
-        End Get
-    End Property
-
     ''' <summary>
-    ''' The value saved under key, "" when there is none.
+    ''' The value saved under key in LotSpecDefaults.AppSettingsFile, "" when there is none.
     ''' </summary>
     Public Function GetAppSetting(key As String) As String
-        If Not File.Exists(AppSettingsFile) Then Return ""
-        Dim e = XDocument.Load(AppSettingsFile).Root.Elements("Setting").FirstOrDefault(Function(s) CStr(s.Attribute("Key")) = key)
-        Return If(CStr(e?.Attribute("Value")), "")
+        Return LotSpecDefaults.GetAppSetting(key)
     End Function
 
     Public Sub SaveAppSetting(key As String, value As String)
+        Dim AppSettingsFile = LotSpecDefaults.AppSettingsFile
         Dim x = If(File.Exists(AppSettingsFile), XDocument.Load(AppSettingsFile), New XDocument(New XElement("LotSpecSettings")))
         Dim e = x.Root.Elements("Setting").FirstOrDefault(Function(s) CStr(s.Attribute("Key")) = key)
         If e Is Nothing Then

@@ -1,4 +1,5 @@
 Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.DB.ExtensibleStorage
 
 ''' <summary>
 ''' Where a project's LotSpec files live and the names of the folders and files a solve writes.
@@ -13,15 +14,29 @@ Public Module LotSpecDefaults
     ''' <summary>Folder beside a project file for the option sets' X-RAY exports.</summary>
     Public Const OptionSetsXrayCategory As String = "OPTION SETS XRAY"
 
+    ''' <summary>The add-in's own settings file (WorkspaceLocation, DispatchQueueFolder).</summary>
+    Public ReadOnly AppSettingsFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LotSpec", "settings.xml")
+    ''' <summary>GUID of the project's LotSpecProjectFolder setting (MySchemas.LotSpecProjectFolderSchema).</summary>
+    Private ReadOnly ProjectFolderSchemaGuid As New Guid("{f4bf937a-a44f-4668-8d4d-12217a48cb4b}")
+
     ''' <summary>
     ''' The project folder: the folder of the saved model; for a cloud model, which has no local
-    ''' folder, Documents\LotSpec\&lt;model name&gt;.
+    ''' folder, the project's folder (Cloud Model Settings) in the workspace location.
     ''' </summary>
     Public Function GetProjectDir(doc As Document) As DirectoryInfo
         If doc.IsModelInCloud Then
-            Return New DirectoryInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "LotSpec", Path.GetFileNameWithoutExtension(doc.Title)))
+            Dim s = Schema.Lookup(ProjectFolderSchemaGuid)
+            Dim ent = If(s Is Nothing, Nothing, doc.ProjectInformation.GetEntity(s))
+            Dim folder = If(ent IsNot Nothing AndAlso ent.IsValid(), ent.Get(Of String)("Value"), Nothing)
+            Return New DirectoryInfo(Path.Combine(GetAppSetting("WorkspaceLocation"), If(folder, "")))
         End If
         Return New DirectoryInfo(Path.GetDirectoryName(doc.PathName))
+    End Function
+
+    Public Function GetAppSetting(key As String) As String
+        If Not File.Exists(AppSettingsFile) Then Return ""
+        Dim e = XDocument.Load(AppSettingsFile).Root.Elements("Setting").FirstOrDefault(Function(s) CStr(s.Attribute("Key")) = key)
+        Return If(CStr(e?.Attribute("Value")), "")
     End Function
 
     ''' <summary>Full path of the project's lotspec.xml (which may not exist yet).</summary>

@@ -119,6 +119,15 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
             End SyncLock
         End Function
 
+        ''' <summary>The schema registered under the GUID in this session, or Nothing.</summary>
+        Public Shared Function Lookup(guid As Guid) As Schema
+            SyncLock Registry
+                Dim s As Schema = Nothing
+                Registry.TryGetValue(guid, s)
+                Return s
+            End SyncLock
+        End Function
+
         Friend Function Field(name As String) As FieldBuilder
             Dim f = Fields.FirstOrDefault(Function(x) x.Name = name)
             If f Is Nothing Then Throw New ArgumentException("Schema " & SchemaName & " has no field " & name & ".")
