@@ -312,11 +312,11 @@ Partial Public Module SolveTools
         Dim popt_schema As Schema = MySchemas.PropertyOptionSchema
         Dim options_collect_mode As PropertyOpitonCollectMode = PropertyOpitonCollectMode.ExcludeGroups
 
-        ' Passes alternate between non-group and group-only collection. The loop ends only at the
-        ' first pass that returns no options.
+        ' Passes alternate between non-group and group-only collection. The loop ends at the first
+        ' group-only pass that returns no options.
         While 1 = 1
             Dim property_options As List(Of PropertyOpt) = GetPropertyOptions(doc, options_collect_mode, Nothing)
-            If property_options.Count < 1 Then Exit While
+            If property_options.Count < 1 AndAlso options_collect_mode = PropertyOpitonCollectMode.GroupsOnly Then Exit While
             For Each op As PropertyOpt In property_options
                 ' Earlier deletions or group changes in this method can leave a collected element
                 ' invalid.

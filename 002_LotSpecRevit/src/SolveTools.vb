@@ -69,7 +69,7 @@ Partial Public Module SolveTools
             ' Leaving here also skips mirroring, export and the later routines, and disposing the
             ' unfinished group rolls back the saved option values.
             If SolveView Is Nothing Then
-                MessageBox.Show("Cannot solve, all Views would be deleted.", "Cannot Solve", MessageBoxButton.OK, MessageBoxImage.Error)
+                ShowCannotSolve()
                 Exit Sub
             End If
 
@@ -188,6 +188,11 @@ Partial Public Module SolveTools
             ExportProjectViews(lspecfile, doc, ost, ExportViews, Mirror, pf)
         End If
 
+    End Sub
+
+    ' Apart from SolveProject, so that SolveProject runs where WPF does not (the tests).
+    Private Sub ShowCannotSolve()
+        MessageBox.Show("Cannot solve, all Views would be deleted.", "Cannot Solve", MessageBoxButton.OK, MessageBoxImage.Error)
     End Sub
 
     Public Sub ExecuteSolveRoutines(doc As Document, fiLotSpec As FileInfo, OptSels As List(Of OptSel), SolveRoutines As List(Of RevitSolveRoutine), phase As RevitSolveRoutine.SolveRoutinePhase)
