@@ -403,7 +403,7 @@ Public Class IdleSolveHandler
                             uiApp.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
 
 
-                            SolveTools.SolveProject(docSolve, fiXml, optSels, False, False, item.OptSet, Nothing, asExports)
+                            SolveTools.SolveProject(docSolve, fiXml, optSels, False, False, item.OptSet, New ProjectFile(fiProjFile.FullName, Path.GetFileNameWithoutExtension(fiProjFile.Name), "", "", ""), asExports)
 
                             docSolve.Save()
 
