@@ -139,4 +139,58 @@ Public Class OptWindow
         DirectCast(FindName("dgConds"), DataGrid).SelectedItem = item
     End Sub
 End Class
+
+''' <summary>
+''' Base of the option selection windows: a grid dgOpts of the distinct options of the chosen
+''' elements. Choosing a row raises the handler's SelChanged; Remove Option and Edit raise
+''' RemoveOpt and ShowEditDialog (every selection handler's request has these three values).
+''' </summary>
+Public MustInherit Class SelOptWindow
+    Inherits OptWindow
+
+    Public m_ExEvent As ExternalEvent
+
+    ''' <summary>The window's handler (its m_Handler).</summary>
+    Protected MustOverride ReadOnly Property Handler As Object
+    ''' <summary>False for the option that stands for elements carrying none: nothing to remove.</summary>
+    Protected MustOverride Function HasOption() As Boolean
+
+    Private ReadOnly Property Grid As DataGrid
+        Get
+            Return DirectCast(FindName("dgOpts"), DataGrid)
+        End Get
+    End Property
+
+    Private ReadOnly Property ChosenOpt As Models.ObjectOptBase
+        Get
+            Return TryCast(Grid.SelectedItem, Models.ObjectOptBase)
+        End Get
+    End Property
+
+    Private Sub RaiseRequest(name As String)
+        If m_ExEvent IsNot Nothing Then Raise(Handler, m_ExEvent, [Enum].Parse(CObj(Handler.request).GetType(), name))
+    End Sub
+
+    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If ChosenOpt Is Nothing AndAlso Grid.Items.Count > 0 Then Grid.SelectedIndex = 0
+    End Sub
+
+    ' A change made by the handler itself arrives while it is still waiting and is not sent back.
+    Protected Sub Opts_SelectionChanged(sender As Object, e As RoutedEventArgs)
+        If ChosenOpt IsNot Nothing Then RaiseRequest("SelChanged")
+    End Sub
+
+    Protected Sub RemoveOpt_Click(sender As Object, e As RoutedEventArgs)
+        If ChosenOpt Is Nothing OrElse Not HasOption() Then Return
+        If Ask(String.Format("Remove the option from {0} element(s)?", ChosenOpt.Elems.Count)) Then RaiseRequest("RemoveOpt")
+    End Sub
+
+    Protected Sub Edit_Click(sender As Object, e As RoutedEventArgs)
+        If ChosenOpt IsNot Nothing Then RaiseRequest("ShowEditDialog")
+    End Sub
+
+    Protected Sub Close_Click(sender As Object, e As RoutedEventArgs)
+        Close()
+    End Sub
+End Class
 End Namespace

@@ -10,7 +10,6 @@ Namespace Views
 ''' </summary>
 Public Class SelTransformOpt
     Public m_Handler As SelTransOptHandler
-    Public m_ExEvent As ExternalEvent
 
     Public Sub New(v As View)
         InitializeComponent()
@@ -35,30 +34,15 @@ Public Class SelTransformOpt
         End Set
     End Property
 
-    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        If SelOpt Is Nothing AndAlso Opts.Count > 0 Then SelOpt = Opts(0)
-    End Sub
+    Protected Overrides ReadOnly Property Handler As Object
+        Get
+            Return m_Handler
+        End Get
+    End Property
 
-    ' A change made by the handler itself arrives while it is still waiting and is not sent back.
-    Private Sub Opts_SelectionChanged(sender As Object, e As RoutedEventArgs)
-        If SelOpt IsNot Nothing Then Raise(m_Handler, m_ExEvent, SelTransOptRequest.SelChanged)
-    End Sub
-
-    Private Sub RemoveOpt_Click(sender As Object, e As RoutedEventArgs)
-        ' An option without a rule stands for elements that carry none: nothing to remove.
-        If SelOpt Is Nothing OrElse SelOpt.Conditions.Count = 0 OrElse String.IsNullOrEmpty(SelOpt.Conditions(0).Rule) Then Return
-        If Ask(String.Format("Remove the option from {0} element(s)?", SelOpt.Elems.Count)) Then
-            Raise(m_Handler, m_ExEvent, SelTransOptRequest.RemoveOpt)
-        End If
-    End Sub
-
-    Private Sub Edit_Click(sender As Object, e As RoutedEventArgs)
-        If SelOpt IsNot Nothing Then Raise(m_Handler, m_ExEvent, SelTransOptRequest.ShowEditDialog)
-    End Sub
-
-    Private Sub Close_Click(sender As Object, e As RoutedEventArgs)
-        Close()
-    End Sub
+    Protected Overrides Function HasOption() As Boolean
+        Return SelOpt.Conditions.Count > 0 AndAlso Not String.IsNullOrEmpty(SelOpt.Conditions(0).Rule)
+    End Function
 
     Private Sub Window_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         If ExtApp.thisApp IsNot Nothing AndAlso ExtApp.thisApp.SelTransformOpt Is Me Then
