@@ -8,7 +8,7 @@ Namespace Autodesk.Revit.ApplicationServices
     Public Class Application
         Public ReadOnly Property Documents As New DocumentSet
         ''' <summary>Revit's shortest allowed curve length, in feet.</summary>
-        Public ReadOnly Property ShortCurveTolerance As Double = 0.00256
+        Public ReadOnly Property ShortCurveTolerance As Double = Curve.ShortCurveTolerance
         Public Property RecordingJournalFilename As String = ""
         ''' <summary>Where this application's documents raise their events.</summary>
         Friend Controlled As ControlledApplication

@@ -137,13 +137,8 @@ Namespace Autodesk.Revit.DB
         Friend MustOverride Function Passes(e As Element) As Boolean
     End Class
 
-    Public MustInherit Class FilterableValueProvider
-    End Class
-
     ''' <summary>Reads the element's parameter with this id.</summary>
     Public Class ParameterValueProvider
-        Inherits FilterableValueProvider
-
         Friend ReadOnly ParameterId As ElementId
 
         Public Sub New(parameterId As ElementId)
@@ -179,8 +174,8 @@ Namespace Autodesk.Revit.DB
         Private ReadOnly evaluator As FilterNumericRuleEvaluator
         Private ReadOnly ruleValue As ElementId
 
-        Public Sub New(provider As FilterableValueProvider, evaluator As FilterNumericRuleEvaluator, ruleValue As ElementId)
-            Me.provider = CType(provider, ParameterValueProvider)
+        Public Sub New(provider As ParameterValueProvider, evaluator As FilterNumericRuleEvaluator, ruleValue As ElementId)
+            Me.provider = provider
             Me.evaluator = evaluator
             Me.ruleValue = ruleValue
         End Sub

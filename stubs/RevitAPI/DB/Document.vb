@@ -11,7 +11,6 @@ Namespace Autodesk.Revit.DB
         Private Const FileMark As String = "LotSpec Revit stand-in model "
         Private Shared ReadOnly SavedModels As New Dictionary(Of String, Document)
 
-        Private mTitle As String
         Private mCreate As Creation.Document
         Private ReadOnly episode As String = Guid.NewGuid().ToString()
         Private nextId As Integer = 1
@@ -43,13 +42,11 @@ Namespace Autodesk.Revit.DB
             Attach(New ProjectInfo(), nextId, Nothing)
         End Sub
 
-        Public Property Title As String
+        ''' <summary>The file name of PathName without its extension.</summary>
+        Public ReadOnly Property Title As String
             Get
-                Return If(mTitle, Path.GetFileNameWithoutExtension(PathName))
+                Return Path.GetFileNameWithoutExtension(PathName)
             End Get
-            Set(value As String)
-                mTitle = value
-            End Set
         End Property
 
         Public ReadOnly Property IsWorkshared As Boolean
@@ -201,7 +198,6 @@ Namespace Autodesk.Revit.DB
         Public Sub SaveAs(filePath As String, options As SaveAsOptions)
             If File.Exists(filePath) AndAlso Not options.OverwriteExistingFile Then Throw New InvalidOperationException("The file already exists.")
             PathName = filePath
-            mTitle = Nothing
             WriteModel(filePath)
             Application.Controlled.OnDocumentSavedAs(New DocumentSavedAsEventArgs(Me))
         End Sub
@@ -261,7 +257,6 @@ Namespace Autodesk.Revit.DB
             d.DocMacros = DocMacros
             d.CentralPath = CentralPath
             d.IsModelInCloud = IsModelInCloud
-            d.mTitle = mTitle
             Return d
         End Function
 
@@ -277,11 +272,15 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Public Function Export(folder As String, name As String, views As ViewSet, options As DWFExportOptions) As Boolean
-            Return ExportFile(folder, name, ".dwf", views.Cast(Of View)().Select(Function(v) v.Id))
+            Return ExportFile(folder, name, ".dwf", views.ViewIds())
         End Function
 
         Public Function Export(folder As String, name As String, views As ViewSet, options As DWFXExportOptions) As Boolean
-            Return ExportFile(folder, name, ".dwfx", views.Cast(Of View)().Select(Function(v) v.Id))
+            Return ExportFile(folder, name, ".dwfx", views.ViewIds())
+        End Function
+
+        Public Function Export(folder As String, name As String, views As ViewSet, options As FBXExportOptions) As Boolean
+            Return ExportFile(folder, name, ".fbx", views.ViewIds())
         End Function
 
         Public Function Export(folder As String, name As String, options As IFCExportOptions) As Boolean
@@ -301,14 +300,8 @@ Namespace Autodesk.Revit.DB
         End Function
     End Class
 
+    ''' <summary>The elements handed to external commands; the add-in only names the type.</summary>
     Public Class ElementSet
-        Implements IEnumerable
-
-        Friend ReadOnly Items As New List(Of Element)
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
     End Class
 
     Public Class ViewSet
@@ -334,6 +327,10 @@ Namespace Autodesk.Revit.DB
             Dim c As New ViewSet()
             c.items.AddRange(items)
             Return c
+        End Function
+
+        Friend Function ViewIds() As IEnumerable(Of ElementId)
+            Return items.Select(Function(v) v.Id)
         End Function
     End Class
 End Namespace

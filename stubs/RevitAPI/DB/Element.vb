@@ -38,12 +38,12 @@ Namespace Autodesk.Revit.DB
             End Set
         End Property
 
-        ''' <summary>For classes whose names are unique (views of one kind, levels): throws when another has it.</summary>
-        Friend Sub CheckNameFree(value As String)
-            If Document IsNot Nothing AndAlso Document.Elements.Any(Function(e) e IsNot Me AndAlso e.GetType() Is [GetType]() AndAlso e.Name = value) Then
-                Throw New ArgumentException("The name " & value & " is already in use.")
-            End If
-        End Sub
+        ''' <summary>For classes whose names are unique: whether another element of the document has the
+        ''' name and this element's class, or when kind is given, kind or a class derived from it.</summary>
+        Friend Function NameInUse(value As String, Optional kind As Type = Nothing) As Boolean
+            Return Document IsNot Nothing AndAlso Document.Elements.Any(Function(e) e IsNot Me AndAlso e.Name = value AndAlso
+                If(kind Is Nothing, e.GetType() Is [GetType](), kind.IsInstanceOfType(e)))
+        End Function
 
         Public Property Pinned As Boolean
             Get

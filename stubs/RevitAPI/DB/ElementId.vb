@@ -3,8 +3,6 @@
 ' first use, with Id = ElementId(BuiltInCategory).
 Namespace Autodesk.Revit.DB
     Public Class ElementId
-        Implements IComparable(Of ElementId)
-
         Public Shared ReadOnly Property InvalidElementId As New ElementId(-1)
         Public ReadOnly Property IntegerValue As Integer
 
@@ -30,10 +28,6 @@ Namespace Autodesk.Revit.DB
 
         Public Overrides Function ToString() As String
             Return IntegerValue.ToString()
-        End Function
-
-        Public Function CompareTo(other As ElementId) As Integer Implements IComparable(Of ElementId).CompareTo
-            Return IntegerValue.CompareTo(other.IntegerValue)
         End Function
 
         Public Shared Operator =(a As ElementId, b As ElementId) As Boolean
@@ -96,12 +90,6 @@ Namespace Autodesk.Revit.DB
 
         Friend ReadOnly Items As New SortedDictionary(Of String, Category)
 
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.Values.GetEnumerator()
         End Function
@@ -116,18 +104,6 @@ Namespace Autodesk.Revit.DB
         Friend Sub New(doc As Document)
             Me.doc = doc
         End Sub
-
-        ''' <summary>Adds a subcategory backed by a GraphicsStyle element (its Id is the style's id).</summary>
-        Public Function NewSubcategory(parent As Category, name As String) As Category
-            If parent.SubCategories.Items.ContainsKey(name) Then Throw New ArgumentException("A subcategory with this name already exists.")
-            Dim gs As New GraphicsStyle With {.Name = name}
-            doc.AddElement(gs)
-            Dim cat As New Category(gs.Id, name, parent)
-            gs.GraphicsStyleCategory = cat
-            doc.Categories(gs.Id.IntegerValue) = cat
-            parent.SubCategories.Items(name) = cat
-            Return cat
-        End Function
 
         Friend Sub Refresh()
             Items.Clear()

@@ -46,34 +46,23 @@ Namespace Autodesk.Revit.DB
         Public Property StyleType As DimensionStyleType = DimensionStyleType.Linear
     End Class
 
-    ''' <summary>A type of a nested family, offered as the value of a family-type parameter.</summary>
+    ''' <summary>A type of a nested family, offered as the value of a family-type parameter; in the
+    ''' stand-in, FamilyName names the family it is nested in.</summary>
     Public Class NestedFamilyTypeReference
         Inherits ElementType
-
-        Friend familyId As ElementId
-
-        ''' <summary>Stand-in: the family whose type parameter can take this value.</summary>
-        Public Property Family As Family
-            Get
-                Return Resolve(Of Family)(familyId)
-            End Get
-            Set(value As Family)
-                familyId = value?.Id
-            End Set
-        End Property
     End Class
 
     Public Class Family
         Inherits Element
 
-        ''' <summary>The nested-type values this family's type parameters can take.</summary>
+        ''' <summary>The nested-type values this family's type parameters can take (those nested in it).</summary>
         Public Function GetFamilyTypeParameterValues(parameterId As ElementId) As ISet(Of ElementId)
             Return New HashSet(Of ElementId)(Document.Elements.OfType(Of NestedFamilyTypeReference)().
-                Where(Function(n) n.familyId = Id).Select(Function(n) n.Id))
+                Where(Function(n) n.FamilyName <> "" AndAlso n.FamilyName = Name).Select(Function(n) n.Id))
         End Function
     End Class
 
-    ''' <summary>A line style or other subcategory style; see Categories.NewSubcategory.</summary>
+    ''' <summary>A line style or other subcategory style (GraphicsStyleCategory is the subcategory).</summary>
     Public Class GraphicsStyle
         Inherits Element
         Public Property GraphicsStyleCategory As Category
@@ -87,7 +76,6 @@ Namespace Autodesk.Revit.DB
 
         Public Property LinkPath As String = ""
         Public Property LinkPathType As PathType = PathType.Absolute
-        Friend Loaded As Boolean = True
         Friend MustOverride ReadOnly Property ReferenceType As ExternalFileReferenceType
 
         Public Overrides Function IsExternalFileReference() As Boolean
@@ -100,8 +88,12 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Public Overridable Function Reload() As LinkLoadResult
-            Loaded = File.Exists(LinkPath)
-            Return New LinkLoadResult(If(Loaded, LinkLoadResultType.LinkLoaded, LinkLoadResultType.LinkNotFound), Id)
+            Return Load()
+        End Function
+
+        ''' <summary>Loaded when the file at LinkPath exists, else not found.</summary>
+        Friend Function Load() As LinkLoadResult
+            Return New LinkLoadResult(If(File.Exists(LinkPath), LinkLoadResultType.LinkLoaded, LinkLoadResultType.LinkNotFound), Id)
         End Function
     End Class
 
@@ -126,17 +118,12 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public Shared Function IsLoaded(doc As Document, typeId As ElementId) As Boolean
-            Return CType(doc.GetElement(typeId), RevitLinkType).Loaded
-        End Function
-
         ''' <summary>A link type for the model file (the document needs a started transaction).</summary>
         Public Shared Function Create(doc As Document, path As ModelPath, options As RevitLinkOptions) As LinkLoadResult
             Dim t As New RevitLinkType With {.LinkPath = path.Path, .Name = IO.Path.GetFileName(path.Path),
                 .LinkPathType = If(options.IsRelative, PathType.Relative, PathType.Absolute)}
             doc.AddElement(t)
-            t.Loaded = File.Exists(path.Path)
-            Return New LinkLoadResult(If(t.Loaded, LinkLoadResultType.LinkLoaded, LinkLoadResultType.LinkNotFound), t.Id)
+            Return t.Load()
         End Function
 
         ''' <summary>Revit links are reloaded and unloaded outside transactions.</summary>
@@ -145,9 +132,9 @@ Namespace Autodesk.Revit.DB
             Return MyBase.Reload()
         End Function
 
+        ''' <summary>Only checks the rule; the stand-in keeps no loaded state.</summary>
         Public Sub Unload(callback As ISaveSharedCoordinatesCallback)
             If Document.OpenTransaction IsNot Nothing Then Throw New InvalidOperationException("A Revit link cannot be unloaded while a transaction is open.")
-            Loaded = False
         End Sub
     End Class
 
@@ -255,7 +242,7 @@ Namespace Autodesk.Revit.DB
                 Return MyBase.Name
             End Get
             Set(value As String)
-                CheckNameFree(value)
+                If NameInUse(value) Then Throw New ArgumentException("The name " & value & " is already in use.")
                 MyBase.Name = value
             End Set
         End Property
@@ -515,7 +502,7 @@ Namespace Autodesk.Revit.DB
         ''' <summary>Names the view "prefix n" with the lowest n no other view of its class has.</summary>
         Friend Sub SetFreeName(prefix As String)
             Dim n = 1
-            Do While Document.Elements.Any(Function(e) e IsNot Me AndAlso e.GetType() Is [GetType]() AndAlso e.Name = prefix & " " & n)
+            Do While NameInUse(prefix & " " & n)
                 n += 1
             Loop
             Name = prefix & " " & n
@@ -545,7 +532,7 @@ Namespace Autodesk.Revit.DB
                 Return MyBase.Name
             End Get
             Set(value As String)
-                If Not TypeOf Me Is ViewSheet Then CheckNameFree(value)
+                If Not TypeOf Me Is ViewSheet AndAlso NameInUse(value) Then Throw New ArgumentException("The name " & value & " is already in use.")
                 MyBase.Name = value
             End Set
         End Property
@@ -626,18 +613,18 @@ Namespace Autodesk.Revit.DB
             If Not TypeOf doc.GetElement(viewFamilyTypeId) Is ElementType Then Throw New ArgumentException("viewFamilyTypeId is not a view family type.")
             Dim lvl = TryCast(doc.GetElement(levelId), Level)
             If lvl Is Nothing Then Throw New ArgumentException("levelId is not a level.")
-            Dim names = doc.Elements.OfType(Of View)().Select(Function(v) v.Name).ToList()
-            Dim name = lvl.Name
-            Dim n = 1
-            Do While names.Contains(name)
-                name = lvl.Name & " (" & n & ")"
-                n += 1
-            Loop
             Dim vp As New ViewPlan With {.GenLevel = lvl, .typeId = viewFamilyTypeId}
             vp.range.SetLevelId(PlanViewPlane.CutPlane, levelId)
             vp.range.SetLevelId(PlanViewPlane.BottomClipPlane, levelId)
             vp.range.SetOffset(PlanViewPlane.CutPlane, 4)
             doc.AddElement(vp)
+            ' Unlike a plain rename, the new name avoids the names of views of every kind.
+            Dim name = lvl.Name
+            Dim n = 1
+            Do While vp.NameInUse(name, GetType(View))
+                name = lvl.Name & " (" & n & ")"
+                n += 1
+            Loop
             vp.Name = name
             Return vp
         End Function

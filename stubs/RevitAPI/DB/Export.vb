@@ -1,7 +1,7 @@
 ' Stand-in for the Revit API (export and save options, model paths, external file references and
 ' transmission data). Options only carry their settings; Document.Export writes a file per call.
 ' Transmission data is read from a model file written by the stand-in (its link types) and kept
-' per path once written.
+' per path once written; opening a model does not apply it.
 Imports System.IO
 
 Namespace Autodesk.Revit.DB
@@ -38,15 +38,18 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Class IFCExportOptions
-        Friend ReadOnly Options As New Dictionary(Of String, String)
         Public Property FileVersion As IFCVersion
         Public Property SpaceBoundaryLevel As Integer
         Public Property WallAndColumnSplitting As Boolean
         Public Property FilterViewId As ElementId
 
+        ''' <summary>Checks the named option; the stand-in's export reads no named option, so it is not kept.</summary>
         Public Sub AddOption(name As String, value As String)
-            Options(name) = value
+            If String.IsNullOrEmpty(name) OrElse value Is Nothing Then Throw New ArgumentException("An IFC option needs a name and a value.")
         End Sub
+    End Class
+
+    Public Class FBXExportOptions
     End Class
 
     Public Class SaveAsOptions
@@ -95,12 +98,11 @@ Namespace Autodesk.Revit.DB
         End Function
     End Class
 
-    ''' <summary>A model file's external references: last saved and desired (applied on open when transmitted).</summary>
+    ''' <summary>A model file's external references as last saved.</summary>
     Public Class TransmissionData
         Private Shared ReadOnly Written As New Dictionary(Of String, TransmissionData)(StringComparer.OrdinalIgnoreCase)
 
         Private ReadOnly lastSaved As New Dictionary(Of ElementId, ExternalFileReference)
-        Friend ReadOnly Desired As New Dictionary(Of ElementId, ExternalFileReference)
         Public Property IsTransmitted As Boolean
 
         ''' <summary>Nothing when the file is not a model the stand-in wrote.</summary>
@@ -132,13 +134,9 @@ Namespace Autodesk.Revit.DB
             Return lastSaved(id)
         End Function
 
-        Public Function GetDesiredReferenceData(id As ElementId) As ExternalFileReference
-            Dim r As ExternalFileReference = Nothing
-            Return If(Desired.TryGetValue(id, r), r, lastSaved(id))
-        End Function
-
+        ''' <summary>Checks that id is one of the file's references; the desired data is not kept.</summary>
         Public Sub SetDesiredReferenceData(id As ElementId, path As ModelPath, pathType As PathType, shouldLoad As Boolean)
-            Desired(id) = New ExternalFileReference(path.Path, lastSaved(id).ExternalFileReferenceType, pathType)
+            If Not lastSaved.ContainsKey(id) Then Throw New ArgumentException("id is not an external file reference of the model.")
         End Sub
     End Class
 End Namespace

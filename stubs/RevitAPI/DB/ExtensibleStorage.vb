@@ -133,14 +133,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
             If f Is Nothing Then Throw New ArgumentException("Schema " & SchemaName & " has no field " & name & ".")
             Return f
         End Function
-
-        Public Overrides Function Equals(obj As Object) As Boolean
-            Return TypeOf obj Is Schema AndAlso CType(obj, Schema).GUID = GUID
-        End Function
-
-        Public Overrides Function GetHashCode() As Integer
-            Return GUID.GetHashCode()
-        End Function
     End Class
 
     ''' <summary>Values of one schema's fields. New Entity() is not valid; copies are deep.</summary>
@@ -174,12 +166,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Public Function IsValid() As Boolean
             Return mSchema IsNot Nothing
         End Function
-
-        Public ReadOnly Property Schema As Schema
-            Get
-                Return mSchema
-            End Get
-        End Property
 
         Public ReadOnly Property SchemaGUID As Guid
             Get

@@ -164,12 +164,6 @@ Namespace Autodesk.Revit.DB
             Me.items = items.ToList()
         End Sub
 
-        Public ReadOnly Property Size As Integer
-            Get
-                Return items.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return items.GetEnumerator()
         End Function

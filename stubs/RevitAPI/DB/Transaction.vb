@@ -59,7 +59,7 @@ Namespace Autodesk.Revit.DB
         End Sub
     End Class
 
-    ''' <summary>Groups transactions; undone as a whole unless assimilated or committed.</summary>
+    ''' <summary>Groups transactions; undone as a whole unless assimilated.</summary>
     Public Class TransactionGroup
         Implements IDisposable
 
@@ -90,10 +90,6 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Public Function Assimilate() As TransactionStatus
-            Return Finish(TransactionStatus.Committed)
-        End Function
-
-        Public Function Commit() As TransactionStatus
             Return Finish(TransactionStatus.Committed)
         End Function
 

@@ -52,16 +52,17 @@ End Namespace
 
 Namespace CGVisions.Revit.XRAY.API.ScanningEngine
 
-    ''' <summary>Writes the document's elements (id, unique id, category, name and, when asked,
-    ''' parameter values) as XML, then closes the stream.</summary>
+    ''' <summary>Writes the document's elements, types left out (id, unique id, category, name and
+    ''' parameter values), as XML, then closes the stream.</summary>
     Public Class ElementCollector
 
         Public Enum OptionSupport
             None = 0
         End Enum
 
+        ''' <summary>The add-in always asks for parameters and no types, so the two flags change nothing.</summary>
         Public Sub Collect_AsBIMPipelineXML(doc As Document, stream As Stream, support As OptionSupport, includeParameters As Boolean, includeTypes As Boolean)
-            Write(stream, New XElement("BIMPipeline", Header(doc, support), Collect(doc, includeParameters, includeTypes)))
+            Write(stream, New XElement("BIMPipeline", Header(doc, support), Collect(doc)))
         End Sub
 
         Public Sub Collect_AsBuilt_AsXML(doc As Document, stream As Stream, support As OptionSupport, config As Models.Configuration)
@@ -69,7 +70,7 @@ Namespace CGVisions.Revit.XRAY.API.ScanningEngine
                 Select(Function(o) New XElement("Option", New XAttribute("code", If(o.code, "")), New XAttribute("description", If(o.description, ""))))
             Write(stream, New XElement("AsBuilt", Header(doc, support),
                                        New XElement("Configuration", New XAttribute("name", If(config.name, "")), options),
-                                       Collect(doc, True, False)))
+                                       Collect(doc)))
         End Sub
 
         Private Shared Function Header(doc As Document, support As OptionSupport) As XAttribute()
@@ -77,14 +78,12 @@ Namespace CGVisions.Revit.XRAY.API.ScanningEngine
                     New XAttribute("database", Utils.getDatabasePath()), New XAttribute("optionSupport", support.ToString())}
         End Function
 
-        Private Shared Function Collect(doc As Document, includeParameters As Boolean, includeTypes As Boolean) As XElement
-            Dim elems As IEnumerable(Of Element) = New FilteredElementCollector(doc).WhereElementIsNotElementType()
-            If includeTypes Then elems = elems.Concat(New FilteredElementCollector(doc).WhereElementIsElementType())
-            Return New XElement("Elements", elems.Select(
+        Private Shared Function Collect(doc As Document) As XElement
+            Return New XElement("Elements", New FilteredElementCollector(doc).WhereElementIsNotElementType().Select(
                 Function(e) New XElement("Element",
                     New XAttribute("id", e.Id.IntegerValue), New XAttribute("uniqueId", e.UniqueId),
                     New XAttribute("category", If(e.Category?.Name, "")), New XAttribute("name", If(e.Name, "")),
-                    If(includeParameters, e.Parameters.Cast(Of Parameter)().Select(Function(p) New XElement("Parameter", New XAttribute("name", p.Definition.Name), ValueText(p))), Nothing))))
+                    e.Parameters.Cast(Of Parameter)().Select(Function(p) New XElement("Parameter", New XAttribute("name", p.Definition.Name), ValueText(p))))))
         End Function
 
         Private Shared Function ValueText(p As Parameter) As String

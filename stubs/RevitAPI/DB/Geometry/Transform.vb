@@ -52,20 +52,6 @@ Namespace Autodesk.Revit.DB
             Return New Transform() With {.BasisX = OfVector(right.BasisX), .BasisY = OfVector(right.BasisY), .BasisZ = OfVector(right.BasisZ),
                                          .Origin = OfPoint(right.Origin)}
         End Function
-
-        Public ReadOnly Property Inverse As Transform
-            Get
-                Dim det As Double = BasisX.DotProduct(BasisY.CrossProduct(BasisZ))
-                If Math.Abs(det) < 0.000000001 Then Throw New InvalidOperationException("The transform is not invertible.")
-                ' Rows of the inverse matrix.
-                Dim r1 As XYZ = BasisY.CrossProduct(BasisZ) / det
-                Dim r2 As XYZ = BasisZ.CrossProduct(BasisX) / det
-                Dim r3 As XYZ = BasisX.CrossProduct(BasisY) / det
-                Dim inv = Function(v As XYZ) New XYZ(r1.DotProduct(v), r2.DotProduct(v), r3.DotProduct(v))
-                Return New Transform() With {.BasisX = inv(XYZ.BasisX), .BasisY = inv(XYZ.BasisY), .BasisZ = inv(XYZ.BasisZ),
-                                             .Origin = inv(Origin).Negate()}
-            End Get
-        End Property
     End Class
 
     ''' <summary>A plane with an orthonormal frame (XVec, YVec, Normal).</summary>

@@ -71,11 +71,6 @@ Namespace Autodesk.Revit.DB
             Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0:F9}, {1:F9}, {2:F9})", X, Y, Z)
         End Function
 
-        ''' <summary>The angle between the two vectors, 0 to pi radians.</summary>
-        Public Function AngleTo(source As XYZ) As Double
-            Return Math.Atan2(CrossProduct(source).GetLength(), DotProduct(source))
-        End Function
-
         Public Shared Operator +(a As XYZ, b As XYZ) As XYZ
             Return a.Add(b)
         End Operator
