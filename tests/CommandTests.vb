@@ -35,7 +35,7 @@ Public Class CommandTests
         Dim planes = Enumerable.Range(0, 3).Select(
             Function(i)
                 Dim rp As New ReferencePlane()
-                rp.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, CType(-1012201, BuiltInParameter))
+                rp.AddParameter("Scope Box", StorageType.ElementId, ElementId.InvalidElementId, PlaneScopeBox)
                 Return Add(rp)
             End Function).ToList()
         sel.SetElementIds({planes(0).Id, box.Id, planes(1).Id})
@@ -75,25 +75,21 @@ Public Class CommandTests
 
     <Fact>
     Public Sub InsertSolvedDWGLinksMakesOneViewPerExportedDrawing()
-        Dim lspec = LotSpecDefaults.GetLotSpecXML(doc)
-        LotSpecXml.CreateNewFileIfDontExist(lspec)
-        Dim x = XDocument.Load(lspec)
-        x.Root.Element("OptionSets").Add(<OptionSet Code="STD" Name="Standard"/>, <OptionSet Code="BIG" Name="Big"/>)
-        x.Save(lspec)
-        Dim setDir = Path.Combine(dir, LotSpecDefaults.OptionSetsCategory, "STD")
+        ' Option sets S1 and S2 (lotspec.xml); only S1 has an exported drawing.
+        Dim setDir = Path.Combine(dir, LotSpecDefaults.OptionSetsCategory, "S1")
         Directory.CreateDirectory(setDir)
-        File.WriteAllText(Path.Combine(setDir, "A101-Plan-STD.dwg"), "")
+        File.WriteAllText(Path.Combine(setDir, "A101-Plan-S1.dwg"), "")
         Dim exported = <ExportedView ViewId="42" ViewName="Plan" ViewScale="48"/>
-        exported.Save(Path.Combine(setDir, "A101-Plan-STD.xml"))
+        exported.Save(Path.Combine(setDir, "A101-Plan-S1.xml"))
         Add(New ViewFamilyType With {.ViewFamily = ViewFamily.Drafting})
 
         Assert.Equal(Result.Succeeded, Run(New InsertSolvedDWGLinks()))
         ' A drawing that is linked already is not linked again.
         Assert.Equal(Result.Succeeded, Run(New InsertSolvedDWGLinks()))
         Dim link = Assert.Single(ProjectTools.GetCADLinks(doc))
-        Assert.Equal(("STD", "Plan"), (link.OptionSet.Code, link.ViewName))
+        Assert.Equal(("S1", "Plan"), (link.OptionSet.Code, link.ViewName))
         Dim v = Assert.Single(New FilteredElementCollector(doc).OfClass(GetType(ViewDrafting)).Cast(Of View))
-        Assert.Equal(("A101-Plan-STD", 48, 42), (v.Name, v.Scale, v.GetEntity(MySchemas.MasterSetViewSchema).Get(Of Integer)("SourceViewId")))
+        Assert.Equal(("A101-Plan-S1", 48, 42), (v.Name, v.Scale, v.GetEntity(MySchemas.MasterSetViewSchema).Get(Of Integer)("SourceViewId")))
     End Sub
 
     <Fact>

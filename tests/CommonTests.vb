@@ -2,14 +2,9 @@ Imports LotSpec.Common
 Imports LotSpec.Common.Models
 
 Public Class CommonTests
-    Implements IDisposable
+    Inherits TempFolderTest
 
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "lotspec-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly lspec As String = Path.Combine(dir, "lotspec.xml")
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
-    End Sub
 
     ''' <summary>A new lotspec.xml with two groups and a default option set, as a user would write it.</summary>
     Private Function NewProject() As String

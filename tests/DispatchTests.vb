@@ -2,15 +2,10 @@ Imports LotSpec.Common
 Imports LotSpec.Revit
 
 Public Class DispatchTests
-    Implements IDisposable
+    Inherits TempFolderTest
 
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "lotspec-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly queue As New DirectoryInfo(Path.Combine(dir, "Queue"))
     Private ReadOnly project As String = Path.Combine(dir, "Lot12")
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
-    End Sub
 
     ''' <summary>Queues a note as a workstation would, with the job file's attributes IdleSolveHandler reads.</summary>
     Private Sub AddJob(name As String, jobType As String, Optional items As IEnumerable(Of XElement) = Nothing)

@@ -32,22 +32,16 @@ Public Class LabelTests
         Return Assert.Single(labels(s).OfType(Of TextNote))
     End Function
 
-    Private Sub SaveObjectOption(rule As String, ParamArray elems As Element())
-        Dim opt As New ObjectOpt With {.Elem = elems(0), .Rule = rule}
-        For Each e In elems : opt.Elems.Add(e) : Next
-        ProjectTools.SaveObjectOptions(doc, opt)
-    End Sub
-
     <Fact>
     Public Sub LabelsOfEachKindComeOnAndGoOffInTheActiveView()
         ' Object: two walls close together share one label.
-        SaveObjectOption("A1", AddBox(BuiltInCategory.OST_Walls, 0, 0, 2, 2), AddBox(BuiltInCategory.OST_Walls, 3, 0, 5, 2))
+        Tagged("A1", AddBox(BuiltInCategory.OST_Walls, 0, 0, 2, 2), AddBox(BuiltInCategory.OST_Walls, 3, 0, 5, 2))
 
         Dim wall = AddBox(BuiltInCategory.OST_Walls, 20, 0, 22, 2)
-        Dim comments = wall.AddParameter("Comments", StorageType.String, "", CType(-1010106, BuiltInParameter))
+        Dim comment = wall.AddParameter("Comments", StorageType.String, "", Comments)
         Dim po As New PropertyOpt(wall)
         po.Conditions(0).Rule = "A2"
-        po.Conditions(0).ParameterId = comments.Id
+        po.Conditions(0).ParameterId = comment.Id
         po.Conditions(0).OptValue = "Brick"
         po.PrepareForEdit(doc)
         po.Elems.Add(wall)
@@ -80,14 +74,13 @@ Public Class LabelTests
 
         ' Scope box: a move from one plane crossing to another is drawn as an arc in the label line style.
         Dim box = AddBox(BuiltInCategory.OST_VolumeOfInterest, 0, -50, 100, -10)
-        box.AddParameter("Name", StorageType.String, "Scope Box 1", CType(-1012205, BuiltInParameter))
-        Dim plane = Function(x0 As Double, y0 As Double, x1 As Double, y1 As Double) Add(New ReferencePlane With {.BubbleEnd = New XYZ(x0, y0, 0), .FreeEnd = New XYZ(x1, y1, 0)})
+        box.AddParameter("Name", StorageType.String, "Scope Box 1", ScopeBoxName)
         Dim sbo As New ScopeBoxOpt With {.ScopeBox = box}
         With sbo.Conditions(0)
             .Rule = "A2"
-            .FromPlane1 = plane(10, -60, 10, 0)
-            .FromPlane2 = plane(0, -20, 100, -20)
-            .ToPlane1 = plane(30, -60, 30, 0)
+            .FromPlane1 = AddPlane(10, -60, 10, 0)
+            .FromPlane2 = AddPlane(0, -20, 100, -20)
+            .ToPlane1 = AddPlane(30, -60, 30, 0)
             .ToPlane2 = .FromPlane2
         End With
         Dim err As String = Nothing
@@ -138,9 +131,9 @@ Public Class LabelTests
 
     <Fact>
     Public Sub ErrorLabelsMarkOnlyRulesWithUnknownCodes()
-        SaveObjectOption("A1 OR LOT", AddBox(BuiltInCategory.OST_Walls, 0, 0, 2, 2))
+        Tagged("A1 OR LOT", AddBox(BuiltInCategory.OST_Walls, 0, 0, 2, 2))
         Dim bad = AddBox(BuiltInCategory.OST_Walls, 50, 0, 52, 2)
-        SaveObjectOption("A1 AND ZZ", bad)
+        Tagged("A1 AND ZZ", bad)
         Assert.Equal(Result.Succeeded, Run(New AddErrorOptionLabels()))
         Dim label = Assert.IsType(Of TextNote)(Assert.Single(Labels(plan)(MySchemas.ObjectOptionLabelSchema)))
         Assert.Equal("Keep If A1 AND ZZ", label.Text)

@@ -6,14 +6,29 @@ Imports LotSpec.Revit
 ' ExtApp.thisApp and the stand-in's session, selection and TaskDialog records are process-wide.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>A test's own temp folder, deleted after it.</summary>
+Public MustInherit Class TempFolderTest
+    Implements IDisposable
+
+    Protected ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "lotspec-" & Guid.NewGuid().ToString("N"))
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+    End Sub
+End Class
+
 ''' <summary>
 ''' A project in a temp folder, built in memory through the Revit stand-in, with its lotspec.xml
 ''' (groups LOT: A1, A2 and GAR: G2, G3) beside it. Shared by the tests that run the add-in's code.
 ''' </summary>
 Public MustInherit Class ModelTest
-    Implements IDisposable
+    Inherits TempFolderTest
 
-    Protected ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "lotspec-" & Guid.NewGuid().ToString("N"))
+    ' Built-in parameters the stand-in does not name: Comments, a scope box's name, a reference plane's scope box.
+    Protected Const Comments As BuiltInParameter = CType(-1010106, BuiltInParameter)
+    Protected Const ScopeBoxName As BuiltInParameter = CType(-1012205, BuiltInParameter)
+    Protected Const PlaneScopeBox As BuiltInParameter = CType(-1012201, BuiltInParameter)
+
     Protected ReadOnly doc As New Document(Path.Combine(dir, "Master.rvt"))
     Protected ReadOnly sel As Autodesk.Revit.UI.Selection.Selection = New UIDocument(doc).Selection
     Protected ReadOnly lspec As String = Path.Combine(dir, "lotspec.xml")
@@ -35,20 +50,19 @@ Public MustInherit Class ModelTest
                     New XElement("Option", New XAttribute("Code", "A2")))))).Save(lspec)
     End Sub
 
-    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         ExtApp.thisApp = Nothing
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>
     ''' Sets ExtApp.thisApp as OnStartup does once the licence passes, with a new SolveLog in sl.
     ''' ExtApp's constructor loads WPF, which does not run here, so the instance is made without it.
     ''' </summary>
-    Protected Function StartApp() As ExtApp
+    Protected Sub StartApp()
         ExtApp.thisApp = CType(RuntimeHelpers.GetUninitializedObject(GetType(ExtApp)), ExtApp)
         ExtApp.thisApp.sl = New Models.SolveLog(SolveRequest.None)
-        Return ExtApp.thisApp
-    End Function
+    End Sub
 
     Protected Sub Edit(change As Action)
         Using t As New Transaction(doc, "Test")
@@ -67,6 +81,21 @@ Public MustInherit Class ModelTest
         Dim e As New Element With {.Box = New BoundingBoxXYZ With {.Min = New XYZ(x0, y0, 0), .Max = New XYZ(x1, y1, 10)}}
         e.SetCategory(cat)
         Return Add(e)
+    End Function
+
+    Protected Function AddPlane(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As ReferencePlane
+        Return Add(New ReferencePlane With {.BubbleEnd = New XYZ(x0, y0, 0), .FreeEnd = New XYZ(x1, y1, 0)})
+    End Function
+
+    ''' <summary>Saves an object option with rule on elems (added first if new), as the Object Option window does; gives the first.</summary>
+    Protected Function Tagged(Of T As Element)(rule As String, ParamArray elems As T()) As T
+        Dim opt As New Models.ObjectOpt With {.Rule = rule}
+        For Each e In elems
+            If e.Document Is Nothing Then Add(e)
+            opt.Elems.Add(e)
+        Next
+        ProjectTools.SaveObjectOptions(doc, opt)
+        Return elems(0)
     End Function
 
     Protected Function Run(cmd As IExternalCommand) As Result

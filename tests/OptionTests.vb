@@ -13,7 +13,6 @@ Imports LotSpec.Revit.Models
 Public Class OptionTests
     Inherits ModelTest
 
-    Private Const Comments As BuiltInParameter = CType(-1010106, BuiltInParameter)
     Private Const RoomBounding As BuiltInParameter = CType(-1001109, BuiltInParameter)
     Private Const FrameMaterial As BuiltInParameter = CType(-1001306, BuiltInParameter)
 
@@ -147,10 +146,10 @@ Public Class OptionTests
     <Fact>
     Public Sub ScopeBoxAndExteriorOpeningOptionsAreReadBackWithTheirConditions()
         Dim box = AddBox(BuiltInCategory.OST_VolumeOfInterest, 0, 0, 20, 20)
-        box.AddParameter("Name", StorageType.String, "Scope Box 1", CType(-1012205, BuiltInParameter))
+        box.AddParameter("Name", StorageType.String, "Scope Box 1", ScopeBoxName)
         Add(New Element With {.Name = "A1 OR A2"}).SetCategory(BuiltInCategory.OST_VolumeOfInterest)
         Dim ends = {(0, 0, 10, 0), (0, 0, 0, 10), (0, 5, 10, 5), (10, 0, 10, 10)}
-        Dim planes = ends.Select(Function(p) CType(Add(New ReferencePlane With {.BubbleEnd = New XYZ(p.Item1, p.Item2, 0), .FreeEnd = New XYZ(p.Item3, p.Item4, 0)}), ReferencePlane)).ToList
+        Dim planes = ends.Select(Function(p) AddPlane(p.Item1, p.Item2, p.Item3, p.Item4)).ToList
         Dim sbo As New ScopeBoxOpt With {.ScopeBox = box}
         With sbo.Conditions(0)
             .Rule = "A1" : .FromPlane1 = planes(0) : .FromPlane2 = planes(1) : .ToPlane1 = planes(2) : .ToPlane2 = planes(3)
@@ -160,7 +159,7 @@ Public Class OptionTests
         ProjectTools.SaveScopeBoxOption(doc, sbo, err)
         Assert.Equal("", err)
         ' The box is named after its rules; another box has that name already.
-        Assert.Equal("A1 OR A2 (1)", box.get_Parameter(CType(-1012205, BuiltInParameter)).AsString())
+        Assert.Equal("A1 OR A2 (1)", box.get_Parameter(ScopeBoxName).AsString())
         Dim sb = SolveTools.GetScopeBoxOptionForEdit(doc, box).Conditions
         Assert.Equal({"A1", "A2"}, sb.Select(Function(x) x.Rule))
         Assert.True(sb(0).FromPlanesSet AndAlso sb(0).ToPlanesSet)

@@ -31,21 +31,13 @@ Public Class SolveTests
         Return LotSpecXml.GetOptSels(lspec, True).Where(Function(o) codes.Contains(o.Code)).ToList()
     End Function
 
-    Private Function Tagged(Of T As Element)(e As T, rule As String) As T
-        If e.Document Is Nothing Then Add(e)
-        Dim opt As New ObjectOpt With {.Rule = rule}
-        opt.Elems.Add(e)
-        ProjectTools.SaveObjectOptions(doc, opt)
-        Return e
-    End Function
-
     <Fact>
     Public Sub ObjectOptionsDeleteWhatTheSelectionRulesOut()
-        Dim kept = Tagged(New Wall(), "A1")
-        Dim gone = Tagged(New Wall(), "A2")
-        Dim pinned = Tagged(New Wall(), "A2")
+        Dim kept = Tagged("A1", New Wall())
+        Dim gone = Tagged("A2", New Wall())
+        Dim pinned = Tagged("A2", New Wall())
         Edit(Sub() pinned.Pinned = True)
-        Dim lvl = Tagged(New Level(), "GAR")
+        Dim lvl = Tagged("GAR", New Level())
         Edit(Sub() lvl.Name = "Garage")
         Dim lvlPlan = Add(New ViewPlan())
         lvlPlan.AddParameter("Associated Level", StorageType.String, "Garage", BuiltInParameter.VIEW_ASSOCIATED_LEVEL_NAME)
@@ -60,11 +52,11 @@ Public Class SolveTests
     Public Sub PropertyOptionsSetTheValueOfTheConditionThatHolds()
         ' A project whose only property options are on groups gets them solved too.
         Dim grp As New Group()
-        Dim comments = grp.AddParameter("Comments", StorageType.String, "", CType(-1010106, BuiltInParameter))
+        Dim comment = grp.AddParameter("Comments", StorageType.String, "", Comments)
         Add(grp)
-        SaveProperty(grp, comments.Id, ("A1", "Left garage"))
+        SaveProperty(grp, comment.Id, ("A1", "Left garage"))
         Edit(Sub() SolveTools.SolvePropertyOptions(doc, Picks("A1")))
-        Assert.Equal("Left garage", comments.AsString())
+        Assert.Equal("Left garage", comment.AsString())
 
         Dim wall As New Wall()
         Dim height = wall.AddParameter("Base Offset", StorageType.Double, 3.0, CType(-1001107, BuiltInParameter), unit:=UnitType.UT_Length)
@@ -90,11 +82,11 @@ Public Class SolveTests
     <Fact>
     Public Sub BatchPropertyOptionsSetTheFilteredWallsWithTheirExceptions()
         Dim id = Guid.NewGuid()
-        Dim mark = CType(-1001203, BuiltInParameter), comments = CType(-1010106, BuiltInParameter)
+        Dim mark = CType(-1001203, BuiltInParameter)
         Dim walls = {"ext", "int", "ext", "ext"}.Select(
             Function(c)
                 Dim w As New Wall()
-                w.AddParameter("Comments", StorageType.String, c, comments)
+                w.AddParameter("Comments", StorageType.String, c, Comments)
                 w.AddParameter("Mark", StorageType.String, "", mark)
                 Return Add(w)
             End Function).ToList()
@@ -104,7 +96,7 @@ Public Class SolveTests
                        Return e
                    End Function
         Dim filterCond As New Entity(MySchemas.BatchPropertyOptionFilterConditionSchema)
-        filterCond.Set("ParameterId", New ElementId(comments)) : filterCond.Set("IsEqual", True) : filterCond.Set("AsString", "ext")
+        filterCond.Set("ParameterId", New ElementId(Comments)) : filterCond.Set("IsEqual", True) : filterCond.Set("AsString", "ext")
         Dim filter As New Entity(MySchemas.BatchPropertyOptionFilterSchema)
         filter.Set("Conditions", Entities(filterCond))
         Dim propOpt As New Entity(MySchemas.PropertyOptionSchema)
@@ -159,9 +151,7 @@ Public Class SolveTests
     Public Sub TransformOptionsMoveRotateAndMirrorByTheConditionThatHolds()
         Dim pt = Function() Add(New FamilyInstance With {.Location = New LocationPoint(New XYZ(1, 0, 0))})
         Dim moved = pt(), turned = pt(), mirrored = pt()
-        Dim alongX = Add(New ReferencePlane With {.BubbleEnd = XYZ.Zero, .FreeEnd = XYZ.BasisX})
-        Dim alongY = Add(New ReferencePlane With {.BubbleEnd = XYZ.Zero, .FreeEnd = XYZ.BasisY})
-        Dim atX5 = Add(New ReferencePlane With {.BubbleEnd = New XYZ(5, 0, 0), .FreeEnd = New XYZ(5, 1, 0)})
+        Dim alongX = AddPlane(0, 0, 1, 0), alongY = AddPlane(0, 0, 0, 1), atX5 = AddPlane(5, 0, 5, 1)
         SaveTransform(moved, New TransformOptCond(Nothing, "A2") With {.Translate = True, .X = 24},
                              New TransformOptCond(Nothing, "A1") With {.Translate = True, .Y = 12})
         SaveTransform(turned, New TransformOptCond(Nothing, "A1") With {.Rotate = True, .RotateAngle = 90, .RotatePlane1 = alongX, .RotatePlane2 = alongY})
@@ -209,16 +199,16 @@ Public Class SolveTests
     Private Function ScopeBox(x0 As Double, y0 As Double, x1 As Double, y1 As Double, rule As String,
                               from As (X As Double, Y As Double), [to] As (X As Double, Y As Double)) As Element
         Dim box = AddBox(BuiltInCategory.OST_VolumeOfInterest, x0, y0, x1, y1)
-        box.AddParameter("Name", StorageType.String, "Scope Box", CType(-1012205, BuiltInParameter))
+        box.AddParameter("Name", StorageType.String, "Scope Box", ScopeBoxName)
         Dim opt As New ScopeBoxOpt With {.ScopeBox = box}
         Dim cond = opt.Conditions(0)
         cond.Rule = rule
         Dim crossing = Function(pt As (X As Double, Y As Double))
                            Return {XYZ.BasisX, XYZ.BasisY}.Select(
                                Function(d)
-                                   Dim rp As New ReferencePlane With {.BubbleEnd = New XYZ(pt.X, pt.Y, 0), .FreeEnd = New XYZ(pt.X, pt.Y, 0) + d}
-                                   rp.AddParameter("Scope Box", StorageType.ElementId, box.Id, CType(-1012201, BuiltInParameter))
-                                   Return Add(rp)
+                                   Dim rp = AddPlane(pt.X, pt.Y, pt.X + d.X, pt.Y + d.Y)
+                                   rp.AddParameter("Scope Box", StorageType.ElementId, box.Id, PlaneScopeBox)
+                                   Return rp
                                End Function).ToList()
                        End Function
         Dim f = crossing(from), t = crossing([to])
@@ -292,7 +282,7 @@ Public Class SolveTests
     Public Sub SolveClearsLabelsAndMasterSetViewsMakesOptionSheetsAndMirrors()
         Dim left = AddBox(BuiltInCategory.OST_Walls, 0, 0, 2, 1)
         Dim right = AddBox(BuiltInCategory.OST_Walls, 8, 0, 10, 1)
-        Dim unmirrored = Tagged(New Wall(), "NOT MIRROR")
+        Dim unmirrored = Tagged("NOT MIRROR", New Wall())
         Dim label = Add(New TextNote With {.OwnerViewId = plan.Id})
         Dim masterSetView = Add(New ViewPlan())
         Edit(Sub()
@@ -312,8 +302,8 @@ Public Class SolveTests
 
     <Fact>
     Public Sub WithNoViewLeftTheSolveStopsBeforeDeletingAnything()
-        Dim ruledOut = Tagged(New Wall(), "A2")
-        Tagged(plan, "A2")
+        Dim ruledOut = Tagged("A2", New Wall())
+        Tagged("A2", plan)
         ' Revit shows "Cannot solve"; here that WPF message box cannot load, which ends the solve at the same place.
         Dim ex = Assert.Throws(Of FileNotFoundException)(Sub() Solve("A1"))
         Assert.Contains("PresentationFramework", ex.Message)
@@ -336,7 +326,7 @@ Public Class SolveTests
                        <SolveRoutine Phase="PostSolve_PostMirror" Type="DocumentMacro" Path="NoModule"/>
                    </SolveRoutines>)
         x.Save(lspec)
-        Dim ruledOut = Tagged(New Wall(), "A2")
+        Dim ruledOut = Tagged("A2", New Wall())
         Dim ran As New List(Of String)
         Dim record = Function(name As String) New Action(Sub() ran.Add(name & If(ruledOut.IsValidObject, "+", "-")))
         MacroManager.GetMacroManager(doc.Application).AddModule("LotSpec").AddMacro("Post", record("Post"))
@@ -360,18 +350,14 @@ Public Class SolveTests
 
     <Fact>
     Public Sub SolveMultipleProjectsSolvesEachFileIntoItsOwnCopyAndGoesOnPastAFailure()
-        Dim a1 = Tagged(New Wall(), "A1"), a2 = Tagged(New Wall(), "A2")
+        Dim a1 = Tagged("A1", New Wall()), a2 = Tagged("A2", New Wall())
         doc.SaveAs(Path.Combine(dir, "LotA.rvt"), New SaveAsOptions())
-        Dim onlyB = Tagged(New Wall(), "NOT A1")
+        Dim onlyB = Tagged("NOT A1", New Wall())
         doc.SaveAs(Path.Combine(dir, "LotB.rvt"), New SaveAsOptions())
         Dim progress As New List(Of String)
-        Dim h As New SolveHandler With {.request = SolveRequest.SolveMultipleProjects, .lspecFile = lspec, .OptSels = Picks("A2"),
+        Dim records = RunHandler(New SolveHandler With {.request = SolveRequest.SolveMultipleProjects, .OptSels = Picks("A2"),
             .Progress = AddressOf progress.Add,
-            .ProjectFiles = {"LotA", "Gone", "LotB"}.Select(Function(n) New ProjectFile("", n, "", "", n)).ToList()}
-
-        Dim records As List(Of SolveRecord) = Nothing
-        h.Finished = Sub(r) records = r
-        h.Execute(New UIApplication(doc))
+            .ProjectFiles = {"LotA", "Gone", "LotB"}.Select(Function(n) New ProjectFile("", n, "", "", n)).ToList()})
 
         Assert.Equal({"Solved", "Errors", "Solved"}, records.Select(Function(r) r.Status))
         Assert.Contains(progress, Function(l) l.StartsWith("    Error solving '" & Path.Combine(dir, "SOLVED", "Gone-SOLVED.rvt")))
@@ -382,7 +368,7 @@ Public Class SolveTests
 
     <Fact>
     Public Sub SolveOptionSetsSolvesAndExportsOneCopyPerOptionSet()
-        Dim a2 = Tagged(New Wall(), "A2"), notA2 = Tagged(New Wall(), "NOT A2")
+        Dim a2 = Tagged("A2", New Wall()), notA2 = Tagged("NOT A2", New Wall())
         Dim export = Add(New ViewPlan())
         export.AddParameter("Sheet Number", StorageType.String, "A101", BuiltInParameter.VIEWER_SHEET_NUMBER)
         Edit(Sub()
@@ -392,12 +378,8 @@ Public Class SolveTests
                  export.SetEntity(ent)
              End Sub)
         doc.Save()
-        Dim h As New SolveHandler With {.request = SolveRequest.SolveOptionSets, .lspecFile = lspec, .OptSets = LotSpecXml.GetOptSets(lspec),
-            .ProjectFiles = {New ProjectFile("Master.rvt", "Master", "", "", "1")}.ToList()}
-
-        Dim records As List(Of SolveRecord) = Nothing
-        h.Finished = Sub(r) records = r
-        h.Execute(New UIApplication(doc))
+        Dim records = RunHandler(New SolveHandler With {.request = SolveRequest.SolveOptionSets, .OptSets = LotSpecXml.GetOptSets(lspec),
+            .ProjectFiles = {New ProjectFile("Master.rvt", "Master", "", "", "1")}.ToList()})
 
         Assert.Equal({"Solved", "Solved"}, records.Select(Function(r) r.Status))
         For Each s In {(Code:="S1", Kept:={False, True}), (Code:="S2", Kept:={True, False})}
@@ -406,6 +388,15 @@ Public Class SolveTests
             Assert.True(File.Exists(Path.Combine(setDir, "A101-Plan-" & s.Code & ".dwg")))
         Next
     End Sub
+
+    ''' <summary>Runs h on this project's lotspec.xml as Revit's idle event does; gives the records it finishes with.</summary>
+    Private Function RunHandler(h As SolveHandler) As List(Of SolveRecord)
+        Dim records As List(Of SolveRecord) = Nothing
+        h.lspecFile = lspec
+        h.Finished = Sub(r) records = r
+        h.Execute(New UIApplication(doc))
+        Return records
+    End Function
 
     ''' <summary>Whether the solved copy at file still holds e.</summary>
     Private Function Solved(file As String, e As Element) As Boolean

@@ -21,7 +21,7 @@ Public Class StartTests
         File.Copy(shipped, keyed)
         Dim lv As New LicenseValidator(keyed)
         lv.SaveLicenseKey(keyed, "AAAA-BBBB-CCCC-DDDD")
-        For Each settings In {shipped, Path.Combine(dir, "missing.lw.xml"), keyed}
+        For Each settings In {shipped, Path.Combine(dir, "missing.lw.xml")}
             Assert.False(LicenseTools.IsValid(New LicenseValidator(settings), settings, IntPtr.Zero), settings)
         Next
         Assert.False(LicenseTools.IsValid(lv, keyed, IntPtr.Zero))
