@@ -61,12 +61,9 @@ Namespace Commands
             Dim doc As Document = uidoc.Document
             Dim planes = uidoc.Selection.GetElementIds().Select(Function(id) doc.GetElement(id)).OfType(Of ReferencePlane).ToList()
             If planes.Count = 0 Then
-                Try
-                    planes = uidoc.Selection.PickObjects(ObjectType.Element, New SelReferencePlaneFilter(), "Select Reference Planes", New List(Of Reference)).
-                        Select(Function(r) doc.GetElement(r)).OfType(Of ReferencePlane).ToList()
-                Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
-                    Return Result.Cancelled
-                End Try
+                Dim picked = UserInput.SelectElems(uidoc, New SelReferencePlaneFilter(), "Select Reference Planes", False)
+                If picked Is Nothing Then Return Result.Cancelled
+                planes = picked.OfType(Of ReferencePlane).ToList()
             End If
             If planes.Count = 0 Then Return Result.Cancelled
 

@@ -10,29 +10,23 @@ Imports LotSpec.Revit.Models
 Namespace Commands
 
     ''' <summary>
-    ''' The solve window as SolveProject fills it, and the choices it returns.
+    ''' The solve window filled with the user's last choices, and the choices it returns; shared by
+    ''' SolveProject and the other solve commands.
     ''' </summary>
     Friend Module SolveDialog
         ''' <summary>
-        ''' The per-user settings beside lotspec.xml, as SolveProject names them.
+        ''' Per-user settings sit next to the shared file, e.g. user "abc" gives "lotspec-abc.xml".
+        ''' Replace is case-sensitive, so the name only changes when the path holds "lotspec.xml" in
+        ''' lower case.
         ''' </summary>
         Private Function UserFile(lspecFile As String) As String
             Return lspecFile.Replace("lotspec.xml", "lotspec-" & Environment.UserName & ".xml")
         End Function
 
         ''' <summary>
-        ''' Checks that the active project can be solved, then shows the solve window with the
-        ''' user's last choices. Nothing when solving is refused (after a message) or the window
-        ''' is cancelled.
+        ''' A new solve window for lotspec.xml with the user's last picks and settings.
         ''' </summary>
-        Function ShowSolveWindow(uiApp As UIApplication, lspecFile As String) As Views.SolveProject
-            Dim doc As Document = uiApp.ActiveUIDocument.Document
-            Dim isSolveAvailable = SettingTools.IsSolveAvailable(doc, lspecFile)
-            If isSolveAvailable(0) = False Then
-                MessageBox.Show(isSolveAvailable(1), "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
-                Return Nothing
-            End If
-
+        Function NewSolveWindow(doc As Document, lspecFile As String) As Views.SolveProject
             Dim userLspecFile = UserFile(lspecFile)
             Dim win As New Views.SolveProject(doc, ProjectTools.GetOptionRuleErrorCount(doc, lspecFile))
             win.lspecFile = lspecFile
@@ -43,8 +37,27 @@ Namespace Commands
             win.ExportIFC = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportIFC")
             win.ExportXray = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportXRAY")
             win.Mirror = LotSpecXml.GetUserSolveSetting(userLspecFile, "Mirror")
+            ' Loaded only when the checkbox is enabled; otherwise ExecuteRoutines keeps the window's own
+            ' value.
             If win.cbSolveRoutines.IsEnabled Then win.ExecuteRoutines = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExecuteSolveRoutines")
+            Return win
+        End Function
 
+        ''' <summary>
+        ''' Checks that the active project can be solved, then shows the solve window with the
+        ''' user's last choices. Nothing when solving is refused (after a message) or the window
+        ''' is cancelled.
+        ''' </summary>
+        Function ShowSolveWindow(uiApp As UIApplication) As Views.SolveProject
+            Dim doc As Document = uiApp.ActiveUIDocument.Document
+            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
+            Dim isSolveAvailable = SettingTools.IsSolveAvailable(doc, lspecFile)
+            If isSolveAvailable(0) = False Then
+                MessageBox.Show(isSolveAvailable(1), "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
+                Return Nothing
+            End If
+
+            Dim win = NewSolveWindow(doc, lspecFile)
             Dim helper As New WindowInteropHelper(win) With {.Owner = uiApp.MainWindowHandle}
             If win.ShowDialog() = True Then Return win
             win.DataContext = Nothing
@@ -52,7 +65,8 @@ Namespace Commands
         End Function
 
         ''' <summary>
-        ''' The picked options plus ALWAYS, and MIRROR when mirroring is chosen.
+        ''' The picked options; ALWAYS is added to every solve, after the user's picks; MIRROR is
+        ''' added only when mirroring is chosen.
         ''' </summary>
         Function SelOpts(win As Views.SolveProject) As List(Of OptSel)
             Dim opts = win.OptGroups.SelectMany(Function(g) g.GetSelOpts()).ToList()
@@ -64,8 +78,8 @@ Namespace Commands
         ''' <summary>
         ''' Keeps the choices as the user's for the next solve and releases the window.
         ''' </summary>
-        Sub SaveChoices(win As Views.SolveProject, lspecFile As String, opts As List(Of OptSel))
-            Dim userLspecFile = UserFile(lspecFile)
+        Sub SaveChoices(win As Views.SolveProject, opts As List(Of OptSel))
+            Dim userLspecFile = UserFile(win.lspecFile)
             LotSpecXml.SaveUserOptSels(userLspecFile, opts)
             LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportFBX", win.ExportFBX)
             LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportIFC", win.ExportIFC)
@@ -74,6 +88,19 @@ Namespace Commands
             LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExecuteSolveRoutines", win.ExecuteRoutines)
             win.DataContext = Nothing
         End Sub
+
+        ''' <summary>
+        ''' Solves the active project in place for the chosen options; with scope box options only
+        ''' those boxes' contents move.
+        ''' </summary>
+        Function Preview(uiApp As UIApplication, sbos As List(Of ScopeBoxOpt)) As Result
+            Dim win = ShowSolveWindow(uiApp)
+            If win Is Nothing Then Return Result.Succeeded
+            Dim opts = SelOpts(win)
+            SaveChoices(win, opts)
+            ExtApp.thisApp.ShowPreviewSolveProgress(uiApp, win.lspecFile, opts, win.Mirror, sbos)
+            Return Result.Succeeded
+        End Function
     End Module
 
     ''' <summary>
@@ -84,14 +111,7 @@ Namespace Commands
         Implements IExternalCommand
 
         Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
-            Dim uiApp As UIApplication = commandData.Application
-            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(uiApp.ActiveUIDocument.Document)
-            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
-            If win Is Nothing Then Return Result.Succeeded
-            Dim opts = SolveDialog.SelOpts(win)
-            SolveDialog.SaveChoices(win, lspecFile, opts)
-            ExtApp.thisApp.ShowPreviewSolveProgress(uiApp, lspecFile, opts, win.Mirror, Nothing)
-            Return Result.Succeeded
+            Return SolveDialog.Preview(commandData.Application, Nothing)
         End Function
     End Class
 
@@ -108,11 +128,9 @@ Namespace Commands
             Dim doc As Document = uidoc.Document
             Dim ids = uidoc.Selection.GetElementIds().Where(Function(id) SelectObjectsByScopeBox.IsScopeBox(doc.GetElement(id))).ToList()
             If ids.Count = 0 Then
-                Try
-                    ids = uidoc.Selection.PickObjects(ObjectType.Element, New SelScopeBoxFilter(), "Select Scope Boxes", New List(Of Reference)).Select(Function(r) r.ElementId).ToList()
-                Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
-                    Return Result.Cancelled
-                End Try
+                Dim picked = UserInput.SelectElems(uidoc, New SelScopeBoxFilter(), "Select Scope Boxes", False)
+                If picked Is Nothing Then Return Result.Cancelled
+                ids = picked.Select(Function(e) e.Id).ToList()
             End If
             Dim sbos = SolveTools.GetScopeBoxOptions(doc).Where(Function(o) ids.Contains(o.ScopeBox.Id)).ToList()
             If sbos.Count = 0 Then
@@ -120,13 +138,7 @@ Namespace Commands
                 Return Result.Succeeded
             End If
 
-            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
-            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
-            If win Is Nothing Then Return Result.Succeeded
-            Dim opts = SolveDialog.SelOpts(win)
-            SolveDialog.SaveChoices(win, lspecFile, opts)
-            ExtApp.thisApp.ShowPreviewSolveProgress(uiApp, lspecFile, opts, win.Mirror, sbos)
-            Return Result.Succeeded
+            Return SolveDialog.Preview(uiApp, sbos)
         End Function
     End Class
 
@@ -141,9 +153,9 @@ Namespace Commands
 
         Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
             Dim uiApp As UIApplication = commandData.Application
-            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(uiApp.ActiveUIDocument.Document)
-            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
+            Dim win = SolveDialog.ShowSolveWindow(uiApp)
             If win Is Nothing Then Return Result.Succeeded
+            Dim lspecFile = win.lspecFile
             Dim opts = SolveDialog.SelOpts(win)
             Dim projectFiles = SettingTools.GetProjectFiles(lspecFile).
                 Where(Function(pf) String.IsNullOrEmpty(pf.Rule) OrElse OptionRule.SolveRule(opts, pf.Rule)).
@@ -153,7 +165,7 @@ Namespace Commands
                 win.DataContext = Nothing
                 Return Result.Succeeded
             End If
-            SolveDialog.SaveChoices(win, lspecFile, opts)
+            SolveDialog.SaveChoices(win, opts)
             ExtApp.thisApp.ShowSolveMultipleProjectsProgress(uiApp, lspecFile, opts, projectFiles, win.ExportFBX, win.ExportIFC, win.ExportXray, win.Mirror, win.ExecuteRoutines)
             Return Result.Succeeded
         End Function
@@ -170,10 +182,10 @@ Namespace Commands
         Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
             Dim uiApp As UIApplication = commandData.Application
             Dim doc As Document = uiApp.ActiveUIDocument.Document
-            Dim lspecFile = LotSpecDefaults.GetLotSpecXML(doc)
-            Dim win = SolveDialog.ShowSolveWindow(uiApp, lspecFile)
+            Dim win = SolveDialog.ShowSolveWindow(uiApp)
             If win Is Nothing Then Return Result.Succeeded
-            Dim optSets = LotSpecXml.GetOptSets(lspecFile)
+            Dim lspecFile = win.lspecFile
+            Dim optSets = win.OptSets
             If optSets.Count = 0 Then
                 MessageBox.Show("'lotspec.xml' defines no option sets.", "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
                 win.DataContext = Nothing
@@ -182,7 +194,7 @@ Namespace Commands
             Dim exportSchema = MySchemas.ExportViewSchema
             Dim exportViews = New FilteredElementCollector(doc).OfClass(GetType(View)).Cast(Of View).
                 Where(Function(v) v.GetEntity(exportSchema).IsValid).Select(Function(v) New ViewModel(v)).ToList()
-            SolveDialog.SaveChoices(win, lspecFile, SolveDialog.SelOpts(win))
+            SolveDialog.SaveChoices(win, SolveDialog.SelOpts(win))
             ExtApp.thisApp.ShowSolveOptionSetsProgress(uiApp, lspecFile, optSets, SettingTools.GetProjectFiles(lspecFile), exportViews,
                                                        win.ExportFBX, win.ExportIFC, win.ExportXray, win.Mirror, win.ExecuteRoutines)
             Return Result.Succeeded

@@ -32,10 +32,6 @@ Namespace Commands
         Return Autodesk.Revit.UI.Result.Succeeded
       End If
 
-      ' Per-user settings sit next to the shared file, e.g. user "abc" gives "lotspec-abc.xml".
-      ' Replace is case-sensitive, so the name only changes when the path holds "lotspec.xml" in
-      ' lower case.
-      Dim userLspecFile = lspecFile.Replace("lotspec.xml", "lotspec-" & Environment.UserName & ".xml")
       Dim selOpts As List(Of OptSel)
       Dim projectName As String = ""
 
@@ -66,40 +62,14 @@ Namespace Commands
         SettingTools.AddProjectFile(lspecFile, New Models.ProjectFile("", projectName, "", "", System.Guid.NewGuid().ToString()))
       End If
 
-      Dim solveProjWin As New LotSpec.Revit.Views.SolveProject(doc, ProjectTools.GetOptionRuleErrorCount(doc, lspecFile))
-      solveProjWin.lspecFile = lspecFile
-      solveProjWin.OptSets = LotSpecXml.GetOptSets(lspecFile)
-      solveProjWin.OptGroups = LotSpecXml.GetOptGroups(lspecFile, Nothing, Nothing, True)
-      EvalSelections.LoadUserOptSels(userLspecFile, solveProjWin.OptGroups)
-      solveProjWin.ExportFBX = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportFBX")
-      solveProjWin.ExportIFC = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportIFC")
-      solveProjWin.ExportXray = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExportXRAY")
-      solveProjWin.Mirror = LotSpecXml.GetUserSolveSetting(userLspecFile, "Mirror")
-      ' Loaded only when the checkbox is enabled; otherwise ExecuteRoutines keeps the window's own
-      ' value.
-      If solveProjWin.cbSolveRoutines.IsEnabled = True Then
-        solveProjWin.ExecuteRoutines = LotSpecXml.GetUserSolveSetting(userLspecFile, "ExecuteSolveRoutines")
-      End If
+      Dim solveProjWin As LotSpec.Revit.Views.SolveProject = SolveDialog.NewSolveWindow(doc, lspecFile)
 
       Dim helper As New WindowInteropHelper(solveProjWin)
       ' Owning the dialog by Revit's main window keeps it in front of Revit while it is modal.
       helper.Owner = uiApp.MainWindowHandle
 
       If solveProjWin.ShowDialog() = True Then
-        selOpts = New List(Of OptSel)
-
-        For Each optGroup In solveProjWin.OptGroups
-          For Each o In optGroup.GetSelOpts()
-            selOpts.Add(o)
-          Next
-        Next
-        ' ALWAYS is added to every solve, after the user's picks; MIRROR is added only when
-        ' mirroring is chosen.
-        selOpts.Add(New OptSel("ALWAYS", "Always"))
-
-        If solveProjWin.Mirror Then
-          selOpts.Add(New OptSel("MIRROR", ""))
-        End If
+        selOpts = SolveDialog.SelOpts(solveProjWin)
 
         'save current doc to be safe
         If doc.IsModelInCloud AndAlso doc.IsWorkshared = False Then
@@ -205,15 +175,8 @@ Namespace Commands
         ' Settings are saved only after the copy succeeds, so a failed copy leaves the user's
         ' previous choices untouched.
         Try
-          'Save Opt Set selections in user - overwrite if existstting file
-          LotSpecXml.SaveUserOptSels(userLspecFile, selOpts)
-
-          'save export options
-          LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportFBX", solveProjWin.ExportFBX)
-          LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportIFC", solveProjWin.ExportIFC)
-          LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExportXRAY", solveProjWin.ExportXray)
-          LotSpecXml.SaveUserSolveSetting(userLspecFile, "Mirror", solveProjWin.Mirror)
-          LotSpecXml.SaveUserSolveSetting(userLspecFile, "ExecuteSolveRoutines", solveProjWin.ExecuteRoutines)
+          'Save Opt Set selections and export options in user - overwrite if existstting file
+          SolveDialog.SaveChoices(solveProjWin, selOpts)
 
           ExtApp.thisApp.ShowSolveProjectProgress(commandData.Application, lspecFile, newRvt.FullName, selOpts, solveProjWin.ExportIFC, solveProjWin.ExportXray, solveProjWin.Mirror, solveProjWin.ExecuteRoutines)
         Catch ex As Exception
