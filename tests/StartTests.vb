@@ -95,4 +95,35 @@ Public Class StartTests
             If saved Is Nothing Then File.Delete(appFile) Else File.WriteAllText(appFile, saved)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' CheckWarnings, which OnStartup attaches to FailuresProcessing: every failure a transaction
+    ''' posts is logged in sl; with RollBackFailures (set by the settings commands) the transaction is
+    ''' undone. RemoveDuplicateFailureMessages then keeps one of two equal messages.
+    ''' </summary>
+    <Fact>
+    Public Sub FailuresAreLoggedAndRollBackFailuresUndoesTheChange()
+        StartApp()
+        Dim ca As New Autodesk.Revit.ApplicationServices.ControlledApplication(doc.Application)
+        Dim check = GetType(ExtApp).GetMethod("CheckWarnings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        AddHandler ca.FailuresProcessing, CType(check.CreateDelegate(GetType(EventHandler(Of Events.FailuresProcessingEventArgs)), ExtApp.thisApp), EventHandler(Of Events.FailuresProcessingEventArgs))
+        Dim overlap = Function(w As Wall) New FailureMessage(New FailureDefinitionId(Guid.Empty), FailureSeverity.Warning, "Walls overlap.").SetFailingElements({w.Id})
+        Dim addWarned = Function()
+                            Dim w As New Wall()
+                            Edit(Sub()
+                                     doc.AddElement(w)
+                                     doc.PostFailure(overlap(w))
+                                     doc.PostFailure(overlap(w))
+                                 End Sub)
+                            Return w
+                        End Function
+
+        Assert.True(addWarned().IsValidObject)
+        ExtApp.thisApp.RollBackFailures = True
+        Dim undone = addWarned()
+        Assert.Null(doc.GetElement(undone.Id))
+        Assert.Equal(4, ExtApp.thisApp.sl.RevitFailureMessages.Count)
+        ProjectTools.RemoveDuplicateFailureMessages()
+        Assert.Equal(2, ExtApp.thisApp.sl.RevitFailureMessages.Count)
+    End Sub
 End Class
