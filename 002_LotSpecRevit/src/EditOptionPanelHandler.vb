@@ -59,7 +59,7 @@ Public Class EditOptionPanelHandler
         Else
             Dim doc = app.ActiveUIDocument.Document
             Dim availability = SettingTools.IsLotSpecAvailable(doc)
-            Dim solved = SettingTools.GetSolvedProjectOptions(doc)
+            Dim solved = If(availability(0) = False, Nothing, SettingTools.GetSolvedProjectOptions(doc))
             If availability(0) = False Then
                 vPanel.Status = availability(1)
             ElseIf solved IsNot Nothing Then

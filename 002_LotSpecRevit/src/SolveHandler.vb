@@ -56,16 +56,12 @@ Public Class SolveHandler
 
     ''' <summary>
     ''' Solves each project file for OptSels into SOLVED\&lt;solved name&gt;-SOLVED.rvt beside
-    ''' lotspec.xml. A record whose rule does not hold for OptSels is skipped.
+    ''' lotspec.xml.
     ''' </summary>
     Public Function SolveMultipleProjects(app As UIApplication) As List(Of SolveRecord)
         Dim records As New List(Of SolveRecord)
         Dim solvedDir = Path.Combine(Path.GetDirectoryName(lspecFile), LotSpecDefaults.SolvedCategory)
         For Each pf In ProjectFiles
-            If Not String.IsNullOrEmpty(pf.Rule) AndAlso Not OptionRule.SolveRule(OptSels, pf.Rule) Then
-                Report("Skipped " & pf.FileName & ": its rule '" & pf.Rule & "' does not hold for the options.")
-                Continue For
-            End If
             Dim solvedName = If(String.IsNullOrEmpty(pf.SolvedFileName), pf.FileName, pf.SolvedFileName)
             Dim target = Path.Combine(solvedDir, solvedName & LotSpecDefaults.SolvedExtension & ".rvt")
             records.Add(SolveCopy(app, SourceFile(pf), target, New List(Of OptSel)(OptSels), Nothing, pf, True, Nothing))
@@ -80,11 +76,12 @@ Public Class SolveHandler
     ''' </summary>
     Public Function SolveOptionSets(app As UIApplication) As List(Of SolveRecord)
         Dim records As New List(Of SolveRecord)
+        Dim defaults = LotSpecXml.GetDefaultOptSetOptSels(lspecFile, True)
         For Each pf In ProjectFiles
             Dim src = SourceFile(pf)
             Dim dir = Path.GetDirectoryName(src)
             For Each ost In OptSets
-                Dim opts = LotSpecXml.GetDefaultOptSetOptSels(lspecFile, True)
+                Dim opts = New List(Of OptSel)(defaults)
                 opts.AddRange(ost.OptSels.Where(Function(o) Not opts.Any(Function(d) String.Equals(d.Code, o.Code, StringComparison.OrdinalIgnoreCase))).ToList)
                 Dim target = Path.Combine(dir, LotSpecDefaults.OptionSetsCategory, ost.Code, Path.GetFileNameWithoutExtension(src) & "-" & ost.Code & ".rvt")
                 records.Add(SolveCopy(app, src, target, opts, ost, pf, True, Path.Combine(dir, LotSpecDefaults.OptionSetsXrayCategory)))
@@ -232,7 +229,7 @@ Public Class SolveHandler
 
     ''' <summary>A record for one solve, whose log becomes ExtApp.thisApp.sl.</summary>
     Private Function NewRecord(filePath As String, opts As List(Of OptSel)) As SolveRecord
-        Dim rec As New SolveRecord With {.Request = request, .FilePath = filePath, .Options = String.Join(", ", opts.Select(Function(o) o.Code)), .Log = New SolveLog(request)}
+        Dim rec As New SolveRecord With {.FilePath = filePath, .Options = String.Join(", ", opts.Select(Function(o) o.Code)), .Log = New SolveLog(request)}
         ExtApp.thisApp.sl = rec.Log
         Return rec
     End Function

@@ -5,7 +5,6 @@ Namespace Models
 ''' </summary>
 Public Class SolveRecord
     Public Property Solved As Date = Date.Now
-    Public Property Request As SolveRequest
     Public Property FilePath As String
     Public Property Options As String
     Public Property Log As SolveLog

@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports System.Windows
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
@@ -11,17 +10,11 @@ Namespace Views
 ''' its pick prompts in ErrorMessage and clears WaitingForRevit.
 ''' </summary>
 Public Class BatchOptionBrowser
-    Implements INotifyPropertyChanged
-
     Private opts As ObservableCollection(Of BatchPropertyOpt)
     Private message As String = ""
-    Private waiting As Boolean
-
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Public m_Handler As BatchOptionBrowserHandler
     Public m_ExEvent As ExternalEvent
-    Public Property lspecFile As String
     Public Property SelBatchPropertyOption As BatchPropertyOpt
 
     Public Property BatchPropertyOptions As ObservableCollection(Of BatchPropertyOpt)
@@ -30,7 +23,7 @@ Public Class BatchOptionBrowser
         End Get
         Set(value As ObservableCollection(Of BatchPropertyOpt))
             opts = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(BatchPropertyOptions)))
+            Notify(NameOf(BatchPropertyOptions))
         End Set
     End Property
 
@@ -40,20 +33,7 @@ Public Class BatchOptionBrowser
         End Get
         Set(value As String)
             message = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(ErrorMessage)))
-        End Set
-    End Property
-
-    ''' <summary>
-    ''' True while a request waits for Revit; the window takes no input meanwhile.
-    ''' </summary>
-    Public Property WaitingForRevit As Boolean
-        Get
-            Return waiting
-        End Get
-        Set(value As Boolean)
-            waiting = value
-            pnlMain.IsEnabled = Not value
+            Notify(NameOf(ErrorMessage))
         End Set
     End Property
 
@@ -66,24 +46,18 @@ Public Class BatchOptionBrowser
     ''' nothing is raised without one. elems: the objects to select or show.
     ''' </summary>
     Private Sub MakeRequest(r As BatchOptionBrowserRequest, needsOption As Boolean, Optional elems As List(Of Element) = Nothing)
-        If waiting OrElse (needsOption AndAlso SelBatchPropertyOption Is Nothing) Then Return
-        m_Handler.request = r
+        If WaitingForRevit OrElse (needsOption AndAlso SelBatchPropertyOption Is Nothing) Then Return
         m_Handler.vBatchOptionBrowser = Me
         m_Handler.SelElems = elems
         If SelBatchPropertyOption IsNot Nothing Then m_Handler.BatchOptionGuid = SelBatchPropertyOption.Id
-        WaitingForRevit = True
-        m_ExEvent.Raise()
-    End Sub
-
-    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-        DataContext = Me
+        Raise(m_Handler, m_ExEvent, r)
     End Sub
 
     Private Sub Refresh_Click(sender As Object, e As RoutedEventArgs)
         MakeRequest(BatchOptionBrowserRequest.Refresh, False)
     End Sub
 
-    Private Sub Add_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub AddOption_Click(sender As Object, e As RoutedEventArgs)
         MakeRequest(BatchOptionBrowserRequest.AddPropertyOption, False)
     End Sub
 

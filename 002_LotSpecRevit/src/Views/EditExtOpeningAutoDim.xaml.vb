@@ -1,5 +1,4 @@
 Imports System.Windows
-Imports System.Windows.Controls
 Imports Autodesk.Revit.DB
 Imports LotSpec.Revit.Models
 
@@ -37,19 +36,9 @@ Public Class EditExtOpeningAutoDim
         Raise(EditOpt.m_Handler, EditOpt.m_ExEvent, EditExtOpeningAutoDimRequest.RefreshLabels)
     End Sub
 
-    Private Sub Add_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        EditOpt.Conditions.Add(New ExtOpeningAutoDimCond(EditOpt, ""))
-    End Sub
-
-    Private Sub Remove_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        If SelCond IsNot Nothing Then EditOpt.Conditions.Remove(SelCond)
-    End Sub
-
-    Private Sub Move_Click(sender As Object, e As RoutedEventArgs)
-        MoveItem(EditOpt.Conditions, SelCond, CInt(DirectCast(sender, Button).Tag))
-    End Sub
+    Protected Overrides Function NewCond() As Object
+        Return New ExtOpeningAutoDimCond(EditOpt, "")
+    End Function
 
     ''' <summary>
     ''' SaveExtOpeningAutoDims stores SelView of every condition, so each needs a view; SelView

@@ -35,37 +35,27 @@ Public Class EditPropertyOpt
     End Sub
 
     ''' <summary>
-    ''' The value box a parameter takes, in the order SavePropertyOptions stores values: 1 an
-    ''' element (ElementId), 2 a named value (enum), 3 yes/no, 4 text; 0 for no parameter.
-    ''' </summary>
-    Private Shared Function ValueKind(p As PropertyModel) As Integer
-        If p Is Nothing Then Return 0
-        If p.Parameter.StorageType = StorageType.ElementId Then Return 1
-        If p.EnumValues.Count > 0 Then Return 2
-        If p.Parameter.Definition.ParameterType = ParameterType.YesNo Then Return 3
-        Return 4
-    End Function
-
-    ''' <summary>
-    ''' Shows the selected condition's parameter and value in the box its kind takes.
+    ''' Shows the selected condition's parameter and value in the box its kind takes (none
+    ''' without a parameter).
     ''' </summary>
     Private Sub ShowCond()
         Dim c = Cond
         Dim p = If(c Is Nothing, Nothing, c.SelProperty)
-        Dim kind = ValueKind(p)
+        Dim kind = If(p Is Nothing, "", ValueKindVisibility.KindOf(p))
         showing = True
         gdCond.IsEnabled = c IsNot Nothing
         cbProperty.ItemsSource = EditOpt.Properties
         cbProperty.SelectedItem = p
-        cbElementValue.ItemsSource = If(kind = 1, ElementValues(p), Nothing)
-        cbElementValue.SelectedValue = If(kind = 1, c.ElementId, Nothing)
-        cbEnumValue.ItemsSource = If(kind = 2, p.EnumValues, Nothing)
-        cbEnumValue.SelectedItem = If(kind = 2, c.SelEnumValue, Nothing)
-        chkYesNo.IsChecked = kind = 3 AndAlso c.YesNoValue
-        tbValue.Text = If(kind = 4, c.OptValue, "")
+        cbElementValue.ItemsSource = If(kind = "ElementId", ElementValues(p), Nothing)
+        cbElementValue.SelectedValue = If(kind = "ElementId", c.ElementId, Nothing)
+        cbEnumValue.ItemsSource = If(kind = "Enum", p.EnumValues, Nothing)
+        cbEnumValue.SelectedItem = If(kind = "Enum", c.SelEnumValue, Nothing)
+        chkYesNo.IsChecked = kind = "YesNo" AndAlso c.YesNoValue
+        tbValue.Text = If(kind = "Text", c.OptValue, "")
         Dim boxes As UIElement() = {cbElementValue, cbEnumValue, chkYesNo, tbValue}
+        Dim kinds = {"ElementId", "Enum", "YesNo", "Text"}
         For i = 0 To boxes.Length - 1
-            boxes(i).Visibility = If(kind = i + 1, Visibility.Visible, Visibility.Collapsed)
+            boxes(i).Visibility = If(kind = kinds(i), Visibility.Visible, Visibility.Collapsed)
         Next
         showing = False
     End Sub
@@ -96,7 +86,7 @@ Public Class EditPropertyOpt
         c.ElementId = Nothing
         c.SelEnumValue = Nothing
         c.YesNoValue = False
-        c.OptValue = If(ValueKind(p) = 3, "0", "")
+        c.OptValue = If(ValueKindVisibility.KindOf(p) = "YesNo", "0", "")
         ShowCond()
     End Sub
 
@@ -122,19 +112,9 @@ Public Class EditPropertyOpt
         If Not showing AndAlso Cond IsNot Nothing Then Cond.OptValue = tbValue.Text
     End Sub
 
-    Private Sub Add_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        EditOpt.Conditions.Add(New PropertyOptCond(EditOpt, ""))
-    End Sub
-
-    Private Sub Remove_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        If Cond IsNot Nothing Then EditOpt.Conditions.Remove(Cond)
-    End Sub
-
-    Private Sub Move_Click(sender As Object, e As RoutedEventArgs)
-        MoveItem(EditOpt.Conditions, Cond, CInt(DirectCast(sender, Button).Tag))
-    End Sub
+    Protected Overrides Function NewCond() As Object
+        Return New PropertyOptCond(EditOpt, "")
+    End Function
 
     ''' <summary>
     ''' Once the first rule is set, SavePropertyOptions writes every condition and reads its
@@ -144,7 +124,7 @@ Public Class EditPropertyOpt
         CommitEdits()
         If EditOpt.Conditions.Count > 0 AndAlso Not String.IsNullOrEmpty(EditOpt.Conditions(0).Rule) Then
             For Each c In EditOpt.Conditions
-                If c.SelProperty Is Nothing OrElse (ValueKind(c.SelProperty) = 2 AndAlso c.SelEnumValue Is Nothing) Then
+                If c.SelProperty Is Nothing OrElse (ValueKindVisibility.KindOf(c.SelProperty) = "Enum" AndAlso c.SelEnumValue Is Nothing) Then
                     Return Refuse(String.Format("Choose a parameter and its value for the rule ""{0}"".", c.Rule))
                 End If
             Next

@@ -9,34 +9,16 @@ Namespace Views
 ''' rules can be edited but no planes picked, and OK returns True for the caller to save.
 ''' </summary>
 Public Class EditScopeBoxOpt
-    Private waiting As Boolean
-
-    Public Property ActiveView As View
     ''' <summary>
     ''' A new option with one empty condition until the caller sets the scope box's own.
     ''' </summary>
     Public Property ScopeBoxOpt As New ScopeBoxOpt
     Public Property OriginalScopeBoxOpt As ScopeBoxOpt
-    Public Property IsModalDialog As Boolean
-    Public Property lspecFile As String
 
     Public Sub New(v As View)
         InitializeComponent()
         ActiveView = v
     End Sub
-
-    ''' <summary>
-    ''' True while a request waits for Revit; the window takes no input meanwhile.
-    ''' </summary>
-    Public Property WaitingForRevit As Boolean
-        Get
-            Return waiting
-        End Get
-        Set(value As Boolean)
-            waiting = value
-            pnlMain.IsEnabled = Not value
-        End Set
-    End Property
 
     Public ReadOnly Property CanPick As Boolean
         Get
@@ -50,26 +32,20 @@ Public Class EditScopeBoxOpt
         End Get
     End Property
 
-    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-        DataContext = Me
-    End Sub
-
     Private Sub Window_Closed(sender As Object, e As EventArgs)
         If ExtApp.thisApp IsNot Nothing AndAlso ExtApp.thisApp.EditScopeBoxOpt Is Me Then ExtApp.thisApp.EditScopeBoxOpt = Nothing
     End Sub
 
     Private Sub MakeRequest(r As EditScopeBoxOptRequest, Optional cond As ScopeBoxOptCond = Nothing)
-        If waiting Then Return
+        If WaitingForRevit Then Return
         Dim h As EditScopeBoxOptHandler = ScopeBoxOpt.m_Handler
-        h.request = r
         h.sbo = ScopeBoxOpt
         h.sboc = cond
         h.v = ActiveView
-        WaitingForRevit = True
-        ScopeBoxOpt.m_ExEvent.Raise()
+        Raise(h, ScopeBoxOpt.m_ExEvent, r)
     End Sub
 
-    Private Function RulesOK() As Boolean
+    Private Function RulesValidOrEmpty() As Boolean
         Return RulesValid(lspecFile, ScopeBoxOpt.Conditions.Select(Function(c) c.Rule), True)
     End Function
 
@@ -102,11 +78,11 @@ Public Class EditScopeBoxOpt
     End Sub
 
     Private Sub Save_Click(sender As Object, e As RoutedEventArgs)
-        If RulesOK() Then MakeRequest(EditScopeBoxOptRequest.Save)
+        If RulesValidOrEmpty() Then MakeRequest(EditScopeBoxOptRequest.Save)
     End Sub
 
     Private Sub SaveAndClose_Click(sender As Object, e As RoutedEventArgs)
-        If Not RulesOK() Then Return
+        If Not RulesValidOrEmpty() Then Return
         If IsModalDialog Then DialogResult = True Else MakeRequest(EditScopeBoxOptRequest.SaveAndClose)
     End Sub
 

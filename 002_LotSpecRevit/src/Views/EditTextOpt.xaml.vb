@@ -1,5 +1,4 @@
 Imports System.Windows
-Imports System.Windows.Controls
 Imports Autodesk.Revit.DB
 Imports LotSpec.Revit.Models
 
@@ -25,19 +24,9 @@ Public Class EditTextOpt
         Raise(EditOpt.m_Handler, EditOpt.m_ExEvent, EditTextOptRequest.RefreshLabels)
     End Sub
 
-    Private Sub Add_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        EditOpt.Conditions.Add(New TextOptCond(EditOpt, ""))
-    End Sub
-
-    Private Sub Remove_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        If EditOpt.SelCond IsNot Nothing Then EditOpt.Conditions.Remove(EditOpt.SelCond)
-    End Sub
-
-    Private Sub Move_Click(sender As Object, e As RoutedEventArgs)
-        MoveItem(EditOpt.Conditions, EditOpt.SelCond, CInt(DirectCast(sender, Button).Tag))
-    End Sub
+    Protected Overrides Function NewCond() As Object
+        Return New TextOptCond(EditOpt, "")
+    End Function
 
     Private Function Ready() As Boolean
         CommitEdits()

@@ -1,5 +1,4 @@
 Imports System.Windows
-Imports System.Windows.Controls
 Imports Autodesk.Revit.DB
 Imports LotSpec.Revit.Models
 
@@ -56,19 +55,9 @@ Public Class EditTransformOpt
         Raise(EditOpt.m_Handler, EditOpt.m_ExEvent, EditTransOptRequest.RefreshLabels)
     End Sub
 
-    Private Sub Add_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        EditOpt.Conditions.Add(New TransformOptCond(EditOpt, ""))
-    End Sub
-
-    Private Sub Remove_Click(sender As Object, e As RoutedEventArgs)
-        CommitEdits()
-        If SelCond IsNot Nothing Then EditOpt.Conditions.Remove(SelCond)
-    End Sub
-
-    Private Sub Move_Click(sender As Object, e As RoutedEventArgs)
-        MoveItem(EditOpt.Conditions, SelCond, CInt(DirectCast(sender, Button).Tag))
-    End Sub
+    Protected Overrides Function NewCond() As Object
+        Return New TransformOptCond(EditOpt, "")
+    End Function
 
     ''' <summary>
     ''' A rotation needs two planes that intersect and a mirror needs a plane; otherwise the save

@@ -3,7 +3,6 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
-Imports LotSpec.Common.Models
 
 Namespace Views
 ''' <summary>
@@ -107,12 +106,8 @@ Public Class OptWindow
     ''' the user decides whether to save anyway; True means go on.
     ''' </summary>
     Protected Function RulesOk(rules As IEnumerable(Of String)) As Boolean
-        Dim x = LotSpecXml.GetXdoc(lspecFile)
-        For Each r In rules.Where(Function(s) Not String.IsNullOrWhiteSpace(s))
-            Dim bad = New OptRule(x, r).ValidRule(x)
-            If bad IsNot Nothing Then Return Ask(String.Format("The rule ""{0}"" is not valid at ""{1}"". Save it anyway?", r, bad))
-        Next
-        Return True
+        Dim bad = FirstInvalidRule(lspecFile, rules, True)
+        Return bad Is Nothing OrElse Ask(String.Format("The rule ""{0}"" is not valid at ""{1}"". Save it anyway?", bad.Item1, bad.Item2))
     End Function
 
     Protected Function Ask(question As String) As Boolean
@@ -128,15 +123,40 @@ Public Class OptWindow
     End Function
 
     ''' <summary>
-    ''' Moves a condition one place up (-1) or down (+1) and keeps it selected; the solver applies
-    ''' the conditions in this order.
+    ''' The condition Add appends to the conditions grid dgConds; each window with one gives its own.
     ''' </summary>
-    Protected Sub MoveItem(Of T)(items As ObservableCollection(Of T), item As T, delta As Integer)
-        Dim i = items.IndexOf(item)
-        If i < 0 OrElse i + delta < 0 OrElse i + delta >= items.Count Then Return
+    Protected Overridable Function NewCond() As Object
+        Return Nothing
+    End Function
+
+    Private ReadOnly Property Conds As DataGrid
+        Get
+            Return DirectCast(FindName("dgConds"), DataGrid)
+        End Get
+    End Property
+
+    Protected Sub Add_Click(sender As Object, e As RoutedEventArgs)
         CommitEdits()
-        items.Move(i, i + delta)
-        DirectCast(FindName("dgConds"), DataGrid).SelectedItem = item
+        DirectCast(Conds.ItemsSource, IList).Add(NewCond())
+    End Sub
+
+    Protected Sub Remove_Click(sender As Object, e As RoutedEventArgs)
+        CommitEdits()
+        If Conds.SelectedItem IsNot Nothing Then DirectCast(Conds.ItemsSource, IList).Remove(Conds.SelectedItem)
+    End Sub
+
+    ''' <summary>
+    ''' Moves the chosen condition one place up (Tag -1) or down (Tag 1) and keeps it selected; the
+    ''' solver applies the conditions in this order.
+    ''' </summary>
+    Protected Sub Move_Click(sender As Object, e As RoutedEventArgs)
+        Dim items = DirectCast(Conds.ItemsSource, IList), item = Conds.SelectedItem
+        Dim i = items.IndexOf(item), j = i + CInt(DirectCast(sender, Button).Tag)
+        If i < 0 OrElse j < 0 OrElse j >= items.Count Then Return
+        CommitEdits()
+        items.RemoveAt(i)
+        items.Insert(j, item)
+        Conds.SelectedItem = item
     End Sub
 End Class
 

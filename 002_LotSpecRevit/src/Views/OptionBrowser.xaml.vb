@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports System.Windows
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
@@ -11,17 +10,11 @@ Namespace Views
 ''' raise its event; the handler rebuilds OptionTools and clears WaitingForRevit.
 ''' </summary>
 Public Class OptionBrowser
-    Implements INotifyPropertyChanged
-
     Private tools As ObservableCollection(Of OptionTool)
     Private scope As String = ""
-    Private waiting As Boolean
-
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Public m_Handler As OptionBrowserHandler
     Public m_ExEvent As ExternalEvent
-    Public Property lspecFile As String
     Public Property Categories As ObservableCollection(Of CategoryModel)
     Public Property SelOptionTool As OptionTool
     Public Property SelOptionTools As New ObservableCollection(Of OptionTool)
@@ -47,7 +40,7 @@ Public Class OptionBrowser
         End Get
         Set(value As ObservableCollection(Of OptionTool))
             tools = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(OptionTools)))
+            Notify(NameOf(OptionTools))
         End Set
     End Property
 
@@ -57,20 +50,7 @@ Public Class OptionBrowser
         End Get
         Set(value As String)
             scope = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(SearchScope)))
-        End Set
-    End Property
-
-    ''' <summary>
-    ''' True while a request waits for Revit; the window takes no input meanwhile.
-    ''' </summary>
-    Public Property WaitingForRevit As Boolean
-        Get
-            Return waiting
-        End Get
-        Set(value As Boolean)
-            waiting = value
-            pnlMain.IsEnabled = Not value
+            Notify(NameOf(SearchScope))
         End Set
     End Property
 
@@ -83,16 +63,10 @@ Public Class OptionBrowser
     ''' the chosen tools.
     ''' </summary>
     Private Sub MakeRequest(r As OptionBrowserRequest, Optional selElemsOnly As Boolean = False)
-        If waiting Then Return
-        m_Handler.request = r
+        If WaitingForRevit Then Return
         m_Handler.vOptionBrowser = Me
         m_Handler.EditSelElemsOnly = selElemsOnly
-        WaitingForRevit = True
-        m_ExEvent.Raise()
-    End Sub
-
-    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-        DataContext = Me
+        Raise(m_Handler, m_ExEvent, r)
     End Sub
 
     Private Sub OptionTools_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs)
@@ -112,7 +86,7 @@ Public Class OptionBrowser
         If SelOptionTool IsNot Nothing Then MakeRequest(OptionBrowserRequest.EditOptionTool)
     End Sub
 
-    Private Sub Remove_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub RemoveTools_Click(sender As Object, e As RoutedEventArgs)
         If SelOptionTools.Count > 0 Then MakeRequest(OptionBrowserRequest.RemoveOptionTool)
     End Sub
 

@@ -99,8 +99,8 @@ Namespace Views
             Using t As New Transaction(doc, "Save View Settings")
                 t.Start()
                 For Each vs In ViewSettings
-                    Mark(vs.View, solve, vs.IsSolveView)
-                    Mark(vs.View, export, vs.IsExportView)
+                    SettingTools.Mark(vs.View, solve, vs.IsSolveView)
+                    SettingTools.Mark(vs.View, export, vs.IsExportView)
                     Dim codes As IList(Of String) = If(vs.OptionSets, "").Split(","c).Select(Function(c) c.Trim).Where(Function(c) c <> "").ToList
                     Dim ent = vs.View.GetEntity(sets)
                     If codes.Count > 0 Then
@@ -118,16 +118,6 @@ Namespace Views
             SettingTools.SaveElemIdProjectSetting(doc, MySchemas.PrimarySolveViewSchema, SelPrimarySolveView?.View?.Id)
             SettingTools.SaveElemIdProjectSetting(doc, MySchemas.ExportDWGSettingsSchema, SelDWGExportSetup?.Element?.Id)
             If reload Then RefreshViewSettings()
-        End Sub
-
-        ''' <summary>Sets or removes a fieldless marker entity.</summary>
-        Private Shared Sub Mark(elem As Element, schema As Schema, marked As Boolean)
-            If marked = elem.GetEntity(schema).IsValid Then Return
-            If marked Then
-                elem.SetEntity(New Entity(schema))
-            Else
-                elem.DeleteEntity(schema)
-            End If
         End Sub
 
         ''' <summary>Bound once EditSettings has filled the values.</summary>
