@@ -32,7 +32,7 @@ Public Module DispatchTools
 
     ''' <summary>Every job of the queue: queued, running, completed, then failed ones.</summary>
     Public Function GetDispatchNotes(queue As DirectoryInfo) As List(Of DispatchNote)
-        Dim notes = ReadNotes(queue, "Queued")
+        Dim notes = ReadNotes(queue, "Queued").ToList()
         Dim running As New DirectoryInfo(Path.Combine(queue.FullName, RunningFolder))
         If running.Exists Then
             For Each d In running.GetDirectories()
@@ -87,19 +87,19 @@ Public Module DispatchTools
         Return True
     End Function
 
-    ''' <summary>The notes in dir, oldest first; a note that cannot be read (still being written, malformed) is left out.</summary>
-    Private Function ReadNotes(dir As DirectoryInfo, status As String) As List(Of DispatchNote)
-        Dim notes As New List(Of DispatchNote)
-        If dir Is Nothing OrElse Not Directory.Exists(dir.FullName) Then Return notes
+    ''' <summary>The notes in dir, oldest first, read as they are taken; a note that cannot be read (still being written, malformed) is left out.</summary>
+    Private Iterator Function ReadNotes(dir As DirectoryInfo, status As String) As IEnumerable(Of DispatchNote)
+        If dir Is Nothing OrElse Not Directory.Exists(dir.FullName) Then Return
         For Each fi In dir.GetFiles("*.xml").OrderBy(Function(f) f.LastWriteTimeUtc).ThenBy(Function(f) f.Name)
+            Dim note As DispatchNote = Nothing
             Try
-                Dim note = ReadNote(fi)
+                note = ReadNote(fi)
                 note.Status = status
-                notes.Add(note)
             Catch ex As Exception
+                Continue For
             End Try
+            Yield note
         Next
-        Return notes
     End Function
 
     Private Function ReadNote(fi As FileInfo) As DispatchNote

@@ -48,3 +48,18 @@ Public Class SelDoorWindowFilter
         Return True
     End Function
 End Class
+
+''' <summary>
+''' Limits PickObject to reference planes (the scope box option's from/to points).
+''' </summary>
+Public Class SelReferencePlaneFilter
+    Implements ISelectionFilter
+
+    Public Function AllowElement(elem As Element) As Boolean Implements ISelectionFilter.AllowElement
+        Return TypeOf elem Is ReferencePlane
+    End Function
+
+    Public Function AllowReference(r As Reference, p As XYZ) As Boolean Implements ISelectionFilter.AllowReference
+        Return True
+    End Function
+End Class

@@ -24,16 +24,7 @@ Public Module SettingTools
     End Function
 
     Public Sub SaveAppSetting(key As String, value As String)
-        Dim AppSettingsFile = LotSpecDefaults.AppSettingsFile
-        Dim x = If(File.Exists(AppSettingsFile), XDocument.Load(AppSettingsFile), New XDocument(New XElement("LotSpecSettings")))
-        Dim e = x.Root.Elements("Setting").FirstOrDefault(Function(s) CStr(s.Attribute("Key")) = key)
-        If e Is Nothing Then
-            e = New XElement("Setting", New XAttribute("Key", key))
-            x.Root.Add(e)
-        End If
-        e.SetAttributeValue("Value", If(value, ""))
-        Directory.CreateDirectory(Path.GetDirectoryName(AppSettingsFile))
-        x.Save(AppSettingsFile)
+        LotSpecDefaults.SaveAppSetting(key, value)
     End Sub
 
 #End Region
@@ -46,13 +37,20 @@ Public Module SettingTools
     Private Sub SaveEntity(doc As Document, elem As Element, schema As Schema, ent As Entity, name As String)
         Using t As New Transaction(doc, name)
             t.Start()
-            If ent Is Nothing Then
-                If elem.GetEntity(schema).IsValid Then elem.DeleteEntity(schema)
-            Else
-                elem.SetEntity(ent)
-            End If
+            SetOrDelete(elem, schema, ent)
             t.Commit()
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Stores ent on elem, or removes elem's entity of schema (if it has one) when ent is Nothing.
+    ''' </summary>
+    Private Sub SetOrDelete(elem As Element, schema As Schema, ent As Entity)
+        If ent IsNot Nothing Then
+            elem.SetEntity(ent)
+        ElseIf elem.GetEntity(schema).IsValid Then
+            elem.DeleteEntity(schema)
+        End If
     End Sub
 
     Private Function ValueEntity(Of T)(schema As Schema, value As T) As Entity
@@ -229,12 +227,8 @@ Public Module SettingTools
     ''' <summary>
     ''' Sets or removes a fieldless marker entity.
     ''' </summary>
-    Private Sub Mark(elem As Element, schema As Schema, marked As Boolean)
-        If marked Then
-            If Not elem.GetEntity(schema).IsValid Then elem.SetEntity(New Entity(schema))
-        ElseIf elem.GetEntity(schema).IsValid Then
-            elem.DeleteEntity(schema)
-        End If
+    Friend Sub Mark(elem As Element, schema As Schema, marked As Boolean)
+        If marked <> elem.GetEntity(schema).IsValid Then SetOrDelete(elem, schema, If(marked, New Entity(schema), Nothing))
     End Sub
 
     ''' <summary>
@@ -336,23 +330,14 @@ Public Module SettingTools
                 SetTypeId(vm.View, MySchemas.AutoDimInteriorTypeSchema, If(c, vm.AutoDimInteriorType, Nothing))
                 SetTypeId(vm.View, MySchemas.AutoDimOpeningTypeSchema, If(c, vm.AutoDimOpeningType, Nothing))
                 SetTypeId(vm.View, MySchemas.AutoDimWallTypeSchema, If(c, vm.AutoDimWallType, Nothing))
-                Dim spacing = SpacingEntity(If(c, vm.AutoDimSpacing, Nothing))
-                If spacing IsNot Nothing Then
-                    vm.View.SetEntity(spacing)
-                ElseIf vm.View.GetEntity(MySchemas.AutoDimSpacingSchema).IsValid Then
-                    vm.View.DeleteEntity(MySchemas.AutoDimSpacingSchema)
-                End If
+                SetOrDelete(vm.View, MySchemas.AutoDimSpacingSchema, SpacingEntity(If(c, vm.AutoDimSpacing, Nothing)))
             Next
             t.Commit()
         End Using
     End Sub
 
     Private Sub SetTypeId(v As View, schema As Schema, dimType As DimensionType)
-        If dimType IsNot Nothing Then
-            v.SetEntity(ValueEntity(schema, dimType.Id))
-        ElseIf v.GetEntity(schema).IsValid Then
-            v.DeleteEntity(schema)
-        End If
+        SetOrDelete(v, schema, If(dimType Is Nothing, Nothing, ValueEntity(schema, dimType.Id)))
     End Sub
 
 #End Region
@@ -360,21 +345,15 @@ Public Module SettingTools
 #Region "Master set"
 
     ''' <summary>
-    ''' The saved view mappings; each target parameter is named from template (a view, a
-    ''' ViewModel or any element) when it has that parameter.
+    ''' The saved view mappings (template, which callers pass, is not needed).
     ''' </summary>
     Public Function GetMasterSetViewMapping(doc As Document, template As Object) As List(Of MasterSetViewMap)
         Dim maps As New List(Of MasterSetViewMap)
         Dim ent = doc.ProjectInformation.GetEntity(MySchemas.MasterSetViewMappingSchema)
         If Not ent.IsValid Then Return maps
-        Dim templateElem As Element = If(TryCast(template, ViewModel)?.View, TryCast(template, Element))
         For Each m In ent.Get(Of IList(Of Entity))("ViewMaps")
             Dim map As New MasterSetViewMap With {.SourceValueType = m.Get(Of Integer)("SourceValueType"), .SourceViewType = m.Get(Of Integer)("SourceViewType"),
                                                   .SourceValue = If(m.Get(Of String)("SourceValue"), ""), .TargetParameterId = m.Get(Of Integer)("TargetParameterId")}
-            If templateElem IsNot Nothing Then
-                Dim p = templateElem.Parameters.Cast(Of Parameter).FirstOrDefault(Function(tp) tp.Id.IntegerValue = map.TargetParameterId)
-                If p IsNot Nothing Then map.TargetParameterName = p.Definition.Name
-            End If
             maps.Add(map)
         Next
         Return maps

@@ -33,10 +33,28 @@ Public Module LotSpecDefaults
         Return New DirectoryInfo(Path.GetDirectoryName(doc.PathName))
     End Function
 
+    ''' <summary>The value saved under key in AppSettingsFile, "" when there is none.</summary>
     Public Function GetAppSetting(key As String) As String
         If Not File.Exists(AppSettingsFile) Then Return ""
-        Dim e = XDocument.Load(AppSettingsFile).Root.Elements("Setting").FirstOrDefault(Function(s) CStr(s.Attribute("Key")) = key)
-        Return If(CStr(e?.Attribute("Value")), "")
+        Return If(CStr(AppSetting(XDocument.Load(AppSettingsFile), key)?.Attribute("Value")), "")
+    End Function
+
+    ''' <summary>Saves value under key in AppSettingsFile, creating the file when needed.</summary>
+    Public Sub SaveAppSetting(key As String, value As String)
+        Dim x = If(File.Exists(AppSettingsFile), XDocument.Load(AppSettingsFile), New XDocument(New XElement("LotSpecSettings")))
+        Dim e = AppSetting(x, key)
+        If e Is Nothing Then
+            e = New XElement("Setting", New XAttribute("Key", key))
+            x.Root.Add(e)
+        End If
+        e.SetAttributeValue("Value", If(value, ""))
+        Directory.CreateDirectory(Path.GetDirectoryName(AppSettingsFile))
+        x.Save(AppSettingsFile)
+    End Sub
+
+    ''' <summary>The &lt;Setting Key="key" Value="..."/&gt; element of settings file x, Nothing when absent.</summary>
+    Private Function AppSetting(x As XDocument, key As String) As XElement
+        Return x.Root.Elements("Setting").FirstOrDefault(Function(s) CStr(s.Attribute("Key")) = key)
     End Function
 
     ''' <summary>Full path of the project's lotspec.xml (which may not exist yet).</summary>

@@ -1,6 +1,5 @@
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
-Imports LotSpec.Common.Models
 Imports LotSpec.Revit.Enums
 
 Namespace Models
@@ -43,10 +42,6 @@ Public Class ExtOpeningAutoDim
             If c.SelView IsNot Nothing Then c.ViewName = c.SelView.Name
         Next
     End Sub
-
-    Public Function FindDuplicate(l As List(Of ExtOpeningAutoDim), doc As Document, ps As ProjectSettings) As ExtOpeningAutoDim
-        Return FindDuplicateIn(l, doc, ps)
-    End Function
 
     Protected Overrides Function SameAs(o As ObjectOptBase) As Boolean
         Return SameItems(Conditions, DirectCast(o, ExtOpeningAutoDim).Conditions,

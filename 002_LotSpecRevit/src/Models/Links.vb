@@ -5,14 +5,12 @@ Namespace Models
 ''' <summary>
 ''' One master set view mapping (MasterSetViewMapSchema): for source views of SourceViewType, a
 ''' value (of kind SourceValueType) that goes into the target view's parameter TargetParameterId.
-''' TargetParameterName is that parameter's name on the mapping template, "" when unknown.
 ''' </summary>
 Public Class MasterSetViewMap
     Public Property SourceValueType As Integer
     Public Property SourceViewType As Integer
     Public Property SourceValue As String = ""
     Public Property TargetParameterId As Integer
-    Public Property TargetParameterName As String = ""
 End Class
 
 ''' <summary>

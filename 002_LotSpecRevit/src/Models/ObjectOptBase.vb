@@ -20,7 +20,7 @@ Public MustInherit Class ObjectOptBase
     ''' The first option in l that stores the same option. Given doc and ps (label grouping), it
     ''' must also hold an element close enough to Elem to share one label.
     ''' </summary>
-    Protected Function FindDuplicateIn(Of T As ObjectOptBase)(l As List(Of T), doc As Document, ps As ProjectSettings) As T
+    Public Function FindDuplicate(Of T As ObjectOptBase)(l As List(Of T), doc As Document, ps As ProjectSettings) As T
         For Each o In l
             If Not SameAs(o) Then Continue For
             If doc Is Nothing OrElse ps Is Nothing Then Return o

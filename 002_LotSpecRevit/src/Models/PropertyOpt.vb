@@ -1,6 +1,5 @@
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
-Imports LotSpec.Common.Models
 
 Namespace Models
 ''' <summary>
@@ -36,10 +35,6 @@ Public Class PropertyOpt
             c.LoadSelection(Properties)
         Next
     End Sub
-
-    Public Function FindDuplicate(l As List(Of PropertyOpt), doc As Document, ps As ProjectSettings) As PropertyOpt
-        Return FindDuplicateIn(l, doc, ps)
-    End Function
 
     ''' <summary>
     ''' Options are only shared within one category, because the editor offers the parameters of

@@ -1,6 +1,5 @@
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
-Imports LotSpec.Common.Models
 
 Namespace Models
 ''' <summary>
@@ -21,10 +20,6 @@ Public Class TextOpt
         Me.Elem = elem
         Conditions = New ObservableCollection(Of TextOptCond) From {New TextOptCond(Me, "")}
     End Sub
-
-    Public Function FindDuplicate(l As List(Of TextOpt), doc As Document, ps As ProjectSettings) As TextOpt
-        Return FindDuplicateIn(l, doc, ps)
-    End Function
 
     Protected Overrides Function SameAs(o As ObjectOptBase) As Boolean
         Return SameItems(Conditions, DirectCast(o, TextOpt).Conditions,

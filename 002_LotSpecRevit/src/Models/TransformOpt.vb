@@ -1,6 +1,5 @@
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
-Imports LotSpec.Common.Models
 
 Namespace Models
 ''' <summary>
@@ -21,10 +20,6 @@ Public Class TransformOpt
     Public Sub New()
         Conditions.Add(New TransformOptCond(Me, ""))
     End Sub
-
-    Public Function FindDuplicate(l As List(Of TransformOpt), doc As Document, ps As ProjectSettings) As TransformOpt
-        Return FindDuplicateIn(l, doc, ps)
-    End Function
 
     Protected Overrides Function SameAs(o As ObjectOptBase) As Boolean
         Return SameItems(Conditions, DirectCast(o, TransformOpt).Conditions,

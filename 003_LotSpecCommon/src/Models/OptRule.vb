@@ -4,15 +4,17 @@ Namespace Models
     ''' </summary>
     Public Class OptRule
         Private ReadOnly _rule As String
-        Private ReadOnly _codes As Dictionary(Of String, String)
+        ''' <summary>lotspec.xml's codes, read from the given document or file when GetRuleString first needs them.</summary>
+        Private ReadOnly _codes As Lazy(Of Dictionary(Of String, String))
 
         Public Sub New(x As XDocument, rule As String)
             _rule = If(rule, "")
-            _codes = LotSpecXml.GetCodes(x)
+            _codes = New Lazy(Of Dictionary(Of String, String))(Function() LotSpecXml.GetCodes(x))
         End Sub
 
         Public Sub New(lspecFile As String, rule As String)
-            Me.New(LotSpecXml.GetXdoc(lspecFile), rule)
+            _rule = If(rule, "")
+            _codes = New Lazy(Of Dictionary(Of String, String))(Function() LotSpecXml.GetCodes(LotSpecXml.GetXdoc(lspecFile)))
         End Sub
 
         ''' <summary>
@@ -41,8 +43,8 @@ Namespace Models
                 If sb.Length > 0 AndAlso token <> ")" AndAlso sb(sb.Length - 1) <> "("c Then sb.Append(" ")
                 If RuleParser.IsWord(token) Then
                     sb.Append(token.ToUpperInvariant())
-                ElseIf _codes.ContainsKey(token) Then
-                    sb.Append(_codes(token))
+                ElseIf _codes.Value.ContainsKey(token) Then
+                    sb.Append(_codes.Value(token))
                 Else
                     sb.Append(token)
                 End If
