@@ -64,6 +64,13 @@ Public MustInherit Class ModelTest
         ExtApp.thisApp.sl = New Models.SolveLog(SolveRequest.None)
     End Sub
 
+    ''' <summary>Attaches ExtApp.CheckWarnings to the application's FailuresProcessing, as OnStartup does.</summary>
+    Protected Sub AttachCheckWarnings()
+        Dim ca As New Autodesk.Revit.ApplicationServices.ControlledApplication(doc.Application)
+        Dim check = GetType(ExtApp).GetMethod("CheckWarnings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        AddHandler ca.FailuresProcessing, CType(check.CreateDelegate(GetType(EventHandler(Of Events.FailuresProcessingEventArgs)), ExtApp.thisApp), EventHandler(Of Events.FailuresProcessingEventArgs))
+    End Sub
+
     Protected Sub Edit(change As Action)
         Using t As New Transaction(doc, "Test")
             t.Start()

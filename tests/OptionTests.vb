@@ -200,7 +200,14 @@ Public Class OptionTests
         Pick(po.Conditions(0), po.Properties, FrameMaterial)
         po.Conditions(0).OptValue = "Oak"
         ProjectTools.SavePropertyOptions(doc, po)
-        Assert.Equal(2, ProjectTools.GetOptionRuleErrorCount(doc, lspec))
+        ' An opening auto-dimension condition needs no rule; an unknown code is still an error.
+        Dim plan = Add(New ViewPlan With {.Name = "Level 1"})
+        Dim eoad = ProjectTools.GetDistinctExtOpeningAutoDims(doc, {AddDoor(10)}.ToList()).Single()
+        eoad.Conditions(0).ViewId = plan.Id
+        eoad.Conditions.Add(New ExtOpeningAutoDimCond(eoad, "B9") With {.ViewId = plan.Id})
+        eoad.PrepareForEdit(doc)
+        ProjectTools.SaveExtOpeningAutoDims(doc, eoad)
+        Assert.Equal(3, ProjectTools.GetOptionRuleErrorCount(doc, lspec))
     End Sub
 
     <Fact>

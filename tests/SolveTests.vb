@@ -389,6 +389,35 @@ Public Class SolveTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub SolveHandlerDeletesWarningsWithoutResolutionsOnlyWithTheProjectSetting()
+        AttachCheckWarnings()
+        Dim x = XDocument.Load(lspec)
+        x.Root.Add(<SolveRoutines><SolveRoutine Phase="PostSolve_PreMirror" Type="DocumentMacro" Path="LotSpec/Warn"/></SolveRoutines>)
+        x.Save(lspec)
+        Dim warn = New Autodesk.Revit.DB.FailureMessage(New FailureDefinitionId(Guid.Empty), FailureSeverity.Warning, "Walls overlap.")
+        MacroManager.GetMacroManager(doc).AddModule("LotSpec").AddMacro("Warn", Sub() Edit(Sub() doc.PostFailure(warn)))
+        doc.Save()
+        For Each ignore In {True, False}
+            LotSpecXml.SaveProjectSettings(lspec, New ProjectSettings With {.IgnoreWarningsWithoutResolutions = ignore})
+            RunHandler(New SolveHandler With {.request = SolveRequest.SolveProject, .SolveFilePath = doc.PathName, .OptSels = Picks("A1"), .ExecRoutines = True})
+            Assert.False(ExtApp.thisApp.IgnoreWarningsWithoutResolutions)
+        Next
+        ' Deleted in the first run, kept in the second.
+        Assert.Equal({warn}, doc.GetWarnings())
+    End Sub
+
+    <Fact>
+    Public Sub ASolveRunWithAnUnreadableLotSpecXmlEndsWithAnErrorRecord()
+        File.WriteAllText(lspec, "not xml")
+        Dim records = RunHandler(New SolveHandler With {.request = SolveRequest.SolveOptionSets,
+            .ProjectFiles = {New ProjectFile("Master.rvt", "Master", "", "", "1")}.ToList()})
+
+        Assert.Equal("Errors", records.Single().Status)
+        Assert.StartsWith("Error solving: ", records.Single().Log.LotSpecFailureMessages.Single().Message)
+        Assert.Null(ExtApp.thisApp.sl)
+    End Sub
+
     ''' <summary>Runs h on this project's lotspec.xml as Revit's idle event does; gives the records it finishes with.</summary>
     Private Function RunHandler(h As SolveHandler) As List(Of SolveRecord)
         Dim records As List(Of SolveRecord) = Nothing

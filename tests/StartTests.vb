@@ -104,9 +104,7 @@ Public Class StartTests
     <Fact>
     Public Sub FailuresAreLoggedAndRollBackFailuresUndoesTheChange()
         StartApp()
-        Dim ca As New Autodesk.Revit.ApplicationServices.ControlledApplication(doc.Application)
-        Dim check = GetType(ExtApp).GetMethod("CheckWarnings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        AddHandler ca.FailuresProcessing, CType(check.CreateDelegate(GetType(EventHandler(Of Events.FailuresProcessingEventArgs)), ExtApp.thisApp), EventHandler(Of Events.FailuresProcessingEventArgs))
+        AttachCheckWarnings()
         Dim overlap = Function(w As Wall) New FailureMessage(New FailureDefinitionId(Guid.Empty), FailureSeverity.Warning, "Walls overlap.").SetFailingElements({w.Id})
         Dim addWarned = Function()
                             Dim w As New Wall()

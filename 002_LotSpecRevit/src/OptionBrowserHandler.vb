@@ -672,7 +672,7 @@ Public Class OptionBrowserHandler
                 Next
                 If IncludeCondition(extOpeningAutoDimString) = False Then Continue For
                 Dim hasErrRtrn As Boolean = False
-                For Each extOpeningAutoDimCond As ExtOpeningAutoDimCond In autoDimOpt.Conditions
+                For Each extOpeningAutoDimCond As ExtOpeningAutoDimCond In autoDimOpt.Conditions.Where(Function(c) Not String.IsNullOrEmpty(c.Rule))
                     Dim condRule As New OptRule(lsXDoc, extOpeningAutoDimCond.Rule)
                     Dim partInvalid = condRule.ValidRule(lsXDoc)
                     If partInvalid IsNot Nothing Then

@@ -576,7 +576,7 @@ Public Module ProjectTools
             Dim opt = SolveTools.GetExtOpeningAutoDim(doc, elem)
             If ErrorsOnly Then
                 Dim CondError As Boolean = False
-                For Each cond In opt.Conditions
+                For Each cond In opt.Conditions.Where(Function(c) Not String.IsNullOrEmpty(c.Rule))
                     Dim optRule = New OptRule(xstring, cond.Rule)
                     Dim ruleError = optRule.ValidRule(xstring)
                     If ruleError IsNot Nothing Then
@@ -1974,7 +1974,7 @@ Public Module ProjectTools
 
         Dim eoads As New List(Of ExtOpeningAutoDim)
         For Each eoad In SolveTools.GetExtOpeningAutoDims(doc, Nothing)
-            For Each cond In eoad.Conditions
+            For Each cond In eoad.Conditions.Where(Function(c) Not String.IsNullOrEmpty(c.Rule))
                 Dim optRule = New OptRule(xdoc, cond.Rule)
                 Dim ruleError = optRule.ValidRule(xdoc)
                 If ruleError IsNot Nothing Then RuleErrorCount += 1

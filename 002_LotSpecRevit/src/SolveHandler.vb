@@ -37,18 +37,28 @@ Public Class SolveHandler
 
     Public Sub Execute(app As UIApplication) Implements IExternalEventHandler.Execute
         Dim records As New List(Of SolveRecord)
-        Select Case request
-            Case SolveRequest.SolveProject
-                records.Add(SolveCopy(app, Nothing, SolveFilePath, New List(Of OptSel)(OptSels), Nothing, Nothing, False, Nothing))
-            Case SolveRequest.PreviewSolve
-                records.Add(PreviewSolve(app.ActiveUIDocument))
-            Case SolveRequest.SolveMultipleProjects
-                records = SolveMultipleProjects(app)
-            Case SolveRequest.SolveOptionSets
-                records = SolveOptionSets(app)
-        End Select
+        Try
+            ' Read by ExtApp.CheckWarnings during the solve; reset below.
+            ExtApp.thisApp.IgnoreWarningsWithoutResolutions = LotSpecXml.GetProjectSettings(lspecFile).IgnoreWarningsWithoutResolutions
+            Select Case request
+                Case SolveRequest.SolveProject
+                    records.Add(SolveCopy(app, Nothing, SolveFilePath, New List(Of OptSel)(OptSels), Nothing, Nothing, False, Nothing))
+                Case SolveRequest.PreviewSolve
+                    records.Add(PreviewSolve(app.ActiveUIDocument))
+                Case SolveRequest.SolveMultipleProjects
+                    SolveMultipleProjects(app, records)
+                Case SolveRequest.SolveOptionSets
+                    SolveOptionSets(app, records)
+            End Select
+        Catch ex As Exception
+            ' The run ends as a finished one does, with the failure in a record of its own.
+            Dim rec = NewRecord(lspecFile, If(OptSels, New List(Of OptSel)))
+            Fail("Error solving", ex)
+            records.Add(Done(rec))
+        End Try
         ' Cleared so that later transactions are not logged into the last copy's log.
         ExtApp.thisApp.sl = Nothing
+        ExtApp.thisApp.IgnoreWarningsWithoutResolutions = False
         request = SolveRequest.None
         History.AddRange(records)
         Finished?.Invoke(records)
@@ -58,24 +68,21 @@ Public Class SolveHandler
     ''' Solves each project file for OptSels into SOLVED\&lt;solved name&gt;-SOLVED.rvt beside
     ''' lotspec.xml.
     ''' </summary>
-    Public Function SolveMultipleProjects(app As UIApplication) As List(Of SolveRecord)
-        Dim records As New List(Of SolveRecord)
+    Public Sub SolveMultipleProjects(app As UIApplication, records As List(Of SolveRecord))
         Dim solvedDir = Path.Combine(Path.GetDirectoryName(lspecFile), LotSpecDefaults.SolvedCategory)
         For Each pf In ProjectFiles
             Dim solvedName = If(String.IsNullOrEmpty(pf.SolvedFileName), pf.FileName, pf.SolvedFileName)
             Dim target = Path.Combine(solvedDir, solvedName & LotSpecDefaults.SolvedExtension & ".rvt")
             records.Add(SolveCopy(app, SourceFile(pf), target, New List(Of OptSel)(OptSels), Nothing, pf, True, Nothing))
         Next
-        Return records
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Solves each project file for each option set (the default set's options plus the set's
     ''' own, as the server does) into OPTION SETS\&lt;code&gt;\&lt;name&gt;-&lt;code&gt;.rvt beside the
     ''' project file. The solve exports the set's views; X-RAY goes to OPTION SETS XRAY.
     ''' </summary>
-    Public Function SolveOptionSets(app As UIApplication) As List(Of SolveRecord)
-        Dim records As New List(Of SolveRecord)
+    Public Sub SolveOptionSets(app As UIApplication, records As List(Of SolveRecord))
         Dim defaults = LotSpecXml.GetDefaultOptSetOptSels(lspecFile, True)
         For Each pf In ProjectFiles
             Dim src = SourceFile(pf)
@@ -87,8 +94,7 @@ Public Class SolveHandler
                 records.Add(SolveCopy(app, src, target, opts, ost, pf, True, Path.Combine(dir, LotSpecDefaults.OptionSetsXrayCategory)))
             Next
         Next
-        Return records
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The project file's model: FilePath (relative to lotspec.xml's folder unless rooted), or

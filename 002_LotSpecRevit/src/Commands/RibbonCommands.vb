@@ -210,7 +210,7 @@ Namespace Commands
                 TaskDialog.Show("LotSpec", "Workset options need a workshared project.")
                 Return Result.Succeeded
             End If
-            Dim win As New Views.WorksetOptions(ProjectTools.GetWorksets(doc))
+            Dim win As New Views.WorksetOptions(ProjectTools.GetWorksets(doc)) With {.lspecFile = LotSpecDefaults.GetLotSpecXML(doc)}
             Dim helper As New WindowInteropHelper(win) With {.Owner = uiApp.MainWindowHandle}
             If win.ShowDialog() = True Then
                 Dim errorMsg As String = ""

@@ -21,6 +21,7 @@ Namespace Autodesk.Revit.DB
         Friend Worksets As New List(Of Workset)
         Friend OpenTransaction As Transaction
         Friend DocMacros As Macros.MacroManager
+        Friend ReadOnly Warnings As New List(Of FailureMessage)
 
         Public Property PathName As String = ""
         Public Property IsModelInCloud As Boolean = False
@@ -163,6 +164,11 @@ Namespace Autodesk.Revit.DB
             EnsureModifiable()
             OpenTransaction.Failures.Add(message)
         End Sub
+
+        ''' <summary>The warnings that committed transactions kept.</summary>
+        Public Function GetWarnings() As IList(Of FailureMessage)
+            Return Warnings.ToList()
+        End Function
 
         Friend Function TakeSnapshot() As Dictionary(Of Integer, Element)
             Return live.ToDictionary(Function(kv) kv.Key, Function(kv) kv.Value.Snapshot())

@@ -1,7 +1,8 @@
 ' Stand-in for the Revit API (Autodesk.Revit.DB.Transaction, TransactionGroup and the failure
 ' classes). Start takes a snapshot of the element store; RollBack, or Dispose while still started,
 ' puts it back. Commit runs the application's FailuresProcessing event when failures were posted;
-' a ProceedWithRollBack result or an unresolved error rolls the transaction back.
+' a ProceedWithRollBack result or an unresolved error rolls the transaction back; the warnings left stay with
+' the document (GetWarnings).
 Imports Autodesk.Revit.DB.Events
 
 Namespace Autodesk.Revit.DB
@@ -40,6 +41,7 @@ Namespace Autodesk.Revit.DB
                         Failures.Any(Function(f) f.GetSeverity() = FailureSeverity.Error) Then
                     Return RollBack()
                 End If
+                doc.Warnings.AddRange(Failures)
             End If
             doc.OpenTransaction = Nothing
             Status = TransactionStatus.Committed
