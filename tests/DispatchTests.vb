@@ -1,3 +1,5 @@
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
 Imports LotSpec.Common
 Imports LotSpec.Revit
 
@@ -79,4 +81,51 @@ Public Class DispatchTests
         Assert.Equal("GONE", items(1).OptSet.Code)
         Assert.Empty(items(1).OptSet.OptSels)
     End Sub
+
+    ''' <summary>
+    ''' The server's Idling, as Revit raises it: it always asks to be raised again, and raises the
+    ''' solve event only with a saved model active, at most once in a few seconds.
+    ''' </summary>
+    <Fact>
+    Public Sub ServerPollsTheQueueOnlyWithASavedModelActive()
+        Dim settingsFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LotSpec", "LotSpecRevitServer.settings.xml")
+        Dim saved = If(File.Exists(settingsFile), File.ReadAllText(settingsFile), Nothing)
+        Try
+            queue.Create()
+            Directory.CreateDirectory(Path.GetDirectoryName(settingsFile))
+            Call <Settings><DispatchQueueFolder><%= queue.FullName %></DispatchQueueFolder></Settings>.Save(settingsFile)
+            Dim server As New Server.ExtApp()
+            Dim raised As New RecordingHandler()
+            Dim field = Function(name As String) GetType(Server.ExtApp).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            field("solveEvent").SetValue(server, ExternalEvent.Create(raised))
+            Dim idle = Function(ui As UIApplication, afterAWhile As Boolean)
+                           If afterAWhile Then field("lastRaised").SetValue(server, Date.MinValue)
+                           Dim e As New Events.IdlingEventArgs()
+                           GetType(Server.ExtApp).GetMethod("Idling", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(server, {ui, e})
+                           Return e.RaiseWithoutDelay
+                       End Function
+            Dim app As New Autodesk.Revit.ApplicationServices.Application()
+            Assert.True(idle(New UIApplication(app), True))
+            Assert.True(idle(New UIApplication(New Document("", app)), True))
+            Assert.Equal(0, raised.Count)
+            Dim session = New UIApplication(New Document(Path.Combine(dir, "Server.rvt"), app))
+            Assert.True(idle(session, True) And idle(session, False))
+            Assert.Equal(1, raised.Count)
+        Finally
+            If saved Is Nothing Then File.Delete(settingsFile) Else File.WriteAllText(settingsFile, saved)
+        End Try
+    End Sub
+
+    Private Class RecordingHandler
+        Implements IExternalEventHandler
+        Public Count As Integer
+
+        Public Sub Execute(app As UIApplication) Implements IExternalEventHandler.Execute
+            Count += 1
+        End Sub
+
+        Public Function GetName() As String Implements IExternalEventHandler.GetName
+            Return "Recording"
+        End Function
+    End Class
 End Class

@@ -4,14 +4,16 @@ Imports LotSpec.Common
 
 ''' <summary>
 ''' The solve server's start, for a Revit session that does nothing else: it shows the status
-''' pane and, whenever Revit is idle and the dispatch queue folder (ServerTools setting) exists,
-''' raises IdleSolveHandler's external event, which solves the next queued job.
+''' pane and, while Revit is idle with a saved model active and the dispatch queue folder
+''' (ServerTools setting) exists, raises IdleSolveHandler's external event every few seconds; each
+''' time it solves the next queued job.
 ''' </summary>
 Public Class ExtApp
     Implements IExternalApplication
 
     Public Shared dpServer As ServerPanel
     Private solveEvent As ExternalEvent
+    Private lastRaised As Date = Date.MinValue
 
     Public Function OnStartup(ui As UIControlledApplication) As Result Implements IExternalApplication.OnStartup
         dpServer = New ServerPanel
@@ -24,6 +26,12 @@ Public Class ExtApp
     End Function
 
     Private Sub Idling(sender As Object, e As Events.IdlingEventArgs)
+        ' Revit raises Idling again only after user input unless asked; the server polls unattended.
+        e.SetRaiseWithoutDelay()
+        If Date.Now - lastRaised < TimeSpan.FromSeconds(5) Then Return
+        lastRaised = Date.Now
+        Dim uidoc = CType(sender, UIApplication).ActiveUIDocument
+        If uidoc Is Nothing OrElse String.IsNullOrEmpty(uidoc.Document.PathName) Then Return
         If Directory.Exists(ServerTools.GetSetting("DispatchQueueFolder")) Then solveEvent.Raise()
     End Sub
 

@@ -122,6 +122,7 @@ Public Class IdleSolveHandler
                         'Reset active view.
                         uiApp.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
 
+                        SetSolveLog(New SolveLog(SolveRequest.SolveProject))
                         SolveTools.SolveProject(docSolve, xmlFilePath, opts, isMirror, False, Nothing, Nothing, New List(Of ViewModel))
 
                         '' Export views
@@ -403,6 +404,7 @@ Public Class IdleSolveHandler
                             uiApp.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
 
 
+                            SetSolveLog(New SolveLog(SolveRequest.SolveOptionSets))
                             SolveTools.SolveProject(docSolve, fiXml, optSels, False, False, item.OptSet, New ProjectFile(fiProjFile.FullName, Path.GetFileNameWithoutExtension(fiProjFile.Name), "", "", ""), asExports)
 
                             docSolve.Save()
@@ -453,8 +455,18 @@ Public Class IdleSolveHandler
             End If
         Catch ex As Exception
             DispatchTools.FailJob(note, diQueue, ex.Message)
+        Finally
+            SetSolveLog(Nothing)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Gives the next solve its own log, as SolveHandler does for each copy (Nothing clears it).
+    ''' The LotSpec add-in sets thisApp only when it runs licensed in this session.
+    ''' </summary>
+    Private Shared Sub SetSolveLog(log As SolveLog)
+        If LotSpec.Revit.ExtApp.thisApp IsNot Nothing Then LotSpec.Revit.ExtApp.thisApp.sl = log
     End Sub
 
     Private Sub ExportIFCViews(doc As Document, fiSolveFile As FileInfo)

@@ -32,6 +32,13 @@ Namespace Autodesk.Revit.UI.Events
 
     Public Class IdlingEventArgs
         Inherits EventArgs
+
+        ''' <summary>Stand-in record: whether the handler asked to be raised again without waiting for the user.</summary>
+        Public ReadOnly Property RaiseWithoutDelay As Boolean
+
+        Public Sub SetRaiseWithoutDelay()
+            _RaiseWithoutDelay = True
+        End Sub
     End Class
 
     Public Class ViewActivatedEventArgs
