@@ -86,7 +86,10 @@ Public Class StartTests
         Dim saved = If(File.Exists(appFile), File.ReadAllText(appFile), Nothing)
         Try
             doc.IsModelInCloud = True
-            Assert.False(SettingTools.IsLotSpecAvailable(doc)(0))
+            SettingTools.SaveAppSetting("WorkspaceLocation", "")
+            ' Settings and Master Set Settings find no lotspec.xml, then show the guidance.
+            Assert.False(File.Exists(LotSpecDefaults.GetLotSpecXML(doc)))
+            Assert.Equal({False, "Set the workspace location and project folder in 'Cloud Model Settings' first."}, SettingTools.IsLotSpecAvailable(doc))
             SettingTools.SaveAppSetting("WorkspaceLocation", dir)
             SettingTools.SaveGeneralProjectSetting(doc, MySchemas.LotSpecProjectFolderSchema, "Lots")
             Assert.True(SettingTools.IsLotSpecAvailable(doc)(0))

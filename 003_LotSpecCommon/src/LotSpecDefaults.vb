@@ -21,14 +21,16 @@ Public Module LotSpecDefaults
 
     ''' <summary>
     ''' The project folder: the folder of the saved model; for a cloud model, which has no local
-    ''' folder, the project's folder (Cloud Model Settings) in the workspace location.
+    ''' folder, the project's folder (Cloud Model Settings) in the workspace location, or Nothing
+    ''' while neither is set.
     ''' </summary>
     Public Function GetProjectDir(doc As Document) As DirectoryInfo
         If doc.IsModelInCloud Then
             Dim s = Schema.Lookup(ProjectFolderSchemaGuid)
             Dim ent = If(s Is Nothing, Nothing, doc.ProjectInformation.GetEntity(s))
             Dim folder = If(ent IsNot Nothing AndAlso ent.IsValid(), ent.Get(Of String)("Value"), Nothing)
-            Return New DirectoryInfo(Path.Combine(GetAppSetting("WorkspaceLocation"), If(folder, "")))
+            Dim dir = Path.Combine(GetAppSetting("WorkspaceLocation"), If(folder, ""))
+            Return If(dir = "", Nothing, New DirectoryInfo(dir))
         End If
         Return New DirectoryInfo(Path.GetDirectoryName(doc.PathName))
     End Function
@@ -57,8 +59,9 @@ Public Module LotSpecDefaults
         Return x.Root.Elements("Setting").FirstOrDefault(Function(s) CStr(s.Attribute("Key")) = key)
     End Function
 
-    ''' <summary>Full path of the project's lotspec.xml (which may not exist yet).</summary>
+    ''' <summary>Full path of the project's lotspec.xml (which may not exist yet); "" without a project folder.</summary>
     Public Function GetLotSpecXML(doc As Document) As String
-        Return Path.Combine(GetProjectDir(doc).FullName, "lotspec.xml")
+        Dim dir = GetProjectDir(doc)
+        Return If(dir Is Nothing, "", Path.Combine(dir.FullName, "lotspec.xml"))
     End Function
 End Module

@@ -8,7 +8,8 @@ Namespace QLM
 
         ''' <summary>
         ''' Reads settingsFile again and has the licence server validate its key. When refused, the
-        ''' reason is shown in a message box owned by owner (none for IntPtr.Zero).
+        ''' reason is shown in a message box owned by owner, then the About window, where a key can be
+        ''' entered and activated; the server's answer after it closes is returned (none for IntPtr.Zero).
         ''' </summary>
         Public Function IsValid(lv As LicenseValidator, settingsFile As String, owner As IntPtr) As Boolean
             If lv Is Nothing Then Return False
@@ -18,9 +19,18 @@ Namespace QLM
                     MessageBox(owner, "LotSpec for Revit is not licensed on this computer." & vbCrLf & vbCrLf & lv.Message, "LotSpec", &H30UI)
                 Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
                 End Try
+                ShowAbout(lv, settingsFile, owner)
+                Return lv.IsValid
             End If
             Return False
         End Function
+
+        ' Apart from IsValid, so that IsValid runs where WPF does not (the tests).
+        Private Sub ShowAbout(lv As LicenseValidator, settingsFile As String, owner As IntPtr)
+            Dim about As New Views.About(lv, lv.QlmLicenseObject.MajorVersion & "." & lv.QlmLicenseObject.MinorVersion, settingsFile, "", False)
+            Dim helper As New System.Windows.Interop.WindowInteropHelper(about) With {.Owner = owner}
+            about.ShowDialog()
+        End Sub
 
         ''' <summary>True while a valid licence holds a floating seat.</summary>
         Public Function IsFloating(lv As LicenseValidator) As Boolean

@@ -435,6 +435,12 @@ Namespace Autodesk.Revit.DB
             Return tn
         End Function
 
+        ''' <summary>Revit always gives a note a box: without a set Box, a small one around Coord.</summary>
+        Public Overrides Function BoundingBox(v As View) As BoundingBoxXYZ
+            If Box IsNot Nothing Then Return MyBase.BoundingBox(v)
+            Return BoxAround({New XYZ(Coord.X - 0.5, Coord.Y - 0.125, Coord.Z), New XYZ(Coord.X + 0.5, Coord.Y + 0.125, Coord.Z)})
+        End Function
+
         Public Function AddLeader(type As TextNoteLeaderTypes) As Leader
             Changing()
             Dim l As New Leader With {.End = Coord + New XYZ(1, 1, 0)}

@@ -103,6 +103,7 @@ Namespace Autodesk.Revit.DB
         Private Shared ReadOnly Written As New Dictionary(Of String, TransmissionData)(StringComparer.OrdinalIgnoreCase)
 
         Private ReadOnly lastSaved As New Dictionary(Of ElementId, ExternalFileReference)
+        Private ReadOnly desired As New Dictionary(Of ElementId, ExternalFileReference)
         Public Property IsTransmitted As Boolean
 
         ''' <summary>Nothing when the file is not a model the stand-in wrote.</summary>
@@ -134,9 +135,16 @@ Namespace Autodesk.Revit.DB
             Return lastSaved(id)
         End Function
 
-        ''' <summary>Checks that id is one of the file's references; the desired data is not kept.</summary>
+        ''' <summary>The data the reference takes when the model is next opened (WriteTransmissionData keeps it).</summary>
         Public Sub SetDesiredReferenceData(id As ElementId, path As ModelPath, pathType As PathType, shouldLoad As Boolean)
             If Not lastSaved.ContainsKey(id) Then Throw New ArgumentException("id is not an external file reference of the model.")
+            desired(id) = New ExternalFileReference(path.Path, lastSaved(id).ExternalFileReferenceType, pathType)
         End Sub
+
+        ''' <summary>The desired data set for id, else its last saved data.</summary>
+        Public Function GetDesiredReferenceData(id As ElementId) As ExternalFileReference
+            Dim r As ExternalFileReference = Nothing
+            Return If(desired.TryGetValue(id, r), r, lastSaved(id))
+        End Function
     End Class
 End Namespace
