@@ -90,6 +90,8 @@ Public Class CommandTests
         Assert.Equal(("S1", "Plan"), (link.OptionSet.Code, link.ViewName))
         Dim v = Assert.Single(New FilteredElementCollector(doc).OfClass(GetType(ViewDrafting)).Cast(Of View))
         Assert.Equal(("A101-Plan-S1", 48, 42), (v.Name, v.Scale, v.GetEntity(MySchemas.MasterSetViewSchema).Get(Of Integer)("SourceViewId")))
+        ' Quick Sheets and Purge Unused know the view's set from its link.
+        Assert.Equal("S1", MasterSetTools.GetMasterSetCode(doc, v))
     End Sub
 
     <Fact>

@@ -19,6 +19,20 @@ Public Module MasterSetTools
     End Function
 
     ''' <summary>
+    ''' The option set code elem carries (MasterSetDataSchema); for a view without one, that of a
+    ''' link instance in it, as CAD Link Views tag the DWG link. "" when there is none.
+    ''' </summary>
+    Public Function GetMasterSetCode(doc As Document, elem As Element) As String
+        Dim schema = MySchemas.MasterSetDataSchema
+        Dim data = elem.GetEntity(schema)
+        If Not data.IsValid AndAlso TypeOf elem Is View Then
+            data = New FilteredElementCollector(doc).OfClass(GetType(ImportInstance)).Where(Function(i) i.OwnerViewId = elem.Id).
+                Select(Function(i) i.GetEntity(schema)).FirstOrDefault(Function(e) e.IsValid)
+        End If
+        Return If(data IsNot Nothing AndAlso data.IsValid, If(data.Get(Of String)("OptionSetCode"), ""), "")
+    End Function
+
+    ''' <summary>
     ''' Links (relative path, one instance at the origin) every solved model of each set, found as
     ''' &lt;project folder&gt;\&lt;OptionSetsCategory&gt;\&lt;set code&gt;\*.rvt, that is not
     ''' linked yet, and tags the link type with the set's code (MasterSetDataSchema) so that the

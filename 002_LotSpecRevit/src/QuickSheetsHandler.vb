@@ -7,9 +7,10 @@ Public Enum QuickSheetsRequest
 End Enum
 
 ''' <summary>
-''' Runs the Quick Sheets pane's requests on Revit's API thread: lists the master set sheets of the
-''' active project (sheets that carry MasterSetView or MasterSetData) and opens the chosen one. The
-''' pane sets request and vPanel before it raises the external event.
+''' Runs the Quick Sheets pane's requests on Revit's API thread: lists the master set views and
+''' sheets of the active project (tagged MasterSetView, as DeleteMasterSetViews finds them) by the
+''' option set they or their link carry, and opens the chosen one. The pane sets request and vPanel
+''' before it raises the external event.
 ''' </summary>
 Public Class QuickSheetsHandler
     Implements IExternalEventHandler
@@ -22,7 +23,7 @@ Public Class QuickSheetsHandler
             Dim uidoc = app.ActiveUIDocument
             If request = QuickSheetsRequest.OpenSheet Then
                 If uidoc IsNot Nothing AndAlso vPanel.SelSheet IsNot Nothing Then
-                    Dim sheet = TryCast(uidoc.Document.GetElement(vPanel.SelSheet.Id), ViewSheet)
+                    Dim sheet = TryCast(uidoc.Document.GetElement(vPanel.SelSheet.Id), View)
                     If sheet IsNot Nothing Then
                         uidoc.ActiveView = sheet
                         Return
@@ -39,17 +40,16 @@ Public Class QuickSheetsHandler
         Dim sheets As New List(Of Views.QuickSheetsPanel.SheetItem)
         If uidoc IsNot Nothing Then
             Dim doc = uidoc.Document
-            Dim viewSchema = MySchemas.MasterSetViewSchema, dataSchema = MySchemas.MasterSetDataSchema
-            For Each vs As ViewSheet In New FilteredElementCollector(doc).OfClass(GetType(ViewSheet))
-                Dim data = vs.GetEntity(dataSchema)
-                If Not data.IsValid AndAlso Not vs.GetEntity(viewSchema).IsValid Then Continue For
+            Dim viewSchema = MySchemas.MasterSetViewSchema
+            Dim categories As New List(Of ElementFilter) From {New ElementCategoryFilter(BuiltInCategory.OST_Views), New ElementCategoryFilter(CType(-2000573, BuiltInCategory)), New ElementCategoryFilter(BuiltInCategory.OST_Sheets)}
+            For Each v In New FilteredElementCollector(doc).WherePasses(New LogicalOrFilter(categories)).OfType(Of View).Where(Function(e) e.GetEntity(viewSchema).IsValid)
                 sheets.Add(New Views.QuickSheetsPanel.SheetItem With {
-                    .Id = vs.Id, .Number = vs.SheetNumber, .Name = vs.Name,
-                    .OptionSetCode = If(data.IsValid, If(data.Get(Of String)("OptionSetCode"), ""), "")})
+                    .Id = v.Id, .Number = If(TryCast(v, ViewSheet)?.SheetNumber, ""), .Name = v.Name,
+                    .OptionSetCode = MasterSetTools.GetMasterSetCode(doc, v)})
             Next
         End If
         vPanel.Sheets = sheets.OrderBy(Function(s) s.OptionSetCode).ThenBy(Function(s) s.Number).ToList
-        vPanel.Status = If(uidoc Is Nothing, "No project is open.", If(sheets.Count = 0, "No master set sheets in this project.", sheets.Count & " master set sheet(s)"))
+        vPanel.Status = If(uidoc Is Nothing, "No project is open.", If(sheets.Count = 0, "No master set views or sheets in this project.", sheets.Count & " master set view(s) and sheet(s)"))
         vPanel.ShowData()
     End Sub
 

@@ -5,8 +5,10 @@ Imports Autodesk.Revit.DB
 Namespace Views
     ''' <summary>
     ''' Lists what the master set keeps for option sets that lotspec.xml no longer defines: views and
-    ''' sheets and Revit link types tagged with such a set (MasterSetData), and the sets' folders under
-    ''' OPTION SETS and OPTION SETS XRAY. The checked items are deleted (elements in one transaction).
+    ''' sheets and Revit link types tagged with such a set (MasterSetData), views whose link is tagged
+    ''' with one, the sets' folders under OPTION SETS and OPTION SETS XRAY and their X-RAY files
+    ''' (&lt;project&gt;-&lt;set code&gt;.xml in OPTION SETS XRAY). The checked items are deleted
+    ''' (elements in one transaction).
     ''' </summary>
     Partial Public Class PurgeMasterSet
         Public Class PurgeItem
@@ -15,6 +17,7 @@ Namespace Views
             Public Property OptionSetCode As String
             Public Property Name As String
             Public Property ElementId As ElementId
+            ''' <summary>The folder, or for Kind "File" the file, to delete.</summary>
             Public Property Folder As String
         End Class
 
@@ -35,14 +38,12 @@ Namespace Views
                 Status = "No 'lotspec.xml' for this project, so no option set can be told unused."
             Else
                 Dim codes As New HashSet(Of String)(LotSpecXml.GetOptSets(lspec).Select(Function(s) s.Code), StringComparer.OrdinalIgnoreCase)
-                Dim dataSchema = MySchemas.MasterSetDataSchema
                 Dim activeId = doc.ActiveView?.Id
-                ' Views and sheets, then link types, tagged with a set that is no longer defined.
+                ' Views and sheets (tagged, or holding a tagged link), then link types, of a set that is no longer defined.
                 For Each elem As Element In New FilteredElementCollector(doc).OfClass(GetType(View)).Cast(Of Element).
                         Concat(New FilteredElementCollector(doc).OfClass(GetType(RevitLinkType)).Cast(Of Element))
-                    Dim data = elem.GetEntity(dataSchema)
-                    If Not data.IsValid OrElse (activeId IsNot Nothing AndAlso elem.Id = activeId) Then Continue For
-                    Dim code = If(data.Get(Of String)("OptionSetCode"), "")
+                    If activeId IsNot Nothing AndAlso elem.Id = activeId Then Continue For
+                    Dim code = MasterSetTools.GetMasterSetCode(doc, elem)
                     If code = "" OrElse codes.Contains(code) Then Continue For
                     items.Add(New PurgeItem With {.Kind = If(TypeOf elem Is ViewSheet, "Sheet", If(TypeOf elem Is View, "View", "Revit Link")),
                                                   .OptionSetCode = code, .Name = elem.Name, .ElementId = elem.Id})
@@ -54,6 +55,12 @@ Namespace Views
                     If Not dir.Exists Then Continue For
                     For Each setDir In dir.GetDirectories().Where(Function(d) Not codes.Contains(d.Name))
                         items.Add(New PurgeItem With {.Kind = "Folder", .OptionSetCode = setDir.Name, .Name = Path.Combine(category, setDir.Name), .Folder = setDir.FullName})
+                    Next
+                    If category <> LotSpecDefaults.OptionSetsXrayCategory Then Continue For
+                    For Each export In dir.GetFiles("*-*.xml")
+                        Dim name = Path.GetFileNameWithoutExtension(export.Name)
+                        If codes.Any(Function(c) name.EndsWith("-" & c, StringComparison.OrdinalIgnoreCase)) Then Continue For
+                        items.Add(New PurgeItem With {.Kind = "File", .OptionSetCode = name.Substring(name.LastIndexOf("-"c) + 1), .Name = Path.Combine(category, export.Name), .Folder = export.FullName})
                     Next
                 Next
                 Status = If(items.Count = 0, "Nothing unused was found.", items.Count & " unused item(s) of option sets that 'lotspec.xml' no longer defines.")
@@ -82,7 +89,7 @@ Namespace Views
             End If
             For Each item In chosen.Where(Function(i) i.Folder IsNot Nothing)
                 Try
-                    Directory.Delete(item.Folder, True)
+                    If item.Kind = "File" Then File.Delete(item.Folder) Else Directory.Delete(item.Folder, True)
                 Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
                     failed.Add(item.Name & ": " & ex.Message)
                 End Try
