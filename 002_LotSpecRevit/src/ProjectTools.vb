@@ -105,14 +105,11 @@ Public Module ProjectTools
     End Function
 
     ''' <summary>
-    ''' Deletes views, sheets and elements of one raw category that carry the master set view
-    ''' entity. Outside a preview solve, it also deletes link types that carry master set data. The
-    ''' caller must have a transaction open.
+    ''' The views, sheets and elements of one raw category that carry the master set view entity
+    ''' (DeleteMasterSetViews, Quick Sheets).
     ''' </summary>
-    <Extension()>
-    Public Sub DeleteMasterSetViews(ByVal doc As Document, ByVal IsPreviewSolve As Boolean)
+    Public Function GetMasterSetViews(ByVal doc As Document) As List(Of Element)
         Dim schem As Schema = MySchemas.MasterSetViewSchema
-        Dim schem2 As Schema = MySchemas.MasterSetDataSchema
         Dim elem1 As FilteredElementCollector
         elem1 = New FilteredElementCollector(doc)
         Dim f1 As New List(Of ElementFilter)
@@ -122,9 +119,18 @@ Public Module ProjectTools
         elem1.WherePasses(New LogicalOrFilter(f1))
         ' The entity test runs on every element in memory, because the collector can only filter
         ' by category.
-        Dim defElemList = elem1.Where(Function(elem) elem.GetEntity(schem).IsValid)
+        Return elem1.Where(Function(elem) elem.GetEntity(schem).IsValid).ToList
+    End Function
+
+    ''' <summary>
+    ''' Deletes the master set views (GetMasterSetViews). Outside a preview solve, it also deletes
+    ''' link types that carry master set data. The caller must have a transaction open.
+    ''' </summary>
+    <Extension()>
+    Public Sub DeleteMasterSetViews(ByVal doc As Document, ByVal IsPreviewSolve As Boolean)
+        Dim schem2 As Schema = MySchemas.MasterSetDataSchema
         Dim ids As ICollection(Of ElementId) = New List(Of ElementId)
-        For Each elem As Element In defElemList
+        For Each elem As Element In GetMasterSetViews(doc)
             ids.Add(elem.Id)
         Next
 

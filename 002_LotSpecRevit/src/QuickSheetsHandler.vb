@@ -8,9 +8,9 @@ End Enum
 
 ''' <summary>
 ''' Runs the Quick Sheets pane's requests on Revit's API thread: lists the master set views and
-''' sheets of the active project (tagged MasterSetView, as DeleteMasterSetViews finds them) by the
-''' option set they or their link carry, and opens the chosen one. The pane sets request and vPanel
-''' before it raises the external event.
+''' sheets of the active project (ProjectTools.GetMasterSetViews) by the option set they or their
+''' link carry, and opens the chosen one. The pane sets request and vPanel before it raises the
+''' external event.
 ''' </summary>
 Public Class QuickSheetsHandler
     Implements IExternalEventHandler
@@ -23,9 +23,9 @@ Public Class QuickSheetsHandler
             Dim uidoc = app.ActiveUIDocument
             If request = QuickSheetsRequest.OpenSheet Then
                 If uidoc IsNot Nothing AndAlso vPanel.SelSheet IsNot Nothing Then
-                    Dim sheet = TryCast(uidoc.Document.GetElement(vPanel.SelSheet.Id), View)
-                    If sheet IsNot Nothing Then
-                        uidoc.ActiveView = sheet
+                    Dim v = TryCast(uidoc.Document.GetElement(vPanel.SelSheet.Id), View)
+                    If v IsNot Nothing Then
+                        uidoc.ActiveView = v
                         Return
                     End If
                 End If
@@ -40,9 +40,7 @@ Public Class QuickSheetsHandler
         Dim sheets As New List(Of Views.QuickSheetsPanel.SheetItem)
         If uidoc IsNot Nothing Then
             Dim doc = uidoc.Document
-            Dim viewSchema = MySchemas.MasterSetViewSchema
-            Dim categories As New List(Of ElementFilter) From {New ElementCategoryFilter(BuiltInCategory.OST_Views), New ElementCategoryFilter(CType(-2000573, BuiltInCategory)), New ElementCategoryFilter(BuiltInCategory.OST_Sheets)}
-            For Each v In New FilteredElementCollector(doc).WherePasses(New LogicalOrFilter(categories)).OfType(Of View).Where(Function(e) e.GetEntity(viewSchema).IsValid)
+            For Each v In ProjectTools.GetMasterSetViews(doc).OfType(Of View)
                 sheets.Add(New Views.QuickSheetsPanel.SheetItem With {
                     .Id = v.Id, .Number = If(TryCast(v, ViewSheet)?.SheetNumber, ""), .Name = v.Name,
                     .OptionSetCode = MasterSetTools.GetMasterSetCode(doc, v)})
