@@ -39,13 +39,18 @@ Public Class LabelTests
 
         Dim wall = AddBox(BuiltInCategory.OST_Walls, 20, 0, 22, 2)
         Dim comment = wall.AddParameter("Comments", StorageType.String, "", Comments)
+        Dim level = wall.AddParameter("Base Constraint", StorageType.ElementId, ElementId.InvalidElementId, CType(-1001107, BuiltInParameter))
         Dim po As New PropertyOpt(wall)
         po.Conditions(0).Rule = "A2"
         po.Conditions(0).ParameterId = comment.Id
         po.Conditions(0).OptValue = "Brick"
+        ' A target deleted after saving is shown as missing.
+        Dim gone = Add(New Level())
+        po.Conditions.Add(New PropertyOptCond(po, "G2") With {.ParameterId = level.Id, .ElementId = gone.Id})
         po.PrepareForEdit(doc)
         po.Elems.Add(wall)
         ProjectTools.SavePropertyOptions(doc, po)
+        Edit(Sub() doc.Delete(gone.Id))
 
         Dim tn = Add(New TextNote With {.Text = "Garage", .OwnerViewId = plan.Id, .Box = New BoundingBoxXYZ With {.Min = New XYZ(40, 0, 0), .Max = New XYZ(41, 1, 0)}})
         Dim topt As New TextOpt(tn)
@@ -113,7 +118,8 @@ Public Class LabelTests
         Dim objLabel = Note(l, MySchemas.ObjectOptionLabelSchema)
         Assert.Equal("Keep If A1", objLabel.Text)
         Assert.Equal({New XYZ(2, 2, 5).ToString, New XYZ(5, 2, 5).ToString}, objLabel.GetLeaders().Select(Function(ld) ld.End.ToString))
-        Assert.Equal("If A2 Then" & vbCrLf & "Comments = Brick", Note(l, MySchemas.PropertyOptionLabelSchema).Text)
+        Assert.Equal("If A2 Then" & vbCrLf & "Comments = Brick" & vbCrLf & "If G2 Then" & vbCrLf & "Base Constraint =  **MISSING TARGET FAMILY OR TYPE**",
+                     Note(l, MySchemas.PropertyOptionLabelSchema).Text)
         Assert.StartsWith("If G2 Then" & vbCrLf, Note(l, MySchemas.TextOptionLabelSchema).Text)
         Assert.StartsWith("If G3 Then" & vbCrLf, Note(l, MySchemas.TransformOptionLabelSchema).Text)
         Assert.Equal("Dimension To CENTER @FRONT In " & plan.Name & " If A1", Note(l, MySchemas.ExtOpeningAutoDimLabelSchema).Text)

@@ -112,6 +112,9 @@ Public Class OptionTests
         read.PrepareForEdit(doc)
         Assert.True(read.Conditions(1).YesNoValue)
         Assert.Equal("FinishFaceExterior", read.Conditions(2).SelEnumValue.Name)
+        ' A deleted target shows the stored value.
+        Edit(Sub() doc.Delete(wallType.Id))
+        Assert.Equal("", SolveTools.GetPropertyOption(doc, wall, True).Conditions(3).InitialOptValue)
 
         Dim note = Add(New TextNote())
         Dim txt As New TextOpt(note) With {.Elems = New ObservableCollection(Of Element)({note})}

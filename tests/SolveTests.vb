@@ -90,6 +90,8 @@ Public Class SolveTests
                 w.AddParameter("Mark", StorageType.String, "", mark)
                 Return Add(w)
             End Function).ToList()
+        ' An included wall without the parameter is passed over.
+        Dim unmarked = Add(New Wall())
         Dim cond = Function(rule As String, value As String)
                        Dim e As New Entity(MySchemas.PropertyOptionConditionSchema)
                        e.Set("Rule", rule) : e.Set("ParameterId", New ElementId(mark)) : e.Set("AsString", value)
@@ -114,12 +116,14 @@ Public Class SolveTests
         Edit(Sub()
                  doc.ProjectInformation.SetEntity(opts)
                  walls(1).SetEntity(guids(MySchemas.IncludeBatchOptionsSchema))
+                 unmarked.SetEntity(guids(MySchemas.IncludeBatchOptionsSchema))
                  walls(2).SetEntity(guids(MySchemas.ExcludeBatchOptionsSchema))
              End Sub)
 
         Solve("A1")
 
         Assert.Equal({"Y", "Y", "", "Y"}, walls.Select(Function(w) w.get_Parameter(mark).AsString()))
+        Assert.Empty(ExtApp.thisApp.sl.LotSpecFailureMessages)
     End Sub
 
     Private Shared Function Entities(ParamArray es As Entity()) As IList(Of Entity)
@@ -261,9 +265,14 @@ Public Class SolveTests
                  plan.SetEntity(New Entity(MySchemas.SolveViewSchema))
                  doc.SetDefaultElementTypeId(ElementTypeGroup.LinearDimensionType, dimType.Id)
              End Sub)
-        For Each m In {(0, wallType), (4, openingType), (10, wallType), (20, wallType)}
-            Dim s As New AnnotationSymbol With {.Location = New LocationPoint(New XYZ(m.Item1, 0, 0)), .OwnerViewId = plan.Id}
-            s.ChangeTypeId(m.Item2.Id)
+        ' A second plan whose wall markers share one X gets no strings, and stops no other plan's.
+        Dim plan2 = Add(New ViewPlan())
+        plan2.AddParameter(MySchemas.DocumentModelDimensionsProjectStandardIdParameter, StorageType.String, "1")
+        Edit(Sub() plan2.SetEntity(New Entity(MySchemas.SolveViewSchema)))
+        For Each m In {(plan, 0, 0, wallType), (plan, 4, 0, openingType), (plan, 10, 0, wallType), (plan, 20, 0, wallType),
+                       (plan2, 0, 0, wallType), (plan2, 0, 1, wallType), (plan2, 4, 0, openingType)}
+            Dim s As New AnnotationSymbol With {.Location = New LocationPoint(New XYZ(m.Item2, m.Item3, 0)), .OwnerViewId = m.Item1.Id}
+            s.ChangeTypeId(m.Item4.Id)
             For Each side In {"Front", "Back", "Left", "Right"}
                 s.AddParameter(side, StorageType.Integer, If(side = "Front", 1, 0))
             Next
@@ -341,11 +350,16 @@ Public Class SolveTests
         Assert.Equal({"Pre+", "Post-"}, ran)
         Assert.Equal({Path.Combine(dir, "scripts", "walls.dyn")}, DynamoRevit.RevitDynamoModel.Runs)
         Dim sheets = New FilteredElementCollector(doc).OfClass(GetType(ViewSheet)).Cast(Of ViewSheet).Select(Function(v) v.SheetNumber)
-        Assert.Equal({"A1", "A2", "G3"}, sheets.Where(Function(n) n <> "G2" AndAlso Not n.StartsWith("A10")))
+        Assert.Equal({"G2", "A1", "A2", "G3"}, sheets)
         Assert.Equal({"Error executing post-solve Dynamo Solve Routine '" & Path.Combine(dir, "missing.dyn") & "'",
                       "Unable to create Option Selection Sheet: G2",
                       "Error executing post-solve Macro Solve Routine 'NoModule'"},
                      ExtApp.thisApp.sl.LotSpecFailureMessages.Select(Function(m) m.Message.Split(" : ")(0)))
+        Assert.True(ExtApp.thisApp.sl.Failed)
+        ' A failing Dynamo routine marks the solve failed too.
+        ExtApp.thisApp.sl.Failed = False
+        SolveTools.ExecuteSolveRoutines(doc, New FileInfo(lspec), Picks("A1"), SettingTools.GetSolveRoutines(lspec), RevitSolveRoutine.SolveRoutinePhase.PreSolve)
+        Assert.True(ExtApp.thisApp.sl.Failed)
     End Sub
 
     <Fact>

@@ -45,8 +45,8 @@ Public Class IdleSolveHandler
                     Dim docFile As String = xdoc.Root.Attribute("RevitFile").Value
                     Dim fiRevitFile As New FileInfo(fiLotSpecFile.DirectoryName & "\" & docFile)
                     Dim jobBaseDir As String = Path.GetFullPath(fiLotSpecFile.DirectoryName).TrimEnd("\"c) & "\"
-                    If Not fiRevitFile.FullName.StartsWith(jobBaseDir, StringComparison.OrdinalIgnoreCase) Then Exit Sub
-                    If Not fiRevitFile.Exists Then Exit Sub
+                    If Not fiRevitFile.FullName.StartsWith(jobBaseDir, StringComparison.OrdinalIgnoreCase) Then Throw New IOException("The job's Revit file lies outside its folder: " & docFile)
+                    If Not fiRevitFile.Exists Then Throw New FileNotFoundException("The job's Revit file is missing.", fiRevitFile.FullName)
 
                     Dim jobName As String = xdoc.Root.Attribute("JobName").Value
 
@@ -55,6 +55,7 @@ Public Class IdleSolveHandler
 
                     ' Add SOLVED to filename
                     Dim fiSolveFile As New FileInfo($"{diSolveDir.FullName}\{Path.GetFileNameWithoutExtension(fiRevitFile.FullName)}{LotSpecDefaults.SolvedExtension}.rvt")
+                    Dim docSolve As Document = Nothing
 
                     Try
 
@@ -96,8 +97,6 @@ Public Class IdleSolveHandler
 
                         Dim isMirror As Boolean = CBool(xdoc.Root.Attribute("MirrorPlan").Value)
                         If isMirror Then opts.Add(New OptSel("MIRROR", ""))
-
-                        Dim docSolve As Document = Nothing
 
                         docSolve = app.OpenAndActivateDocument(fiSolveFile.FullName).Document
 
@@ -212,7 +211,7 @@ Public Class IdleSolveHandler
                             osOpts.OverwriteExistingFile = True
                             docSolve.SaveAs(fiSolveFile.FullName, osOpts) ' Save SOLVED file.
                         Catch ex2 As Exception
-
+                            Throw
                         End Try
 
                         ' Export x-ray
@@ -262,6 +261,7 @@ Public Class IdleSolveHandler
 
                     Catch ex As Exception
                         DispatchTools.FailJob(note, diQueue, ex.Message)
+                        CloseSolvedDocument(app, doc, docSolve)
                         Dim sb As New StringBuilder
                         sb.AppendLine($"<b>" & note.JobType.ToString & " Job Failed: </b>" & note.JobName & "<br /><br />")
                         sb.AppendLine($"<b>Job Folder: </b><br /><a href={String.Concat(note.JobDirectory.FullName, "\SOLVED").Replace(" ", "%20")}>{note.JobDirectory.FullName}\SOLVED</a><br /><br />")
@@ -283,6 +283,7 @@ Public Class IdleSolveHandler
                     Dim exportedSch As Schema = MySchemas.ExportViewSchema()
                     Dim optionsetsSch As Schema = MySchemas.ExportViewOptionSetsSchema()
                     Dim solveSch As Schema = MySchemas.SolveViewSchema()
+                    Dim docSolve As Document = Nothing
 
                     Try
                         '' File to solve.
@@ -319,7 +320,6 @@ Public Class IdleSolveHandler
                             Dim fiCopyFile As New FileInfo(fiProjFile.FullName)
                             fiCopyFile.CopyTo(fiSolveFile.FullName, True)
 
-                            Dim docSolve As Document = Nothing
                             docSolve = app.OpenAndActivateDocument(fiSolveFile.FullName).Document
 
                             Dim asExports As New List(Of ViewModel)
@@ -430,7 +430,7 @@ Public Class IdleSolveHandler
                             Try
                                 docSolve.Save() ' Save SOLVED file.
                             Catch ex2 As Exception
-
+                                Throw
                             End Try
 
                             ' Return to job
@@ -445,17 +445,17 @@ Public Class IdleSolveHandler
 
 
                         DispatchTools.FailJob(note, diQueue, ex.Message)
+                        CloseSolvedDocument(app, doc, docSolve)
 
                     End Try
 
                 End If
 
-                ExtApp.dpServer.IsProcessing = False
-
             End If
         Catch ex As Exception
             DispatchTools.FailJob(note, diQueue, ex.Message)
         Finally
+            ExtApp.dpServer.IsProcessing = False
             SetSolveLog(Nothing)
         End Try
 
@@ -467,6 +467,15 @@ Public Class IdleSolveHandler
     ''' </summary>
     Private Shared Sub SetSolveLog(log As SolveLog)
         If LotSpec.Revit.ExtApp.thisApp IsNot Nothing Then LotSpec.Revit.ExtApp.thisApp.sl = log
+    End Sub
+
+    ''' <summary>
+    ''' After a failed job: returns to the job's model and closes the solved copy, if it is still open.
+    ''' </summary>
+    Private Shared Sub CloseSolvedDocument(app As UIApplication, doc As Document, docSolve As Document)
+        If docSolve Is Nothing OrElse Not docSolve.IsValidObject Then Return
+        app.OpenAndActivateDocument(doc.PathName)
+        docSolve.Close(False)
     End Sub
 
     Private Sub ExportIFCViews(doc As Document, fiSolveFile As FileInfo)
@@ -495,7 +504,7 @@ Public Class IdleSolveHandler
             End Using
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

@@ -160,8 +160,8 @@ Public Class BatchOptionBrowserHandler
                 RemoveExcludeInclude(uidoc, MySchemas.IncludeBatchOptionsSchema(), "inclusion")
 
             ElseIf request = BatchOptionBrowserRequest.AddPropertyOption Then
-                ' This inner Try ends any failure silently, including the user pressing Esc during
-                ' PickObject, so the outer Catch shows no message box for a cancelled pick.
+                ' This inner Try ends the user pressing Esc during PickObject silently, so the outer
+                ' Catch shows no message box for a cancelled pick; other failures reach it.
                 Try
                     vBatchOptionBrowser.ErrorMessage = "Select Sample Object :"
                     Dim selRef1 As Reference = uidoc.Selection.PickObject(ObjectType.Element, New SelObjectOptionFilter, "Select Sample Object")
@@ -190,7 +190,7 @@ Public Class BatchOptionBrowserHandler
                     End If
                     RefreshAll(doc)
 
-                Catch ex As Exception
+                Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
                 End Try
 
             ElseIf request = BatchOptionBrowserRequest.EditPropertyOption Then

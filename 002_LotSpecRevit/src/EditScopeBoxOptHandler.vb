@@ -19,8 +19,8 @@ Public Class EditScopeBoxOptHandler
             Dim info As ProjectInfo = doc.ProjectInformation
             Dim subCatSchema As Schema = MySchemas.ReferencePlaneSubCategorySchema
             Dim subCatEntity As Entity = info.GetEntity(subCatSchema)
-            ' A cancelled pick throws. These catches end the request quietly, and the window
-            ' is still restored below.
+            ' A cancelled pick throws. These catches end the request quietly, other errors with
+            ' their message, and the window is still restored below.
             Try
                 Dim r1 As Reference = uidoc.Selection.PickObject(ObjectType.Element, filter, "Select First Reference Plane")
                 Dim rp1 = doc.GetElement(r1)
@@ -141,9 +141,11 @@ Public Class EditScopeBoxOptHandler
                     Else
                         TaskDialog.Show("Improper Selection", "Reference Planes must intersect.")
                     End If
-                Catch
+                Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
                 End Try
-            Catch
+            Catch ex As Autodesk.Revit.Exceptions.OperationCanceledException
+            Catch ex As Exception
+                TaskDialog.Show("LotSpec", ex.Message)
             End Try
             ExtApp.thisApp.EditScopeBoxOpt.Visibility = System.Windows.Visibility.Visible
         Else

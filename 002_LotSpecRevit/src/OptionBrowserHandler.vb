@@ -414,8 +414,11 @@ Public Class OptionBrowserHandler
                                     Dim linkElemTy As ElementType = TryCast(linkElem, ElementType)
                                     If linkElemTy IsNot Nothing Then
                                         propOptString = propOptString & linkElemTy.FamilyName & ": " & linkElemTy.Name
-                                    Else
+                                    ElseIf linkElem IsNot Nothing Then
                                         propOptString = propOptString & linkElem.Name
+                                    Else
+                                        propOptString = propOptString & "**MISSING TARGET FAMILY OR TYPE**"
+                                        hasErrRtrn = True
                                     End If
                                 Else
                                     propOptString = propOptString & "**MISSING TARGET FAMILY OR TYPE**"

@@ -710,8 +710,10 @@ Public Module ProjectTools
                                 Dim eType = TryCast(elemTarget, ElementType)
                                 If Not eType Is Nothing Then
                                     txt = txt & eType.FamilyName & ": " & eType.Name
-                                Else
+                                ElseIf Not elemTarget Is Nothing Then
                                     txt = txt & elemTarget.Name
+                                Else
+                                    txt = txt & " **MISSING TARGET FAMILY OR TYPE**"
                                 End If
                             Else 'XXH6-3000 if no target type, let user know.
                                 txt = txt & " **MISSING TARGET FAMILY OR TYPE**"
@@ -892,9 +894,9 @@ Public Module ProjectTools
                         Dim dHypt As Double = Math.Sqrt(dX * dX + dY * dY) 'get hypotenuse of lengh x,y
                         Dim dAngB As Double = Math.Atan2(xyzTo.Y - xyzFrom.Y, xyzTo.X - xyzFrom.X) 'determine angle of line 
                         Dim dAngD As Double = dAngB * 180 / Math.PI
-                        ' Math.Abs folds the signed Atan2 result into 0 to 180, so a chord at −30°
-                        ' is handled the same as one at 30°.
-                        dAngD = Math.Round(Math.Abs(dAngD))
+                        ' The signed Atan2 result is turned into 0 to 360, so a chord at −30° is
+                        ' taken as 330° and keeps its direction.
+                        dAngD = Math.Round(If(dAngD < 0, dAngD + 360, dAngD))
                         ' If the text would sit on the same side as the arc bulge, bShowMark is
                         ' cleared, which flips the bulge to the other side of the chord.
                         If dAngD <= 45 Or (dAngD >= 315 And dAngD <= 360) Then
@@ -1088,7 +1090,7 @@ Public Module ProjectTools
             If Not id Is Nothing AndAlso Not id = ElementId.InvalidElementId Then
                 Dim elem As Element = doc.GetElement(id)
                 'Added to check for "Nested Family Type" Parameter (only type-based parameter that changes a Nested Elements' type)
-                If doc.GetElement(id).GetType() = GetType(NestedFamilyTypeReference) Then
+                If elem IsNot Nothing AndAlso elem.GetType() = GetType(NestedFamilyTypeReference) Then
                     Dim fi As FamilyInstance = param.Element
                     Dim fs As FamilySymbol = doc.GetElement(fi.GetTypeId()) 'Get the current Nested Element's Family Symbol
                     Dim f As Family = fs.Family
@@ -1146,7 +1148,7 @@ Public Module ProjectTools
                 ' transaction is open.
                 elems = doc.GetLineStyles
                 Dim sample = elems.Where(Function(tmpElem) tmpElem.Id.IntegerValue = Elem.Id.IntegerValue).ToList
-                If sample.Count > 0 Then elems.Remove(sample(0))
+                If sample.Count > 0 AndAlso Not IncludeSample Then elems.Remove(sample(0))
             ElseIf Not Elem.GetType.Equals(GetType(Element)) Then
                 Dim iElems As New FilteredElementCollector(doc)
                 iElems.OfClass(Elem.GetType)

@@ -26,10 +26,10 @@ Public Class SelExtOpeningAutoDimHandler
             Using tg As New TransactionGroup(doc, "Select Exterior Opening Auto Dim")
                 tg.Start()
 
-                Dim SelOpt = ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt
                 ' False means every option was empty and the dialog was closed, so labels are
                 ' skipped.
                 If RefreshSelection(uidoc) Then
+                    Dim SelOpt = ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt
                     RefreshLabels(doc, SelOpt)
                 End If
 
@@ -50,7 +50,7 @@ Public Class SelExtOpeningAutoDimHandler
                     For Each el In SelOpt.Elems
                         ' GetEntity yields an invalid entity where nothing is stored, and those
                         ' elements are left alone.
-                        If el.GetEntity(schem).IsValid Then
+                        If el.IsValidObject AndAlso el.GetEntity(schem).IsValid Then
                             el.DeleteEntity(schem)
                         End If
                     Next
@@ -59,7 +59,7 @@ Public Class SelExtOpeningAutoDimHandler
                 End Using
 
                 'Check if there is a selection similar to input Option
-                Dim SelOptList = ExtApp.thisApp.SelExtOpeningAutoDim.Opts.Where(Function(TmpOpt) TmpOpt.Conditions.Count > 0 AndAlso TmpOpt.Conditions(0).ViewId Is Nothing).ToList
+                Dim SelOptList = ExtApp.thisApp.SelExtOpeningAutoDim.Opts.Where(Function(TmpOpt) TmpOpt IsNot SelOpt AndAlso TmpOpt.Conditions.Count > 0 AndAlso TmpOpt.Conditions(0).ViewId Is Nothing).ToList
                 Dim NewSelOpt As ExtOpeningAutoDim
                 If SelOptList.Count > 0 Then
                     'Similar selected option found, moving element to that 

@@ -34,13 +34,11 @@ Public Class SelObjectOptHandler
 
                 tg.Start()
 
-                ' Read before RefreshSelection. Labels are drawn for the option that was
-                ' selected when the request arrived, even if RefreshSelection switches SelOpt.
-                Dim Opt = ExtApp.thisApp.SelObjectOpt.SelOpt
-
                 ' False means no option is left and the window has been closed, so no labels
                 ' are drawn.
                 If RefreshSelection(uidoc) Then
+                    ' Read after RefreshSelection, which may switch SelOpt when its option was emptied.
+                    Dim Opt = ExtApp.thisApp.SelObjectOpt.SelOpt
                     RefreshLabels(doc, Opt)
                 End If
 
@@ -61,18 +59,18 @@ Public Class SelObjectOptHandler
                     For Each elem As Element In tmpopt.Elems
                         ' Only elements that carry an entity of the object option schema are
                         ' changed.
-                        If elem.GetEntity(schem).IsValid Then
+                        If elem.IsValidObject AndAlso elem.GetEntity(schem).IsValid Then
                             elem.DeleteEntity(schem)
                         End If
                     Next
                     t.Commit()
                 End Using
 
-                ' The removed option's elements join the first option with an empty Rule. If
+                ' The removed option's elements join the first other option with an empty Rule. If
                 ' no such option exists, a new one is created with a copy of the element list.
                 Dim tmpopts =
                     (From existingOpt In ExtApp.thisApp.SelObjectOpt.Opts
-                     Where String.IsNullOrEmpty(existingOpt.Rule)).ToList
+                     Where existingOpt IsNot tmpopt AndAlso String.IsNullOrEmpty(existingOpt.Rule)).ToList
                 Dim opt As ObjectOpt
                 If tmpopts.Count > 0 Then
                     opt = tmpopts(0)

@@ -31,10 +31,10 @@ Public Class SelPropertyOptHandler
             Using tg As New TransactionGroup(doc, "Select Property Option")
                 tg.Start()
 
-                Dim SelOpt = ExtApp.thisApp.SelPropertyOpt.SelOpt
                 ' False means no options remain and the dialog was already closed, so labels are
                 ' not redrawn.
                 If RefreshSelection(uidoc) Then
+                    Dim SelOpt = ExtApp.thisApp.SelPropertyOpt.SelOpt
                     RefreshLabels(doc, SelOpt)
                 End If
 
@@ -55,7 +55,7 @@ Public Class SelPropertyOptHandler
                     For Each el In SelOpt.Elems
                         ' GetEntity returns an invalid entity when an element stores none, so only
                         ' elements that hold data are changed.
-                        If el.GetEntity(schem).IsValid Then
+                        If el.IsValidObject AndAlso el.GetEntity(schem).IsValid Then
                             el.DeleteEntity(schem)
                         End If
                     Next
@@ -64,7 +64,7 @@ Public Class SelPropertyOptHandler
                 End Using
 
                 'Check if there is a selection similar to input Option
-                Dim SelOptList = ExtApp.thisApp.SelPropertyOpt.Opts.Where(Function(TmpOpt) TmpOpt.Elem.GetType.Equals(SelOpt.Elem.GetType) _
+                Dim SelOptList = ExtApp.thisApp.SelPropertyOpt.Opts.Where(Function(TmpOpt) TmpOpt IsNot SelOpt AndAlso TmpOpt.Elem.GetType.Equals(SelOpt.Elem.GetType) _
                                                                                 AndAlso TmpOpt.Conditions.Count > 0 _
                                                                                 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList
                 Dim NewSelOpt As PropertyOpt

@@ -34,13 +34,11 @@ Public Class SelTextOptHandler
 
                 tg.Start()
 
-                ' Read before RefreshSelection. Labels are drawn for the option that was
-                ' selected when the request arrived, even if RefreshSelection switches SelOpt.
-                Dim Opt = ExtApp.thisApp.SelTextOpt.SelOpt
-
                 ' False means no option is left and the window has been closed, so no labels
                 ' are drawn.
                 If RefreshSelection(uidoc) Then
+                    ' Read after RefreshSelection, which may switch SelOpt when its option was emptied.
+                    Dim Opt = ExtApp.thisApp.SelTextOpt.SelOpt
                     RefreshLabels(doc, Opt)
                 End If
 
@@ -61,19 +59,19 @@ Public Class SelTextOptHandler
                     For Each elem As Element In tmpopt.Elems
                         ' Only elements that carry an entity of the text option schema are
                         ' changed.
-                        If elem.GetEntity(schem).IsValid Then
+                        If elem.IsValidObject AndAlso elem.GetEntity(schem).IsValid Then
                             elem.DeleteEntity(schem)
                         End If
                     Next
                     st.Commit()
                 End Using
 
-                ' The first option whose first condition has an empty Rule receives the
+                ' The first other option whose first condition has an empty Rule receives the
                 ' elements. AndAlso checks Count first, so an option with no conditions is
                 ' skipped instead of indexing Conditions(0).
                 Dim tmpopts =
                     (From existingOpt In ExtApp.thisApp.SelTextOpt.Opts
-                     Where existingOpt.Conditions.Count > 0 AndAlso
+                     Where existingOpt IsNot tmpopt AndAlso existingOpt.Conditions.Count > 0 AndAlso
                            String.IsNullOrEmpty(existingOpt.Conditions(0).Rule)).ToList
                 Dim opt As TextOpt
                 If tmpopts.Count > 0 Then

@@ -27,10 +27,10 @@ Public Class SelTransOptHandler
             ' Assimilate folds the transactions in this group into one undo step.
             Using tg As New TransactionGroup(doc, "Select Transform Option")
                 tg.Start()
-                Dim SelOpt As TransformOpt = ExtApp.thisApp.SelTransformOpt.SelOpt
                 ' When this returns False, the dialog has closed because no options remain, so no
                 ' labels are drawn.
                 If RefreshSelection(uidoc) Then
+                    Dim SelOpt As TransformOpt = ExtApp.thisApp.SelTransformOpt.SelOpt
                     RefreshLabels(doc, SelOpt)
                 End If
 
@@ -49,7 +49,7 @@ Public Class SelTransOptHandler
 
                     For Each el In SelOpt.Elems
                         ' Only elements that actually carry a valid entity have it deleted.
-                        If el.GetEntity(schem).IsValid Then
+                        If el.IsValidObject AndAlso el.GetEntity(schem).IsValid Then
                             el.DeleteEntity(schem)
                         End If
                     Next
@@ -59,7 +59,7 @@ Public Class SelTransOptHandler
 
                 ' Unlike the property handler, this matches any option whose first condition has
                 ' an empty rule, whatever its element type.
-                Dim SelOptList = ExtApp.thisApp.SelTransformOpt.Opts.Where(Function(TmpOpt) TmpOpt.Conditions.Count > 0 _
+                Dim SelOptList = ExtApp.thisApp.SelTransformOpt.Opts.Where(Function(TmpOpt) TmpOpt IsNot SelOpt AndAlso TmpOpt.Conditions.Count > 0 _
                                                                                 AndAlso String.IsNullOrEmpty(TmpOpt.Conditions(0).Rule)).ToList
                 Dim NewSelOpt As TransformOpt
                 If SelOptList.Count > 0 Then

@@ -148,10 +148,10 @@ Partial Public Module SolveTools
                                 Dim ir As New IntersectionResultArray
                                 Dim ret As SetComparisonResult = dimRefLine.GeometryCurve.Intersect(checkLine, ir)
 
-                                ' A wall is collected only when this test returns Disjoint, and
+                                ' A wall is collected only when it meets the reference line, and
                                 ' each collected wall adds exactly two faces, interior then
                                 ' exterior.
-                                If ret = SetComparisonResult.Disjoint Then
+                                If ret <> SetComparisonResult.Disjoint Then
 
                                     ' If a wall has no side faces, rl1(0) throws and the catch
                                     ' below skips that wall.
@@ -191,7 +191,7 @@ Partial Public Module SolveTools
                                     Dim ir As New IntersectionResultArray
                                     Dim ret As SetComparisonResult = dimLine.GeometryCurve.Intersect(checkLine, ir)
 
-                                    If ret = SetComparisonResult.Disjoint Then
+                                    If ret <> SetComparisonResult.Disjoint Then
 
                                         Dim rl1 As IList(Of Reference) = HostObjectUtils.GetSideFaces(wm.wall, ShellLayerType.Interior)
                                         Dim rl2 As IList(Of Reference) = HostObjectUtils.GetSideFaces(wm.wall, ShellLayerType.Exterior)

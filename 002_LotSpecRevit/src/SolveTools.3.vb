@@ -205,7 +205,7 @@ Partial Public Module SolveTools
                     Dim FrontWallLn2 As Line = Line.CreateBound(FrontWallPnt4, FrontWallPnt5)
                     doc.Create.NewDimension(vp, FrontWallLn2, FrontWallRefAry2, vwm.AutoDimWallType)
                 End If
-                If FrontOpeningAdms.Count > 0 Or FrontWallExtOpeningAdms.Count > 0 Then
+                If (FrontOpeningAdms.Count > 0 Or FrontWallExtOpeningAdms.Count > 0) AndAlso FrontWallRefAry1.Size > 1 Then
                     Dim RefMerge As New List(Of DetailCurve)
                     For Each Rf As Reference In FrontWallRefAry1
                         Dim dc As DetailCurve = doc.GetElement(Rf)
@@ -411,7 +411,7 @@ Partial Public Module SolveTools
                     Dim BackWallLn2 As Line = Line.CreateBound(BackWallPnt4, BackWallPnt5)
                     doc.Create.NewDimension(vp, BackWallLn2, BackWallRefAry2, vwm.AutoDimWallType)
                 End If
-                If BackOpeningAdms.Count > 0 Or BackWallExtOpeningAdms.Count > 0 Then
+                If (BackOpeningAdms.Count > 0 Or BackWallExtOpeningAdms.Count > 0) AndAlso BackWallRefAry1.Size > 1 Then
                     Dim RefMerge As New List(Of DetailCurve)
                     For Each Rf As Reference In BackWallRefAry1
                         Dim dc As DetailCurve = doc.GetElement(Rf)
@@ -585,7 +585,7 @@ Partial Public Module SolveTools
                     Dim LeftWallLn2 As Line = Line.CreateBound(LeftWallPnt4, LeftWallPnt5)
                     doc.Create.NewDimension(vp, LeftWallLn2, LeftWallRefAry2, vwm.AutoDimWallType)
                 End If
-                If LeftOpeningAdms.Count > 0 Or LeftWallExtOpeningAdms.Count > 0 Then
+                If (LeftOpeningAdms.Count > 0 Or LeftWallExtOpeningAdms.Count > 0) AndAlso LeftWallRefAry1.Size > 1 Then
                     Dim RefMerge As New List(Of DetailCurve)
                     For Each Rf As Reference In LeftWallRefAry1
                         Dim dc As DetailCurve = doc.GetElement(Rf)
@@ -759,7 +759,7 @@ Partial Public Module SolveTools
                     Dim RightWallLn2 As Line = Line.CreateBound(RightWallPnt4, RightWallPnt5)
                     doc.Create.NewDimension(vp, RightWallLn2, RightWallRefAry2, vwm.AutoDimWallType)
                 End If
-                If RightOpeningAdms.Count > 0 Or RightWallExtOpeningAdms.Count > 0 Then
+                If (RightOpeningAdms.Count > 0 Or RightWallExtOpeningAdms.Count > 0) AndAlso RightWallRefAry1.Size > 1 Then
                     Dim RefMerge As New List(Of DetailCurve)
                     For Each Rf As Reference In RightWallRefAry1
                         Dim dc As DetailCurve = doc.GetElement(Rf)

@@ -115,7 +115,7 @@ Partial Public Module SolveTools
                     LinkedDwgFiles.Add(fmdwg)
                 End If
             Catch ex As Exception
-                ExtApp.thisApp.sl.Failed = False
+                ExtApp.thisApp.sl.Failed = True
                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Error exporting view DWG : " & ex.Message))
             End Try
         Next

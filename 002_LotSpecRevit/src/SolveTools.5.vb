@@ -75,7 +75,7 @@ Partial Public Module SolveTools
             For Each e As Element In bpropOpt.ExcludedElems
                 Dim eFound = From ea As Element In bpropOpt.AffectedElems Where ea.Id = e.Id
                 If eFound.Count > 0 Then
-                    bpropOpt.AffectedElems.Remove(e)
+                    bpropOpt.AffectedElems.Remove(eFound.First)
                 End If
             Next
 
@@ -105,6 +105,8 @@ Partial Public Module SolveTools
         ' ParameterId is cast to BuiltInParameter, so only built-in parameters can be reached this
         ' way.
         Dim elemProp As Parameter = elem.Parameter(CType(cond.ParameterId.IntegerValue, BuiltInParameter))
+        ' An affected element without this parameter is left as it is.
+        If elemProp Is Nothing Then Return
 
         ' When ElementId is Nothing no other branch runs, so the parameter is left unchanged.
         ' InvalidElementId also leaves it as is.
@@ -338,11 +340,12 @@ Partial Public Module SolveTools
 
             If Ids.Count > 0 Then
                 Try
-                    ' All ids of the box go in one call. A failure is ignored and the next box
+                    ' All ids of the box go in one call. A failure is logged and the next box
                     ' runs. This routine never deletes the scope box itself.
                     doc.Delete(Ids)
                 Catch ex As Exception
-
+                    ExtApp.thisApp.sl.Failed = True
+                    ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LSC.Models.FailureMessage(ex.Message, "Deletion of the elements within Scope Box with Id: " & CStr(sbo.ScopeBox.Id.IntegerValue) & " failed."))
                 End Try
             End If
 
@@ -422,7 +425,7 @@ Partial Public Module SolveTools
                     End If
                 Next
             Catch ex As Exception
-                ExtApp.thisApp.sl.Failed = False
+                ExtApp.thisApp.sl.Failed = True
                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LSC.Models.FailureMessage(ex.Message, "Deletion of Element Id: " & CStr(eT.Id.IntegerValue) & " within Scope Box with Id: " & CStr(sbo.ScopeBox.Id.IntegerValue) & " failed. Remaining elements inside scope box may not have been deleted."))
             End Try
 

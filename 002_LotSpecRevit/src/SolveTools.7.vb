@@ -93,7 +93,7 @@ Partial Public Module SolveTools
                             ' Element types show as "Family: Type", for example "Door: 900x2100".
                             ' Other elements show their own name.
                             to_cond.InitialOptValue = ElType.FamilyName & ": " & ElType.Name
-                        Else
+                        ElseIf ElemValue IsNot Nothing Then
                             to_cond.InitialOptValue = ElemValue.Name
                         End If
                     End If
@@ -349,25 +349,26 @@ Partial Public Module SolveTools
                     Dim uIdoc As New UI.UIDocument(doc)
                     Dim uiApp As UI.UIApplication = uIdoc.Application
                     Dim collectAsXml As New CGVisions.Revit.XRAY.API.ScanningEngine.ElementCollector()
-                    ' output XML
-                    Dim xmlStream As New IO.FileStream(xmlStreamPath, IO.FileMode.Create)
-                    ' With no option set, the pipeline XML is written. Otherwise an as-built XML
-                    ' is written using a configuration built from the set.
-                    If ost Is Nothing Then
-                        collectAsXml.Collect_AsBIMPipelineXML(doc, xmlStream, CGVisions.Revit.XRAY.API.ScanningEngine.ElementCollector.OptionSupport.None, True, False)
-                    Else
-                        Dim config As New CGVisions.Revit.XRAY.API.Models.Configuration
-                        config.name = ost.Name
-                        config.options = New List(Of CGVisions.Revit.XRAY.API.Models.OptionInformation)
-                        For Each os As OptSel In ost.OptSels
-                            Dim o As New CGVisions.Revit.XRAY.API.Models.OptionInformation
-                            ' Each option selection maps Code to code and Name to description.
-                            o.code = os.Code
-                            o.description = os.Name
-                            config.options.Add(o)
-                        Next
-                        collectAsXml.Collect_AsBuilt_AsXML(doc, xmlStream, CGVisions.Revit.XRAY.API.ScanningEngine.ElementCollector.OptionSupport.None, config)
-                    End If
+                    ' output XML, closed when the collection ends or throws
+                    Using xmlStream As New IO.FileStream(xmlStreamPath, IO.FileMode.Create)
+                        ' With no option set, the pipeline XML is written. Otherwise an as-built XML
+                        ' is written using a configuration built from the set.
+                        If ost Is Nothing Then
+                            collectAsXml.Collect_AsBIMPipelineXML(doc, xmlStream, CGVisions.Revit.XRAY.API.ScanningEngine.ElementCollector.OptionSupport.None, True, False)
+                        Else
+                            Dim config As New CGVisions.Revit.XRAY.API.Models.Configuration
+                            config.name = ost.Name
+                            config.options = New List(Of CGVisions.Revit.XRAY.API.Models.OptionInformation)
+                            For Each os As OptSel In ost.OptSels
+                                Dim o As New CGVisions.Revit.XRAY.API.Models.OptionInformation
+                                ' Each option selection maps Code to code and Name to description.
+                                o.code = os.Code
+                                o.description = os.Name
+                                config.options.Add(o)
+                            Next
+                            collectAsXml.Collect_AsBuilt_AsXML(doc, xmlStream, CGVisions.Revit.XRAY.API.ScanningEngine.ElementCollector.OptionSupport.None, config)
+                        End If
+                    End Using
 
                 Catch ex As Exception
                     ' The default database path is restored on failure as well as on success, so a

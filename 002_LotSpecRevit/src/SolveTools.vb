@@ -120,12 +120,13 @@ Partial Public Module SolveTools
                     Dim projectOptSels = LotSpecXml.GetOptSels(lspecfile, True)
                     If projectOptSels IsNot Nothing Then
                         For Each os In projectOptSels
+                            Dim sheet As ViewSheet = Nothing
                             Try
                                 ' InvalidElementId creates the sheet without a title block. A
                                 ' duplicate or invalid code throws when set as the sheet number.
-                                ' That is caught per sheet, so the remaining sheets are still
-                                ' created.
-                                Dim sheet = ViewSheet.Create(doc, ElementId.InvalidElementId)
+                                ' That is caught per sheet: the half-made sheet is deleted and the
+                                ' remaining sheets are still created.
+                                sheet = ViewSheet.Create(doc, ElementId.InvalidElementId)
                                 sheet.SheetNumber = os.Code
                                 sheet.Name = os.Name
                                 If sheet.GetParameters("Sheet Sort").Count > 0 Then sheet.GetParameters("Sheet Sort")(0).Set("OPTION SELECTIONS")
@@ -145,6 +146,7 @@ Partial Public Module SolveTools
                                 If sheet.GetParameters("IsLotSpecOption").Count > 0 Then sheet.GetParameters("IsLotSpecOption")(0).Set(1)
 
                             Catch ex As Exception
+                                If sheet IsNot Nothing Then doc.Delete(sheet.Id)
                                 ExtApp.thisApp.sl.Failed = True
                                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Unable to create Option Selection Sheet: " & os.Code))
                             End Try
@@ -218,11 +220,11 @@ Partial Public Module SolveTools
                             Dim rfr = ProjectTools.ExecuteDynamo(uidoc.Application, sr.RoutinePath)
                             ' Any nonzero result from ExecuteDynamo is logged as a failed routine.
                             If rfr <> 0 Then
-                                ExtApp.thisApp.sl.Failed = False
+                                ExtApp.thisApp.sl.Failed = True
                                 ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage("", "Error executing post-solve Dynamo Solve Routine '" & sr.RoutinePath & "'"))
                             End If
                         Catch ex As Exception
-                            ExtApp.thisApp.sl.Failed = False
+                            ExtApp.thisApp.sl.Failed = True
                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Error executing post-solve Dynamo Solve Routine '" & sr.RoutinePath & "' : " & ex.Message))
                         End Try
                     ElseIf sr.RoutineType = RevitSolveRoutine.SolveRoutineType.ApplicationMacro OrElse sr.RoutineType = RevitSolveRoutine.SolveRoutineType.DocumentMacro Then
@@ -249,7 +251,7 @@ Partial Public Module SolveTools
                                 End If
                             Next
                         Catch ex As Exception
-                            ExtApp.thisApp.sl.Failed = False
+                            ExtApp.thisApp.sl.Failed = True
                             ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Error executing post-solve Macro Solve Routine '" & sr.RoutinePath & "' : " & ex.Message))
                         End Try
                     End If

@@ -176,8 +176,9 @@ Public Class EditSettings
             Dim rpElem = doc.GetElement(rpElemId)
             For Each catModel As Models.CategoryModel In settings.RefPlaneSubCats
                 If catModel IsNot Nothing Then
-                    ' The stored subcategory is matched to a list entry by name, not by id.
-                    If catModel.Name = rpElem.Name Then
+                    ' The stored subcategory is matched to a list entry by name, not by id. A
+                    ' deleted subcategory matches none.
+                    If rpElem IsNot Nothing AndAlso catModel.Name = rpElem.Name Then
                         settings.SelRefPlaneSubCat = catModel
                         Exit For
                     End If
@@ -455,13 +456,13 @@ Public Class EditSettings
                 End If
 
                 'save Option Label TextNote type
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelTextTypeSchema, settings.OptionLabelTextType.Id)
+                If settings.OptionLabelTextType IsNot Nothing Then SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelTextTypeSchema, settings.OptionLabelTextType.Id)
 
                 'are we changing the category for the ReferencePlaneSubCategory
                 Dim iNewRefPlaneSubCatId = -1
-                ' The "none" entry has no Category, so it maps to -1, the same value used for "no
-                ' stored subcategory". Going from none to none is therefore not a change.
-                If settings.SelRefPlaneSubCat.Category IsNot Nothing Then
+                ' No choice, or the "none" entry, which has no Category, maps to -1, the same value
+                ' used for "no stored subcategory". Going from none to none is therefore not a change.
+                If settings.SelRefPlaneSubCat IsNot Nothing AndAlso settings.SelRefPlaneSubCat.Category IsNot Nothing Then
                     iNewRefPlaneSubCatId = settings.SelRefPlaneSubCat.Category.Id.IntegerValue
                 End If
 
@@ -470,7 +471,7 @@ Public Class EditSettings
                 If (iRefPlaneSubCatId <> iNewRefPlaneSubCatId) Then
                     'save ReferencePlaneSubCategory setting
                     rpElemId = Nothing
-                    If settings.SelRefPlaneSubCat.Category IsNot Nothing Then
+                    If settings.SelRefPlaneSubCat IsNot Nothing AndAlso settings.SelRefPlaneSubCat.Category IsNot Nothing Then
                         rpElemId = settings.SelRefPlaneSubCat.Category.Id
                     End If
                     SettingTools.SaveElemIdProjectSetting(doc, MySchemas.ReferencePlaneSubCategorySchema, rpElemId)

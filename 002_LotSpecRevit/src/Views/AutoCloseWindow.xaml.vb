@@ -3,11 +3,12 @@ Imports System.Windows
 Namespace Views
 Public Class AutoCloseWindow
     ''' <summary>
-    ''' Closes three seconds after loading, through the same handler as the OK button.
+    ''' Closes three seconds after loading, through the same handler as the OK button, unless
+    ''' that button has closed it already. The wait does not hold up the window's thread.
     ''' </summary>
-    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-        System.Threading.Thread.Sleep(3000)
-        Button_Click(Nothing, Nothing)
+    Private Async Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
+        Await System.Threading.Tasks.Task.Delay(3000)
+        If IsVisible Then Button_Click(Nothing, Nothing)
     End Sub
 
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
