@@ -230,8 +230,7 @@ Public Class IdleSolveHandler
                         End If
 
                         ' Return to job
-                        app.OpenAndActivateDocument(doc.PathName)
-                        docSolve.Close(False)
+                        CloseSolvedDocument(app, doc, docSolve)
 
                         Try
                             Dim sb As New StringBuilder
@@ -434,8 +433,7 @@ Public Class IdleSolveHandler
                             End Try
 
                             ' Return to job
-                            app.OpenAndActivateDocument(doc.PathName)
-                            docSolve.Close(False)
+                            CloseSolvedDocument(app, doc, docSolve)
                         Next
 
                         DispatchTools.CompleteJob(note, diQueue)
@@ -470,7 +468,8 @@ Public Class IdleSolveHandler
     End Sub
 
     ''' <summary>
-    ''' After a failed job: returns to the job's model and closes the solved copy, if it is still open.
+    ''' Returns to the job's model and closes the solved copy, if it is still open (after a
+    ''' solve, or after a failure that may have come before or after the copy was closed).
     ''' </summary>
     Private Shared Sub CloseSolvedDocument(app As UIApplication, doc As Document, docSolve As Document)
         If docSolve Is Nothing OrElse Not docSolve.IsValidObject Then Return
