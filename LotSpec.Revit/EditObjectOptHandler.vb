@@ -14,8 +14,7 @@ Public Class EditObjectOptHandler
         Dim uidoc As UIDocument = app.ActiveUIDocument
         Dim doc As Document = uidoc.Document
         If request = EditObjectOptRequest.RefreshLabels Then
-            Dim ObjectOpt As Models.ObjectOpt = ExtApp.thisApp.EditObjectOpt.EditOpt
-            RefreshLabels(doc, ObjectOpt)
+            RefreshLabels(doc, ExtApp.thisApp.EditObjectOpt.EditOpt)
         ElseIf request = EditObjectOptRequest.Save Then
             SaveOption(uidoc)
         ElseIf request = EditObjectOptRequest.Close Then
@@ -97,7 +96,7 @@ Public Class EditObjectOptHandler
 
 End Class
 
-#Region "ObjectOptionBrowserHandler"
+#Region "BatchOptionBrowserHandler"
 
 ''' <summary>
 ''' Runs requests queued by the batch option browser. The request, SelElems and BatchOptionGuid must
@@ -164,9 +163,9 @@ Public Class BatchOptionBrowserHandler
                 ' Catch shows no message box for a cancelled pick; other failures reach it.
                 Try
                     vBatchOptionBrowser.ErrorMessage = "Select Sample Object :"
-                    Dim selRef1 As Reference = uidoc.Selection.PickObject(ObjectType.Element, New SelObjectOptionFilter, "Select Sample Object")
+                    Dim selRef As Reference = uidoc.Selection.PickObject(ObjectType.Element, New SelObjectOptionFilter, "Select Sample Object")
                     vBatchOptionBrowser.ErrorMessage = ""
-                    Dim selObject As Element = doc.GetElement(selRef1)
+                    Dim selObject As Element = doc.GetElement(selRef)
 
                     Dim eBatchPropertyOpt As New Models.BatchPropertyOpt
                     ' A new Guid identifies the option. Exclusion and inclusion lists on elements
@@ -184,7 +183,7 @@ Public Class BatchOptionBrowserHandler
                         ' Nothing is written to the project when the dialog is cancelled.
                         Using t As New Transaction(doc, "Add Property Option")
                             t.Start()
-                            AddPropertOption(doc, dlgEditBatchOptionProperty.EditOpt)
+                            AddPropertyOption(doc, dlgEditBatchOptionProperty.EditOpt)
                             t.Commit()
                         End Using
                     End If
@@ -208,8 +207,8 @@ Public Class BatchOptionBrowserHandler
                 Dim fec = New FilteredElementCollector(doc)
                 Dim objects As List(Of Element) = fec.OfCategoryId(eBatchPropertyOpt.CategoryId).WhereElementIsNotElementType.ToElements
                 If objects.Count > 0 Then
-                    Dim object1 As Element = objects.Item(0)
-                    dlgEditBatchOptionProperty.EditOpt.PropertyOpt.Elem = object1
+                    Dim sampleElem As Element = objects.Item(0)
+                    dlgEditBatchOptionProperty.EditOpt.PropertyOpt.Elem = sampleElem
                     dlgEditBatchOptionProperty.EditOpt.PrepareForEdit(doc)
                     If dlgEditBatchOptionProperty.ShowDialog() = True Then
                         Using t As New Transaction(doc, "Edit Property Option")
@@ -218,15 +217,15 @@ Public Class BatchOptionBrowserHandler
                             ' transaction, so the stored entry keeps its Guid and the exclusion
                             ' and inclusion lists on elements still point to it. The edited entry
                             ' ends up last in the stored list. Exceptions are not purged here.
-                            DeleteProptyOption(doc, dlgEditBatchOptionProperty.EditOpt)
-                            AddPropertOption(doc, dlgEditBatchOptionProperty.EditOpt)
+                            DeletePropertyOption(doc, dlgEditBatchOptionProperty.EditOpt)
+                            AddPropertyOption(doc, dlgEditBatchOptionProperty.EditOpt)
                             t.Commit()
                         End Using
                     End If
                 Else
-                    Dim century As Category = Category.GetCategory(doc, eBatchPropertyOpt.CategoryId)
-                    If Not century Is Nothing Then
-                        MsgBox("No objects of category '" + century.Name + "' found in project.")
+                    Dim optCategory As Category = Category.GetCategory(doc, eBatchPropertyOpt.CategoryId)
+                    If Not optCategory Is Nothing Then
+                        MsgBox("No objects of category '" + optCategory.Name + "' found in project.")
                     Else
                         ' When the category cannot be resolved, its integer id is cast to
                         ' BuiltInCategory only to get a display name. An id that is not a defined
@@ -243,7 +242,7 @@ Public Class BatchOptionBrowserHandler
                     t.Start()
                     ' PurgeExceptions scans every non-type element in the project and removes this
                     ' option's Guid from both the exclusion and the inclusion lists.
-                    DeleteProptyOption(doc, vBatchOptionBrowser.SelBatchPropertyOption, True)
+                    DeletePropertyOption(doc, vBatchOptionBrowser.SelBatchPropertyOption, True)
                     t.Commit()
                 End Using
                 RefreshAll(doc)
@@ -276,12 +275,12 @@ Public Class BatchOptionBrowserHandler
 
             Try
                 For Each Condition As Models.PropertyOptCond In eBatchPropertyOpt.PropertyOpt.Conditions
-                    Dim rule1 As New LotSpec.Common.Models.OptRule(LotSpecDoc, Condition.Rule)
+                    Dim condRule As New LotSpec.Common.Models.OptRule(LotSpecDoc, Condition.Rule)
                     ' A non-Nothing result marks the option as having errors, and the first such
                     ' condition stops the check. A rule that throws while being parsed is also
                     ' counted as an error.
-                    Dim rulePart1 = rule1.ValidRule(LotSpecDoc)
-                    If rulePart1 IsNot Nothing Then
+                    Dim partInvalid = condRule.ValidRule(LotSpecDoc)
+                    If partInvalid IsNot Nothing Then
                         eBatchPropertyOpt.HasErrors = True
                         Exit For
                     End If
@@ -293,7 +292,7 @@ Public Class BatchOptionBrowserHandler
         Next
     End Sub
 
-    Private Sub AddPropertOption(doc As Document, bpo As Models.BatchPropertyOpt)
+    Private Sub AddPropertyOption(doc As Document, bpo As Models.BatchPropertyOpt)
 
         Dim fec As FilteredElementCollector = New FilteredElementCollector(doc)
         fec.OfCategory(BuiltInCategory.OST_ProjectInformation)
@@ -308,44 +307,44 @@ Public Class BatchOptionBrowserHandler
         Dim schBatchPropertyOptionFilter As Schema = MySchemas.BatchPropertyOptionFilterSchema()
         Dim schBatchPropertyOptionFilterCondition As Schema = MySchemas.BatchPropertyOptionFilterConditionSchema()
 
-        Dim BatchProptyOptions As Entity = projInfo.GetEntity(schBatchPropertyOptions)
+        Dim BatchPropertyOptions As Entity = projInfo.GetEntity(schBatchPropertyOptions)
 
         Dim ListBatchPropertyOptions As IList(Of Entity)
         ' If the element has no entity yet, a new entity with an empty list is started, so the
         ' first option can be added.
-        If BatchProptyOptions.IsValid Then
-            ListBatchPropertyOptions = BatchProptyOptions.Get(Of IList(Of Entity))("Options")
+        If BatchPropertyOptions.IsValid Then
+            ListBatchPropertyOptions = BatchPropertyOptions.Get(Of IList(Of Entity))("Options")
         Else
-            BatchProptyOptions = New Entity(schBatchPropertyOptions)
+            BatchPropertyOptions = New Entity(schBatchPropertyOptions)
             ListBatchPropertyOptions = New List(Of Entity)
         End If
 
         Dim eBatchPropertyOpt As Entity = New Entity(schBatchPropertyOption)
         Dim ePropertyOpt As Entity = New Entity(schPropertyOption)
 
-        Dim condList2 As IList(Of Entity) = New List(Of Entity)
+        Dim condList As IList(Of Entity) = New List(Of Entity)
 
         For Each condition As Models.PropertyOptCond In bpo.PropertyOpt.Conditions
-            Dim eCondition1 As New Entity(schPropertyOptionCondition)
+            Dim eCondition As New Entity(schPropertyOptionCondition)
             ' The rule text is stored trimmed.
-            eCondition1.Set("Rule", condition.Rule.Trim)
-            eCondition1.Set("ParameterId", condition.ParameterId)
+            eCondition.Set("Rule", condition.Rule.Trim)
+            eCondition.Set("ParameterId", condition.ParameterId)
             ' The branch order matters. ElementId parameters store an id, enum properties store
             ' the enum value text, Yes/No stores the Int32 text (for a Boolean, True becomes "1"),
             ' and everything else stores the raw text.
             If condition.SelProperty.Parameter.StorageType = StorageType.ElementId Then
-                eCondition1.Set("AsElementId", condition.ElementId)
+                eCondition.Set("AsElementId", condition.ElementId)
             ElseIf condition.SelProperty.EnumValues.Count > 0 Then
-                eCondition1.Set("AsString", condition.SelEnumValue.Value.ToString)
+                eCondition.Set("AsString", condition.SelEnumValue.Value.ToString)
             ElseIf condition.SelProperty.Parameter.Definition.ParameterType = ParameterType.YesNo Then
-                eCondition1.Set("AsString", Convert.ToInt32(condition.YesNoValue).ToString)
+                eCondition.Set("AsString", Convert.ToInt32(condition.YesNoValue).ToString)
             Else
-                eCondition1.Set("AsString", condition.OptValue)
+                eCondition.Set("AsString", condition.OptValue)
             End If
-            condList2.Add(New Entity(eCondition1))
+            condList.Add(New Entity(eCondition))
         Next
 
-        ePropertyOpt.Set("Conditions", condList2)
+        ePropertyOpt.Set("Conditions", condList)
 
         eBatchPropertyOpt.Set("GUID", bpo.Id)
         eBatchPropertyOpt.Set("Name", bpo.Name)
@@ -355,52 +354,52 @@ Public Class BatchOptionBrowserHandler
         eBatchPropertyOpt.Set("IsDisabled", bpo.IsDisabled)
         eBatchPropertyOpt.Set("PropertyOption", ePropertyOpt)
 
-        Dim filterList2 As IList(Of Entity) = New List(Of Entity)
+        Dim filterList As IList(Of Entity) = New List(Of Entity)
 
-        For Each batchFilter1 As Models.BatchPropertyOptFilter In bpo.Filters
+        For Each batchFilter As Models.BatchPropertyOptFilter In bpo.Filters
             ' Filters without conditions are not stored.
-            If batchFilter1.Conditions.Count < 1 Then Continue For
+            If batchFilter.Conditions.Count < 1 Then Continue For
 
-            Dim batchFilter2 As Entity = New Entity(schBatchPropertyOptionFilter)
+            Dim eBatchFilter As Entity = New Entity(schBatchPropertyOptionFilter)
 
-            Dim condList3 As IList(Of Entity) = New List(Of Entity)
+            Dim filterCondList As IList(Of Entity) = New List(Of Entity)
 
-            For Each condition1 As Models.BatchPropertyOptFilterCond In batchFilter1.Conditions
+            For Each filterCondition As Models.BatchPropertyOptFilterCond In batchFilter.Conditions
                 Dim filterCond As Entity = New Entity(schBatchPropertyOptionFilterCondition)
-                filterCond.Set("ParameterId", condition1.ParameterId)
-                filterCond.Set("IsEqual", condition1.IsEqual)
-                If condition1.SelProperty.Parameter.StorageType = StorageType.ElementId Then
-                    filterCond.Set("AsElementId", condition1.ElementId)
-                ElseIf condition1.SelProperty.EnumValues.Count > 0 Then
-                    filterCond.Set("AsString", condition1.SelEnumValue.Value.ToString)
-                ElseIf condition1.SelProperty.Parameter.Definition.ParameterType = ParameterType.YesNo Then
-                    filterCond.Set("AsString", Convert.ToInt32(condition1.YesNoValue).ToString)
+                filterCond.Set("ParameterId", filterCondition.ParameterId)
+                filterCond.Set("IsEqual", filterCondition.IsEqual)
+                If filterCondition.SelProperty.Parameter.StorageType = StorageType.ElementId Then
+                    filterCond.Set("AsElementId", filterCondition.ElementId)
+                ElseIf filterCondition.SelProperty.EnumValues.Count > 0 Then
+                    filterCond.Set("AsString", filterCondition.SelEnumValue.Value.ToString)
+                ElseIf filterCondition.SelProperty.Parameter.Definition.ParameterType = ParameterType.YesNo Then
+                    filterCond.Set("AsString", Convert.ToInt32(filterCondition.YesNoValue).ToString)
                 Else
-                    filterCond.Set("AsString", condition1.OptValue)
+                    filterCond.Set("AsString", filterCondition.OptValue)
                 End If
 
-                condList3.Add(filterCond)
+                filterCondList.Add(filterCond)
             Next
 
-            batchFilter2.Set("Conditions", condList3)
-            filterList2.Add(batchFilter2)
+            eBatchFilter.Set("Conditions", filterCondList)
+            filterList.Add(eBatchFilter)
 
         Next
 
-        eBatchPropertyOpt.Set("Filters", filterList2)
+        eBatchPropertyOpt.Set("Filters", filterList)
 
         ListBatchPropertyOptions.Add(eBatchPropertyOpt)
 
         ' The whole list is written back and the entity set on the element. This must happen
         ' inside an open transaction.
-        BatchProptyOptions.Set("Options", ListBatchPropertyOptions)
+        BatchPropertyOptions.Set("Options", ListBatchPropertyOptions)
 
 
-        projInfo.SetEntity(BatchProptyOptions)
+        projInfo.SetEntity(BatchPropertyOptions)
 
     End Sub
 
-    Private Sub DeleteProptyOption(doc As Document, bpo As Models.BatchPropertyOpt, Optional PurgeExceptions As Boolean = False)
+    Private Sub DeletePropertyOption(doc As Document, bpo As Models.BatchPropertyOpt, Optional PurgeExceptions As Boolean = False)
 
         Dim fec As FilteredElementCollector = New FilteredElementCollector(doc)
         fec.OfCategory(BuiltInCategory.OST_ProjectInformation)
@@ -408,19 +407,19 @@ Public Class BatchOptionBrowserHandler
 
         Dim schBatchPropertyOptions As Schema = MySchemas.BatchPropertyOptionsSchema
 
-        Dim BatchProptyOptions As Entity = projInfo.GetEntity(schBatchPropertyOptions)
+        Dim BatchPropertyOptions As Entity = projInfo.GetEntity(schBatchPropertyOptions)
 
-        If BatchProptyOptions.IsValid = True Then
+        If BatchPropertyOptions.IsValid = True Then
 
-            Dim ListBatchPropertyOptions As IList(Of Entity) = BatchProptyOptions.Get(Of IList(Of Entity))("Options")
+            Dim ListBatchPropertyOptions As IList(Of Entity) = BatchPropertyOptions.Get(Of IList(Of Entity))("Options")
 
             If ListBatchPropertyOptions IsNot Nothing Then
                 Dim eBatchPropertyOpt As Entity = Nothing
-                For Each bpo1 In ListBatchPropertyOptions
+                For Each ent In ListBatchPropertyOptions
                     ' Stored entries are matched by converting each one to a model and comparing
                     ' Guids. If nothing matches, the stored list is left unchanged.
-                    If SolveTools.GetBatchPropertyOption(doc, bpo1).Id = bpo.Id Then
-                        eBatchPropertyOpt = bpo1
+                    If SolveTools.GetBatchPropertyOption(doc, ent).Id = bpo.Id Then
+                        eBatchPropertyOpt = ent
                         Exit For
                     End If
                 Next
@@ -431,8 +430,8 @@ Public Class BatchOptionBrowserHandler
                     ' When the last option is removed, the whole entity is deleted instead of
                     ' storing an empty list.
                     If ListBatchPropertyOptions.Count > 0 Then
-                        BatchProptyOptions.Set("Options", ListBatchPropertyOptions)
-                        projInfo.SetEntity(BatchProptyOptions)
+                        BatchPropertyOptions.Set("Options", ListBatchPropertyOptions)
+                        projInfo.SetEntity(BatchPropertyOptions)
                     Else
                         projInfo.DeleteEntity(schBatchPropertyOptions)
                     End If

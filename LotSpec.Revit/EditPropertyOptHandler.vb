@@ -30,8 +30,7 @@ Public Class EditPropertyOptHandler
         Dim doc = uidoc.Document
 
         If request = EditPropertyOptRequest.RefreshLabels Then
-            Dim Opt = ExtApp.thisApp.EditPropertyOpt.EditOpt
-            RefreshLabels(doc, Opt)
+            RefreshLabels(doc, ExtApp.thisApp.EditPropertyOpt.EditOpt)
         ElseIf request = EditPropertyOptRequest.Save Then
             SaveOption(uidoc)
         ElseIf request = EditPropertyOptRequest.Close Then

@@ -32,8 +32,7 @@ Public Class EditTextOptHandler
         Dim doc = uidoc.Document
 
         If request = EditTextOptRequest.RefreshLabels Then
-            Dim Opt = ExtApp.thisApp.EditTextOpt.EditOpt
-            RefreshLabels(doc, Opt)
+            RefreshLabels(doc, ExtApp.thisApp.EditTextOpt.EditOpt)
         ElseIf request = EditTextOptRequest.Save Then
             SaveOption(uidoc)
         ElseIf request = EditTextOptRequest.Close Then

@@ -271,8 +271,7 @@ Public Class ExtApp
     ''' </summary>
     Private Function GetImage(ByVal bm As IntPtr) As BitmapSource
 
-        Dim bms As BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(bm, IntPtr.Zero, Windows.Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
-        Return bms
+        Return System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(bm, IntPtr.Zero, Windows.Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
 
     End Function
 
@@ -371,8 +370,8 @@ Public Class ExtApp
 
         ' Revit keys a dockable pane and its saved layout by this Guid. It must stay fixed and
         ' differ from every other pane's Guid. Panes can only be registered during startup.
-        Dim dpau = New Autodesk.Revit.UI.DockablePaneId(New Guid("{7DC8BDC3-769B-4C09-98AE-CE480F222995}"))
-        ui.RegisterDockablePane(dpau, "Options Palette", dpEditOptions)
+        Dim editOptionsPaneId = New Autodesk.Revit.UI.DockablePaneId(New Guid("{7DC8BDC3-769B-4C09-98AE-CE480F222995}"))
+        ui.RegisterDockablePane(editOptionsPaneId, "Options Palette", dpEditOptions)
 
         'Create the Quick Sheets
         dpQuickSheets = New LotSpec.Revit.Views.QuickSheetsPanel
@@ -382,8 +381,8 @@ Public Class ExtApp
         dpQuickSheets.m_Handler = quickSheetsEventHandler
         dpQuickSheets.m_ExEvent = qs
 
-        Dim dpas = New Autodesk.Revit.UI.DockablePaneId(New Guid("{f70319dd-3462-4f3b-b6c2-618ede4c1e83}"))
-        ui.RegisterDockablePane(dpas, "Quick Sheets", dpQuickSheets)
+        Dim quickSheetsPaneId = New Autodesk.Revit.UI.DockablePaneId(New Guid("{f70319dd-3462-4f3b-b6c2-618ede4c1e83}"))
+        ui.RegisterDockablePane(quickSheetsPaneId, "Quick Sheets", dpQuickSheets)
 
         Dim executingAssemblyPathName As String = System.Reflection.Assembly.GetExecutingAssembly.Location
         Dim executingAssemblyFile As FileInfo = New FileInfo(executingAssemblyPathName)
@@ -892,7 +891,7 @@ Public Class ExtApp
                 ' The server may return several versions separated by "/". For example, "2.4.0
                 ' / 3.0.1" splits into "2.4.0 " and " 3.0.1", and the spaces are trimmed
                 ' inside the loop.
-                Dim lastestVersionStringArray() As String = latestVersion.Split("/"c)
+                Dim latestVersionStringArray() As String = latestVersion.Split("/"c)
 
                 ' Only the first entry whose major number matches the running build is
                 ' compared, and the loop then stops whether or not that entry is newer.
@@ -900,7 +899,7 @@ Public Class ExtApp
                 ' never offered. With a running build of 2.3.4 and a list of "3.0.1/2.4.0",
                 ' 3.0.1 is skipped and 2.4.0 adds the panel. If the list were "2.3.4/2.5.0",
                 ' the loop would stop at 2.3.4 and 2.5.0 would never be looked at.
-                For Each v As String In lastestVersionStringArray
+                For Each v As String In latestVersionStringArray
 
                     v = v.Trim
 
@@ -1385,14 +1384,14 @@ Public Class ExtApp
         EditScopeBoxOpt = New Views.EditScopeBoxOpt(doc.ActiveView)
         EditScopeBoxOpt.ScopeBoxOpt.ScopeBox = e
 
-        Dim dBuildOpt = SolveTools.GetScopeBoxOptionForEdit(doc, e)
+        Dim storedOpt = SolveTools.GetScopeBoxOptionForEdit(doc, e)
 
         ' When the scope box already has an option, the window's option is replaced with it.
-        ' The original comes from a second call instead of reusing dBuildOpt. With no stored
+        ' The original comes from a second call instead of reusing storedOpt. With no stored
         ' option, OriginalScopeBoxOpt is not set here.
-        If Not dBuildOpt Is Nothing Then
+        If Not storedOpt Is Nothing Then
 
-            EditScopeBoxOpt.ScopeBoxOpt = dBuildOpt
+            EditScopeBoxOpt.ScopeBoxOpt = storedOpt
 
             EditScopeBoxOpt.OriginalScopeBoxOpt = SolveTools.GetScopeBoxOptionForEdit(doc, e)
 
@@ -1561,7 +1560,7 @@ Class SelScopeBoxFilter
         Return (elem.Category.Id.IntegerValue = BuiltInCategory.OST_VolumeOfInterest)
     End Function
 
-    Public Function AllowReference(ByVal elem As Reference, ByVal pt As XYZ) As Boolean Implements ISelectionFilter.AllowReference
+    Public Function AllowReference(ByVal ref As Reference, ByVal pt As XYZ) As Boolean Implements ISelectionFilter.AllowReference
         Return True
     End Function
 

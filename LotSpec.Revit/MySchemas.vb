@@ -133,11 +133,11 @@ Public Module MySchemas
         builder.SetWriteAccessLevel(AccessLevel.Public)
         builder.SetSchemaName("MasterSetViewMapping")
         'array of view maps
-        Dim f1 = builder.AddArrayField("ViewMaps", GetType(Entity))
+        Dim viewMaps = builder.AddArrayField("ViewMaps", GetType(Entity))
         ' This GUID must equal the one passed to SchemaBuilder in MasterSetViewMapSchema. New Guid
         ' ignores letter case and braces, so only the hex digits have to match. If only one of the
         ' two changes, the ViewMaps array no longer points at the map schema.
-        f1.SetSubSchemaGUID(New Guid("{724DCC5F-1832-4C76-A6C5-3EA0D83D5C23}"))
+        viewMaps.SetSubSchemaGUID(New Guid("{724DCC5F-1832-4C76-A6C5-3EA0D83D5C23}"))
         Return builder.Finish()
     End Function
 
@@ -227,7 +227,7 @@ Public Module MySchemas
     ''' The schema name is saved as spelled here. Changing it alters the stored definition under the
     ''' same GUID.
     ''' </summary>
-    Public Function OptionLabelLineStlyeSchema() As Schema
+    Public Function OptionLabelLineStyleSchema() As Schema
         Dim builder = New SchemaBuilder(New Guid("{2D4A784F-4FA4-40A6-88BE-B6C3E97760B5}"))
         builder.SetReadAccessLevel(AccessLevel.Public)
         builder.SetWriteAccessLevel(AccessLevel.Public)
@@ -240,7 +240,7 @@ Public Module MySchemas
 
 #Region "AutoDimWall"
 
-    Public Function AutoDimTickMarkLineStlyeSchema() As Schema
+    Public Function AutoDimTickMarkLineStyleSchema() As Schema
         Dim builder = New SchemaBuilder(New Guid("{3D6BE665-929A-45C6-A930-3C10E64A6419}"))
         builder.SetReadAccessLevel(AccessLevel.Public)
         builder.SetWriteAccessLevel(AccessLevel.Public)
@@ -249,7 +249,7 @@ Public Module MySchemas
         Return builder.Finish()
     End Function
 
-    Public Function IntAutoDimReferenceLineStlyeSchema() As Schema
+    Public Function IntAutoDimReferenceLineStyleSchema() As Schema
         Dim builder = New SchemaBuilder(New Guid("{72C548DF-2DDD-4E59-9235-AB056CCE4EF4}"))
         builder.SetReadAccessLevel(AccessLevel.Public)
         builder.SetWriteAccessLevel(AccessLevel.Public)
@@ -258,7 +258,7 @@ Public Module MySchemas
         Return builder.Finish()
     End Function
 
-    Public Function IntAutoDimPlacementLineStlyeSchema() As Schema
+    Public Function IntAutoDimPlacementLineStyleSchema() As Schema
         Dim builder = New SchemaBuilder(New Guid("{97B34FD5-49D2-40C1-A52D-AC562D38AC9A}"))
         builder.SetReadAccessLevel(AccessLevel.Public)
         builder.SetWriteAccessLevel(AccessLevel.Public)
@@ -574,9 +574,9 @@ Public Module MySchemas
         builder.SetSchemaName("BatchPropertyOptions")
 
         'array of options 
-        Dim conditions = builder.AddArrayField("Options", GetType(Entity))
+        Dim options = builder.AddArrayField("Options", GetType(Entity))
         ' This must match the GUID in BatchPropertyOptionSchema.
-        conditions.SetSubSchemaGUID(New Guid("{1817DAEC-7C55-4374-BC9F-013750219941}"))
+        options.SetSubSchemaGUID(New Guid("{1817DAEC-7C55-4374-BC9F-013750219941}"))
 
         Return builder.Finish()
     End Function
@@ -602,9 +602,9 @@ Public Module MySchemas
         propertyOption.SetSubSchemaGUID(New Guid("{0F63B8B0-B5BB-436C-AAB1-B9A18AE37EC7}"))
 
         'array of filters 
-        Dim conditions = builder.AddArrayField("Filters", GetType(Entity))
+        Dim filters = builder.AddArrayField("Filters", GetType(Entity))
         ' This must match the GUID in BatchPropertyOptionFilterSchema.
-        conditions.SetSubSchemaGUID(New Guid("{E13E0843-BB6D-4362-9B76-9D2CCDA158A5}"))
+        filters.SetSubSchemaGUID(New Guid("{E13E0843-BB6D-4362-9B76-9D2CCDA158A5}"))
 
         Return builder.Finish()
     End Function

@@ -252,23 +252,23 @@ Public Class OptionBrowserHandler
                         Using t As New Transaction(doc, "Remove " & vOptionBrowser.SelOptionTool.TypeDisplay & " Options")
                             t.Start()
                             Dim ot As OptionTool = vOptionBrowser.SelOptionTool
-                            For Each elemPO As Element In vOptionBrowser.SelOptionToolElements
+                            For Each elem As Element In vOptionBrowser.SelOptionToolElements
                                 If ot.Type = OptionToolType.ObjectOption Then
                                     ' The IsValid check skips elements that no longer carry an
                                     ' entity of this schema.
-                                    If elemPO.GetEntity(schOO).IsValid Then elemPO.DeleteEntity(schOO)
+                                    If elem.GetEntity(schOO).IsValid Then elem.DeleteEntity(schOO)
                                 ElseIf ot.Type = OptionToolType.PropertyOption Then
-                                    If elemPO.GetEntity(schPO).IsValid Then elemPO.DeleteEntity(schPO)
+                                    If elem.GetEntity(schPO).IsValid Then elem.DeleteEntity(schPO)
                                 ElseIf ot.Type = OptionToolType.TextOption Then
-                                    If elemPO.GetEntity(schTO).IsValid Then elemPO.DeleteEntity(schTO)
+                                    If elem.GetEntity(schTO).IsValid Then elem.DeleteEntity(schTO)
                                 ElseIf ot.Type = OptionToolType.TransformOption Then
-                                    If elemPO.GetEntity(schTFO).IsValid Then elemPO.DeleteEntity(schTFO)
+                                    If elem.GetEntity(schTFO).IsValid Then elem.DeleteEntity(schTFO)
                                 ElseIf ot.Type = OptionToolType.ScopeBoxOption Then
-                                    If elemPO.GetEntity(schSBO).IsValid Then elemPO.DeleteEntity(schSBO)
+                                    If elem.GetEntity(schSBO).IsValid Then elem.DeleteEntity(schSBO)
                                 ElseIf ot.Type = OptionToolType.GlobalParameterOption Then
-                                    If elemPO.GetEntity(schGB).IsValid Then elemPO.DeleteEntity(schGB)
+                                    If elem.GetEntity(schGB).IsValid Then elem.DeleteEntity(schGB)
                                 ElseIf ot.Type = OptionToolType.ExtOpeningAutoDim Then
-                                    If elemPO.GetEntity(schEOAD).IsValid Then elemPO.DeleteEntity(schEOAD)
+                                    If elem.GetEntity(schEOAD).IsValid Then elem.DeleteEntity(schEOAD)
                                 End If
                             Next
                             t.Commit()
@@ -283,21 +283,21 @@ Public Class OptionBrowserHandler
                         Using t As New Transaction(doc, "Remove Option Tools")
                             t.Start()
                             For Each ot As OptionTool In vOptionBrowser.SelOptionTools
-                                For Each elemPO As Element In ot.Elems
+                                For Each elem As Element In ot.Elems
                                     If ot.Type = OptionToolType.ObjectOption Then
-                                        If elemPO.GetEntity(schOO).IsValid Then elemPO.DeleteEntity(schOO)
+                                        If elem.GetEntity(schOO).IsValid Then elem.DeleteEntity(schOO)
                                     ElseIf ot.Type = OptionToolType.PropertyOption Then
-                                        If elemPO.GetEntity(schPO).IsValid Then elemPO.DeleteEntity(schPO)
+                                        If elem.GetEntity(schPO).IsValid Then elem.DeleteEntity(schPO)
                                     ElseIf ot.Type = OptionToolType.TextOption Then
-                                        If elemPO.GetEntity(schTO).IsValid Then elemPO.DeleteEntity(schTO)
+                                        If elem.GetEntity(schTO).IsValid Then elem.DeleteEntity(schTO)
                                     ElseIf ot.Type = OptionToolType.TransformOption Then
-                                        If elemPO.GetEntity(schTFO).IsValid Then elemPO.DeleteEntity(schTFO)
+                                        If elem.GetEntity(schTFO).IsValid Then elem.DeleteEntity(schTFO)
                                     ElseIf ot.Type = OptionToolType.ScopeBoxOption Then
-                                        If elemPO.GetEntity(schSBO).IsValid Then elemPO.DeleteEntity(schSBO)
+                                        If elem.GetEntity(schSBO).IsValid Then elem.DeleteEntity(schSBO)
                                     ElseIf ot.Type = OptionToolType.GlobalParameterOption Then
-                                        If elemPO.GetEntity(schGB).IsValid Then elemPO.DeleteEntity(schGB)
+                                        If elem.GetEntity(schGB).IsValid Then elem.DeleteEntity(schGB)
                                     ElseIf ot.Type = OptionToolType.ExtOpeningAutoDim Then
-                                        If elemPO.GetEntity(schEOAD).IsValid Then elemPO.DeleteEntity(schEOAD)
+                                        If elem.GetEntity(schEOAD).IsValid Then elem.DeleteEntity(schEOAD)
                                     End If
                                 Next
                             Next
@@ -378,7 +378,7 @@ Public Class OptionBrowserHandler
         'Property Options
         If vOptionBrowser.ShowPropertyOptions = True Then
             Dim distinctPropOpts As New List(Of PropertyOpt)
-            For Each propOpt As PropertyOpt In SolveTools.GetPropertyOptions(doc, PropertyOpitonCollectMode.All, activeView)
+            For Each propOpt As PropertyOpt In SolveTools.GetPropertyOptions(doc, PropertyOptionCollectMode.All, activeView)
                 Dim opEl As Element = propOpt.Elem
                 If IncludeElemCategory(opEl) = False Then Continue For
                 Dim optPropOpt As PropertyOpt = SolveTools.GetPropertyOption(doc, opEl, False)
@@ -403,12 +403,12 @@ Public Class OptionBrowserHandler
                     If propOptCond.ParameterId IsNot Nothing AndAlso propOptCond.ParameterId <> ElementId.InvalidElementId Then
                         ' The id's integer value is cast to BuiltInParameter, so lookup goes
                         ' through the built-in parameter overload.
-                        Dim propDef As Parameter = propOpt.Elem.Parameter(CType(propOptCond.ParameterId.IntegerValue, BuiltInParameter))
-                        If propDef IsNot Nothing Then
-                            propOptString = propOptString & propDef.Definition.Name & " = "
+                        Dim propParam As Parameter = propOpt.Elem.Parameter(CType(propOptCond.ParameterId.IntegerValue, BuiltInParameter))
+                        If propParam IsNot Nothing Then
+                            propOptString = propOptString & propParam.Definition.Name & " = "
                             ' ElementId parameters show the target element instead of a value. A
                             ' type is shown as "Family: Type".
-                            If propDef.StorageType = StorageType.ElementId Then
+                            If propParam.StorageType = StorageType.ElementId Then
                                 If propOptCond.ElementId IsNot Nothing AndAlso propOptCond.ElementId <> ElementId.InvalidElementId Then
                                     Dim linkElem As Element = doc.GetElement(propOptCond.ElementId)
                                     Dim linkElemTy As ElementType = TryCast(linkElem, ElementType)
@@ -592,19 +592,19 @@ Public Class OptionBrowserHandler
         'Global Parameters
         If vOptionBrowser.ShowGlobalParameterOptions = True AndAlso vOptionBrowser.ActiveViewOnly = False Then
             Dim distinctGPCOpts As New List(Of GlobalParameterOpt)
-            For Each gpCond As GlobalParameterOpt In SolveTools.GetGlobalParameterOptions(doc)
+            For Each gpOpt As GlobalParameterOpt In SolveTools.GetGlobalParameterOptions(doc)
                 Dim gpCondString As String = ""
-                For Each gpc As GlobalParameterOptCond In gpCond.Conditions
+                For Each gpc As GlobalParameterOptCond In gpOpt.Conditions
                     If String.IsNullOrEmpty(gpc.Rule) Then Continue For
                     If String.IsNullOrEmpty(gpCondString) = False Then gpCondString &= vbNewLine
-                    gpCondString = gpCondString & "IF " & gpc.Rule & " THEN '" & gpCond.Elem.Name & "' = " & gpc.OptDisplayValue
+                    gpCondString = gpCondString & "IF " & gpc.Rule & " THEN '" & gpOpt.Elem.Name & "' = " & gpc.OptDisplayValue
                 Next
                 If IncludeCondition(gpCondString) = False Then Continue For
                 Dim gpElems As New List(Of Element)
-                gpElems.Add(gpCond.Elem)
+                gpElems.Add(gpOpt.Elem)
                 Dim hasErrRtrn As Boolean = False
-                For Each gbc As GlobalParameterOptCond In gpCond.Conditions
-                    Dim condRule As New OptRule(lsXDoc, gbc.Rule)
+                For Each gpc As GlobalParameterOptCond In gpOpt.Conditions
+                    Dim condRule As New OptRule(lsXDoc, gpc.Rule)
                     Dim partInvalid = condRule.ValidRule(lsXDoc)
                     If partInvalid IsNot Nothing Then
                         hasErrRtrn = True
@@ -618,22 +618,22 @@ Public Class OptionBrowserHandler
 
         'External Opening Auto Dims
         If vOptionBrowser.ShowExtOpeningAutoDims = True Then
-            Dim distinctDINOpts As New List(Of ExtOpeningAutoDim)
+            Dim distinctAutoDimOpts As New List(Of ExtOpeningAutoDim)
             For Each autoDimOpt As ExtOpeningAutoDim In SolveTools.GetExtOpeningAutoDims(doc, activeView)
                 ' Invalid auto dims are dropped before the category filter and grouping.
                 If autoDimOpt.IsValid = False Then Continue For
                 Dim opEl As Element = autoDimOpt.Elem
                 If IncludeElemCategory(opEl) = False Then Continue For
                 Dim optionEvaluated As ExtOpeningAutoDim = SolveTools.GetExtOpeningAutoDim(doc, opEl)
-                Dim existingOpt As ExtOpeningAutoDim = optionEvaluated.FindDuplicate(distinctDINOpts, Nothing, Nothing)
+                Dim existingOpt As ExtOpeningAutoDim = optionEvaluated.FindDuplicate(distinctAutoDimOpts, Nothing, Nothing)
                 If existingOpt Is Nothing Then
                     optionEvaluated.Elems.Add(opEl)
-                    distinctDINOpts.Add(optionEvaluated)
+                    distinctAutoDimOpts.Add(optionEvaluated)
                 Else
                     existingOpt.Elems.Add(opEl)
                 End If
             Next
-            For Each autoDimOpt As ExtOpeningAutoDim In distinctDINOpts
+            For Each autoDimOpt As ExtOpeningAutoDim In distinctAutoDimOpts
                 Dim extOpeningAutoDimString As String = ""
                 For Each extOpeningAutoDimCond As ExtOpeningAutoDimCond In autoDimOpt.Conditions
                     ' Conditions without a view are left out of the text.

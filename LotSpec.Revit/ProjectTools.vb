@@ -110,16 +110,16 @@ Public Module ProjectTools
     ''' </summary>
     Public Function GetMasterSetViews(ByVal doc As Document) As List(Of Element)
         Dim schem As Schema = MySchemas.MasterSetViewSchema
-        Dim elem1 As FilteredElementCollector
-        elem1 = New FilteredElementCollector(doc)
-        Dim f1 As New List(Of ElementFilter)
-        f1.Add(New ElementCategoryFilter(BuiltInCategory.OST_Views))
-        f1.Add(New ElementCategoryFilter(CType(-2000573, BuiltInCategory)))
-        f1.Add(New ElementCategoryFilter(BuiltInCategory.OST_Sheets))
-        elem1.WherePasses(New LogicalOrFilter(f1))
+        Dim collector As FilteredElementCollector
+        collector = New FilteredElementCollector(doc)
+        Dim filters As New List(Of ElementFilter)
+        filters.Add(New ElementCategoryFilter(BuiltInCategory.OST_Views))
+        filters.Add(New ElementCategoryFilter(CType(-2000573, BuiltInCategory)))
+        filters.Add(New ElementCategoryFilter(BuiltInCategory.OST_Sheets))
+        collector.WherePasses(New LogicalOrFilter(filters))
         ' The entity test runs on every element in memory, because the collector can only filter
         ' by category.
-        Return elem1.Where(Function(elem) elem.GetEntity(schem).IsValid).ToList
+        Return collector.Where(Function(elem) elem.GetEntity(schem).IsValid).ToList
     End Function
 
     ''' <summary>
@@ -169,15 +169,15 @@ Public Module ProjectTools
         End Using
 
         If jns.Count > 0 Then
-            Dim str1 As String = "Rvt.Attr.LastSavePath:"
-            Dim str2 As String = ".rvt"
+            Dim pathMarker As String = "Rvt.Attr.LastSavePath:"
+            Dim rvtExtension As String = ".rvt"
             ' Only the last BasicFileInfo line is used, which is the most recent save in this
             ' session.
             Dim jrn As String = jns(jns.Count - 1)
             ' The line must contain both the marker and ".rvt". Example:
             ' "...Rvt.Attr.LastSavePath:C:\p\m.rvt, ..." gives "C:\p\m.rvt".
-            jrn = jrn.Substring(jrn.IndexOf(str1) + str1.Length)
-            cachepath = jrn.Substring(0, jrn.IndexOf(str2) + str2.Length)
+            jrn = jrn.Substring(jrn.IndexOf(pathMarker) + pathMarker.Length)
+            cachepath = jrn.Substring(0, jrn.IndexOf(rvtExtension) + rvtExtension.Length)
         End If
 
         If Not File.Exists(cachepath) Then
@@ -231,10 +231,10 @@ Public Module ProjectTools
         Dim iiListToUpgrade As New List(Of ImportInstance)
 
         For Each ii In iiList
-            Dim typId As ElementId = ii.OwnerViewId
+            Dim ownerViewId As ElementId = ii.OwnerViewId
             ' Imports placed in the model rather than a view have no owner view. They are never
             ' upgraded here, but the final loop still lists them.
-            If typId = ElementId.InvalidElementId Then
+            If ownerViewId = ElementId.InvalidElementId Then
                 Continue For
             End If
 
@@ -247,7 +247,7 @@ Public Module ProjectTools
                 ' An instance is upgraded only when it has no entity of its own and its owner view
                 ' carries one. An instance that already has data is never overwritten.
                 If ent.IsValid = False Then
-                    Dim vSourceDefiner As View = doc.GetElement(typId)
+                    Dim vSourceDefiner As View = doc.GetElement(ownerViewId)
                     If vSourceDefiner.GetEntity(MySchemas.MasterSetDataSchema).IsValid Then
                         iiListToUpgrade.Add(ii)
                     End If
@@ -260,14 +260,14 @@ Public Module ProjectTools
                 tx.Start()
                 For Each ii In iiListToUpgrade
 
-                    Dim typId As ElementId = ii.OwnerViewId
-                    If typId = ElementId.InvalidElementId Then
+                    Dim ownerViewId As ElementId = ii.OwnerViewId
+                    If ownerViewId = ElementId.InvalidElementId Then
                         Continue For
                     End If
 
                     Dim os As New OptSet
                     Dim SourceView As String = ""
-                    Dim vSourceDefiner As View = doc.GetElement(typId)
+                    Dim vSourceDefiner As View = doc.GetElement(ownerViewId)
                     Dim ent2 As Entity = vSourceDefiner.GetEntity(MySchemas.MasterSetDataSchema)
                     If ent2.IsValid Then
                         os = New OptSet(ent2.Get(Of String)("OptionSetCode"), "")
@@ -320,14 +320,14 @@ Public Module ProjectTools
 
     <Extension()>
     Public Sub DeleteOptionLabels(ByVal doc As Document, ByVal schem As Schema, Optional ByVal v As View = Nothing)
-        Dim elem1 As FilteredElementCollector
+        Dim collector As FilteredElementCollector
         If v Is Nothing Then
-            elem1 = New FilteredElementCollector(doc)
+            collector = New FilteredElementCollector(doc)
         Else
-            elem1 = New FilteredElementCollector(doc, v.Id)
+            collector = New FilteredElementCollector(doc, v.Id)
         End If
-        elem1.WhereElementIsNotElementType()
-        Dim defElemList = elem1.Where(Function(elem) elem.GetEntity(schem).IsValid)
+        collector.WhereElementIsNotElementType()
+        Dim defElemList = collector.Where(Function(elem) elem.GetEntity(schem).IsValid)
         Dim ids As ICollection(Of ElementId) = New List(Of ElementId)
         For Each elem As Element In defElemList
             ids.Add(elem.Id)
@@ -343,28 +343,28 @@ Public Module ProjectTools
     Public Function GroupInPlaceOptionLabels(ByVal doc As Document, ByVal ps As ProjectSettings, ByVal e1 As Element, ByVal e2 As Element) As Boolean
         Dim bbxy As BoundingBoxXYZ = e1.get_BoundingBox(doc.ActiveView)
         Dim bbxy2 As BoundingBoxXYZ = e2.get_BoundingBox(doc.ActiveView)
-        Dim xyzMin1 As XYZ
-        Dim xyzMin2 As XYZ
+        Dim anchor1 As XYZ
+        Dim anchor2 As XYZ
         ' In plan views the anchor is flattened to Z = 0. Example: a box from (0,0,0) to (2,2,10)
         ' has a diagonal of about 10.4. With CenterLabelMaxObjectExtents of 12 the anchor is
         ' (1,1,0); with 8 it is the corner (2,2,0). In other views the anchor is the 3D box
         ' centre.
         If TypeOf doc.ActiveView Is ViewPlan Then
             If bbxy.Min.DistanceTo(bbxy.Max) < ps.CenterLabelMaxObjectExtents Then
-                xyzMin1 = New XYZ((bbxy.Min.X + bbxy.Max.X) / 2, (bbxy.Min.Y + bbxy.Max.Y) / 2, 0)
+                anchor1 = New XYZ((bbxy.Min.X + bbxy.Max.X) / 2, (bbxy.Min.Y + bbxy.Max.Y) / 2, 0)
             Else
-                xyzMin1 = New XYZ(bbxy.Max.X, (bbxy.Max.Y), 0)
+                anchor1 = New XYZ(bbxy.Max.X, (bbxy.Max.Y), 0)
             End If
             If bbxy2.Min.DistanceTo(bbxy2.Max) < ps.CenterLabelMaxObjectExtents Then
-                xyzMin2 = New XYZ((bbxy2.Min.X + bbxy2.Max.X) / 2, (bbxy2.Min.Y + bbxy2.Max.Y) / 2, 0)
+                anchor2 = New XYZ((bbxy2.Min.X + bbxy2.Max.X) / 2, (bbxy2.Min.Y + bbxy2.Max.Y) / 2, 0)
             Else
-                xyzMin2 = New XYZ(bbxy2.Max.X, (bbxy2.Max.Y), 0)
+                anchor2 = New XYZ(bbxy2.Max.X, (bbxy2.Max.Y), 0)
             End If
         Else
-            xyzMin1 = New XYZ((bbxy.Min.X + bbxy.Max.X) / 2, (bbxy.Min.Y + bbxy.Max.Y) / 2, (bbxy.Min.Z + bbxy.Max.Z) / 2)
-            xyzMin2 = New XYZ((bbxy2.Min.X + bbxy2.Max.X) / 2, (bbxy2.Min.Y + bbxy2.Max.Y) / 2, (bbxy2.Min.Z + bbxy2.Max.Z) / 2)
+            anchor1 = New XYZ((bbxy.Min.X + bbxy.Max.X) / 2, (bbxy.Min.Y + bbxy.Max.Y) / 2, (bbxy.Min.Z + bbxy.Max.Z) / 2)
+            anchor2 = New XYZ((bbxy2.Min.X + bbxy2.Max.X) / 2, (bbxy2.Min.Y + bbxy2.Max.Y) / 2, (bbxy2.Min.Z + bbxy2.Max.Z) / 2)
         End If
-        If xyzMin1.DistanceTo(xyzMin2) < ps.GroupLabelsMaxObjectDistance Then
+        If anchor1.DistanceTo(anchor2) < ps.GroupLabelsMaxObjectDistance Then
             Return True
         Else
             Return False
@@ -421,7 +421,7 @@ Public Module ProjectTools
         Dim ps = GetProjectSettings(xstring)
         Dim PropertyOpts As New List(Of PropertyOpt)
 
-        For Each popt In SolveTools.GetPropertyOptions(doc, PropertyOpitonCollectMode.All, doc.ActiveView)
+        For Each popt In SolveTools.GetPropertyOptions(doc, PropertyOptionCollectMode.All, doc.ActiveView)
             Dim elem As Element = popt.Elem
             Dim opt = SolveTools.GetPropertyOption(doc, elem, False)
             ' An option counts as an error when any condition has an invalid rule, has no
@@ -715,7 +715,7 @@ Public Module ProjectTools
                                 Else
                                     txt = txt & " **MISSING TARGET FAMILY OR TYPE**"
                                 End If
-                            Else 'XXH6-3000 if no target type, let user know.
+                            Else 'If no target type, let the user know.
                                 txt = txt & " **MISSING TARGET FAMILY OR TYPE**"
                             End If
                         Else
@@ -787,56 +787,56 @@ Public Module ProjectTools
         ' labelled through its own Elem, and that element is added to opt.Elems.
         If opt.Elems.Count < 1 Then opt.Elems.Add(opt.Elem)
         Dim bbxy As BoundingBoxXYZ = opt.Elems(0).get_BoundingBox(doc.ActiveView)
-        Dim d1 As Double = bbxy.Min.X
-        Dim d2 As Double = bbxy.Min.Y
-        Dim d3 As Double = bbxy.Min.Z
-        Dim d4 As Double = bbxy.Max.X
-        Dim d5 As Double = bbxy.Max.Y
-        Dim d6 As Double = bbxy.Max.Z
+        Dim minX As Double = bbxy.Min.X
+        Dim minY As Double = bbxy.Min.Y
+        Dim minZ As Double = bbxy.Min.Z
+        Dim maxX As Double = bbxy.Max.X
+        Dim maxY As Double = bbxy.Max.Y
+        Dim maxZ As Double = bbxy.Max.Z
         ' The loop grows the box to the union of all grouped elements' boxes. The first element is
         ' visited again, which leaves the box unchanged.
         For Each elem In opt.Elems
             Dim bbxyTmp As BoundingBoxXYZ = elem.get_BoundingBox(doc.ActiveView)
-            If bbxyTmp.Min.X < d1 Then d1 = bbxyTmp.Min.X
-            If bbxyTmp.Min.Y < d2 Then d2 = bbxyTmp.Min.Y
-            If bbxyTmp.Min.Z < d3 Then d3 = bbxyTmp.Min.Z
-            If bbxyTmp.Max.X > d4 Then d4 = bbxyTmp.Max.X
-            If bbxyTmp.Max.Y > d5 Then d5 = bbxyTmp.Max.Y
-            If bbxyTmp.Max.Z > d6 Then d6 = bbxyTmp.Max.Z
+            If bbxyTmp.Min.X < minX Then minX = bbxyTmp.Min.X
+            If bbxyTmp.Min.Y < minY Then minY = bbxyTmp.Min.Y
+            If bbxyTmp.Min.Z < minZ Then minZ = bbxyTmp.Min.Z
+            If bbxyTmp.Max.X > maxX Then maxX = bbxyTmp.Max.X
+            If bbxyTmp.Max.Y > maxY Then maxY = bbxyTmp.Max.Y
+            If bbxyTmp.Max.Z > maxZ Then maxZ = bbxyTmp.Max.Z
         Next
-        bbxy.Min = New XYZ(d1, d2, d3)
-        bbxy.Max = New XYZ(d4, d5, d6)
-        Dim maxPoint As XYZ
+        bbxy.Min = New XYZ(minX, minY, minZ)
+        bbxy.Max = New XYZ(maxX, maxY, maxZ)
+        Dim notePoint As XYZ
         ' Example: a single element boxed from (0,0,0) to (2,2,2) has a diagonal of about 3.46. If
         ' CenterLabelMaxObjectExtents is 5, the note goes at (4,4,1), which is 3 ft up and right
         ' of the centre. A group, or a larger element, puts the note 3 ft beyond the union's max
         ' corner.
         If opt.Elems.Count = 1 AndAlso bbxy.Min.DistanceTo(bbxy.Max) < ps.CenterLabelMaxObjectExtents Then
-            maxPoint = New XYZ(((bbxy.Min.X + bbxy.Max.X) / 2 + 3), ((bbxy.Min.Y + bbxy.Max.Y) / 2 + 3), ((bbxy.Min.Z + bbxy.Max.Z) / 2))
+            notePoint = New XYZ(((bbxy.Min.X + bbxy.Max.X) / 2 + 3), ((bbxy.Min.Y + bbxy.Max.Y) / 2 + 3), ((bbxy.Min.Z + bbxy.Max.Z) / 2))
         Else
-            maxPoint = New XYZ(((bbxy.Max.X + 3)), ((bbxy.Max.Y + 3)), ((bbxy.Min.Z + bbxy.Max.Z) / 2))
+            notePoint = New XYZ(((bbxy.Max.X + 3)), ((bbxy.Max.Y + 3)), ((bbxy.Min.Z + bbxy.Max.Z) / 2))
         End If
 
-        Dim textnote As TextNote = TextNote.Create(doc, doc.ActiveView.Id, maxPoint, txt, OptLabelTextTypeId)
+        Dim textnote As TextNote = TextNote.Create(doc, doc.ActiveView.Id, notePoint, txt, OptLabelTextTypeId)
         ' The note gets an empty entity of the given label schema so it can later be told apart
         ' from user text and deleted by DeleteOptionLabels.
         Dim ent As New Entity(schem)
         textnote.SetEntity(ent)
 
         For Each elem In opt.Elems
-            Dim t As BoundingBoxXYZ = elem.get_BoundingBox(doc.ActiveView)
+            Dim elemBox As BoundingBoxXYZ = elem.get_BoundingBox(doc.ActiveView)
 
-            Dim xyzMin As XYZ
+            Dim leaderEnd As XYZ
             ' Each leader ends where GroupInPlaceOptionLabels measures from: the centre for small
             ' elements and the max corner at mid-height for large ones.
-            If t.Min.DistanceTo(t.Max) < ps.CenterLabelMaxObjectExtents Then
-                xyzMin = New XYZ(((t.Min.X + t.Max.X) / 2), ((t.Min.Y + t.Max.Y) / 2), ((t.Min.Z + t.Max.Z) / 2))
+            If elemBox.Min.DistanceTo(elemBox.Max) < ps.CenterLabelMaxObjectExtents Then
+                leaderEnd = New XYZ(((elemBox.Min.X + elemBox.Max.X) / 2), ((elemBox.Min.Y + elemBox.Max.Y) / 2), ((elemBox.Min.Z + elemBox.Max.Z) / 2))
             Else
-                xyzMin = New XYZ((t.Max.X), (t.Max.Y), ((t.Min.Z + t.Max.Z) / 2))
+                leaderEnd = New XYZ((elemBox.Max.X), (elemBox.Max.Y), ((elemBox.Min.Z + elemBox.Max.Z) / 2))
             End If
 
-            Dim l2 As Leader = textnote.AddLeader(TextNoteLeaderTypes.TNLT_STRAIGHT_R)
-            l2.End = xyzMin
+            Dim noteLeader As Leader = textnote.AddLeader(TextNoteLeaderTypes.TNLT_STRAIGHT_R)
+            noteLeader.End = leaderEnd
         Next
     End Sub
 
@@ -850,11 +850,11 @@ Public Module ProjectTools
         Dim schem As Schema = MySchemas.ScopeBoxOptionLabelSchema
         Dim OptLabelTextTypeId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelTextTypeSchema)
         If OptLabelTextTypeId Is Nothing Then OptLabelTextTypeId = doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType)
-        Dim opt As GraphicsStyle = Nothing
-        Dim OptLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema)
+        Dim arcLineStyle As GraphicsStyle = Nothing
+        Dim OptLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema)
         ' The line style setting must point at a GraphicsStyle. Any other element fails this
         ' implicit conversion, and with no setting the arc keeps its default style.
-        If Not OptLabelLineStyleId Is Nothing Then opt = doc.GetElement(OptLabelLineStyleId)
+        If Not OptLabelLineStyleId Is Nothing Then arcLineStyle = doc.GetElement(OptLabelLineStyleId)
         Dim v As View = doc.ActiveView
         For Each sbo In ScopeBoxOpts
             Dim bbxy As BoundingBoxXYZ = sbo.ScopeBox.get_BoundingBox(v)
@@ -936,7 +936,7 @@ Public Module ProjectTools
                         ' set the arc's span.
                         Dim pArc As Arc = Arc.Create(xyzFrom, xyzTo, xyzP1)
                         Dim pArcDraw As DetailArc = doc.Create.NewDetailCurve(v, pArc)
-                        If Not opt Is Nothing Then pArcDraw.LineStyle = opt
+                        If Not arcLineStyle Is Nothing Then pArcDraw.LineStyle = arcLineStyle
                         ' An empty entity of the label schema marks the arc as a generated label,
                         ' so DeleteOptionLabels can find it and remove it on the next redraw.
                         pArcDraw.SetEntity(New Entity(schem))
@@ -1069,9 +1069,9 @@ Public Module ProjectTools
     Public Function GetElementProperties(ByVal doc As Document, ByVal elem As Element) As List(Of PropertyModel)
         Dim Properties As New List(Of PropertyModel)
         If Not elem Is Nothing Then
-            Dim f1 As IEnumerable(Of Parameter) = elem.Parameters.Cast(Of Parameter).Where(Function(p) p.Id.IntegerValue = BuiltInParameter.ELEM_FAMILY_AND_TYPE_PARAM)
-            If f1.Count > 0 Then
-                Properties.Add(New PropertyModel(doc, f1(0)))
+            Dim familyTypeParams As IEnumerable(Of Parameter) = elem.Parameters.Cast(Of Parameter).Where(Function(p) p.Id.IntegerValue = BuiltInParameter.ELEM_FAMILY_AND_TYPE_PARAM)
+            If familyTypeParams.Count > 0 Then
+                Properties.Add(New PropertyModel(doc, familyTypeParams(0)))
             End If
             For Each p In elem.GetOrderedParameters()
                 If Not p.IsReadOnly AndAlso Not p.StorageType = StorageType.None Then
@@ -1182,11 +1182,11 @@ Public Module ProjectTools
     <Extension()>
     Public Function GetAllElementTypes(ByVal doc As Document) As List(Of Element)
         Dim elems As New List(Of Element)
-        Dim teType As New FilteredElementCollector(doc)
-        teType.WhereElementIsElementType()
+        Dim typeCollector As New FilteredElementCollector(doc)
+        typeCollector.WhereElementIsElementType()
         ' Types with no family name and no type name are left out, because they could not be told
         ' apart in a list.
-        Dim eTypes As List(Of ElementType) = teType.Select(Function(tmpElemType) CType(tmpElemType, ElementType)).Where(Function(tmpElemType) Not String.IsNullOrEmpty(tmpElemType.FamilyName) OrElse Not String.IsNullOrEmpty(tmpElemType.Name)).OrderBy(Function(tmpElemType) tmpElemType.FamilyName).ThenBy(Function(tmpElemType) tmpElemType.Name).ToList
+        Dim eTypes As List(Of ElementType) = typeCollector.Select(Function(tmpElemType) CType(tmpElemType, ElementType)).Where(Function(tmpElemType) Not String.IsNullOrEmpty(tmpElemType.FamilyName) OrElse Not String.IsNullOrEmpty(tmpElemType.Name)).OrderBy(Function(tmpElemType) tmpElemType.FamilyName).ThenBy(Function(tmpElemType) tmpElemType.Name).ToList
         For Each tmpElemType In eTypes
             elems.Add(tmpElemType)
         Next
@@ -1196,9 +1196,9 @@ Public Module ProjectTools
     <Extension()>
     Public Function GetAllElements(ByVal doc As Document) As List(Of Element)
         Dim elems As New List(Of Element)
-        Dim tElem As New FilteredElementCollector(doc)
-        tElem.WhereElementIsNotElementType()
-        Dim el As List(Of Element) = tElem.Where(Function(tmpElem) Not String.IsNullOrEmpty(tmpElem.Name)).OrderBy(Function(tmpElem) tmpElem.Name).ToList
+        Dim elemCollector As New FilteredElementCollector(doc)
+        elemCollector.WhereElementIsNotElementType()
+        Dim el As List(Of Element) = elemCollector.Where(Function(tmpElem) Not String.IsNullOrEmpty(tmpElem.Name)).OrderBy(Function(tmpElem) tmpElem.Name).ToList
         For Each tmpElem In el
             elems.Add(tmpElem)
         Next
@@ -1509,8 +1509,8 @@ Public Module ProjectTools
 
                         ' The box being renamed is excluded, so keeping its current name is not
                         ' treated as a clash.
-                        Dim fec3 As IEnumerable(Of Element) = fec2.Where(Function(tmpScopeBox) tmpScopeBox.Id.IntegerValue <> opt.ScopeBox.Id.IntegerValue AndAlso tmpScopeBox.Name = newName)
-                        If fec3.Count < 1 Then
+                        Dim nameClashes As IEnumerable(Of Element) = fec2.Where(Function(tmpScopeBox) tmpScopeBox.Id.IntegerValue <> opt.ScopeBox.Id.IntegerValue AndAlso tmpScopeBox.Name = newName)
+                        If nameClashes.Count < 1 Then
                             ' The name is written through a raw parameter id.
                             opt.ScopeBox.get_Parameter(CType(-1012205, BuiltInParameter)).Set(newName)
                             Exit While
@@ -1574,8 +1574,8 @@ Public Module ProjectTools
                 Dim OptsFec As New FilteredElementCollector(doc)
                 OptsFec.OfCategory(BuiltInCategory.OST_ProjectInformation)
                 Dim pi As ProjectInfo = OptsFec(0)
-                If CType(pi, Element).GetEntity(WsOptsSchem).IsValid Then
-                    CType(pi, Element).DeleteEntity(WsOptsSchem)
+                If pi.GetEntity(WsOptsSchem).IsValid Then
+                    pi.DeleteEntity(WsOptsSchem)
                 End If
 
                 Dim WorksetModelsFiltered = WorksetModels.Where(Function(wsm) Not String.IsNullOrEmpty(wsm.Rule))
@@ -1583,13 +1583,13 @@ Public Module ProjectTools
                     Dim els As New List(Of Entity)
                     For Each wsm In WorksetModelsFiltered
                         Dim e As New Entity(WsOptSchem)
-                        e.Set(Of Integer)("WorksetId", CInt(wsm.Workset.Id.IntegerValue))
+                        e.Set(Of Integer)("WorksetId", wsm.Workset.Id.IntegerValue)
                         e.Set(Of String)("Rule", wsm.Rule)
                         els.Add(New Entity(e))
                     Next
                     Dim e2 As New Entity(WsOptsSchem)
                     e2.Set(Of IList(Of Entity))("Options", els)
-                    CType(pi, Element).SetEntity(e2)
+                    pi.SetEntity(e2)
                 End If
                 tx.Commit()
             End Using
@@ -1927,7 +1927,7 @@ Public Module ProjectTools
             If ruleError IsNot Nothing Then RuleErrorCount += 1
         Next
 
-        For Each opt In SolveTools.GetPropertyOptions(doc, PropertyOpitonCollectMode.All, Nothing)
+        For Each opt In SolveTools.GetPropertyOptions(doc, PropertyOptionCollectMode.All, Nothing)
             For Each cond In opt.Conditions
                 Dim optRule = New OptRule(xdoc, cond.Rule)
                 Dim ruleError = optRule.ValidRule(xdoc)
@@ -2017,8 +2017,8 @@ Public Module ProjectTools
         If Not String.IsNullOrEmpty(_find) Then vFind.FindWhat = _find
         If Not String.IsNullOrEmpty(_replace) Then vFind.ReplaceWith = _replace
         ' Setting Revit's main window as owner keeps the dialog modal over Revit.
-        Dim vm = New WindowInteropHelper(vFind)
-        vm.Owner = uiapp.MainWindowHandle
+        Dim interopHelper = New WindowInteropHelper(vFind)
+        interopHelper.Owner = uiapp.MainWindowHandle
         Dim result As Boolean?
         result = vFind.ShowDialog()
         ' ShowDialog returns Boolean?. Only an explicit True continues, and a cancelled or closed
@@ -2052,7 +2052,7 @@ Public Module ProjectTools
                 Next
                 ReportLines.Add("")
                 ReportLines.Add("Property Options:")
-                For Each opt In SolveTools.GetPropertyOptions(doc, PropertyOpitonCollectMode.All, Nothing)
+                For Each opt In SolveTools.GetPropertyOptions(doc, PropertyOptionCollectMode.All, Nothing)
                     Dim OptionCondChange As Boolean = False
                     For Each iopt In opt.Conditions
                         Dim OriginalIoptRule As String = iopt.Rule

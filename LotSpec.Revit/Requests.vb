@@ -1,5 +1,5 @@
 ''' <summary>
-''' Requests of the option windows whose handlers exist (see each handler's Execute).
+''' Requests of the option windows to their handlers (see each handler's Execute).
 ''' </summary>
 Public Enum EditObjectOptRequest
     Save

@@ -29,8 +29,7 @@ Public Class SelExtOpeningAutoDimHandler
                 ' False means every option was empty and the dialog was closed, so labels are
                 ' skipped.
                 If RefreshSelection(uidoc) Then
-                    Dim SelOpt = ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt
-                    RefreshLabels(doc, SelOpt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt)
                 End If
 
                 tg.Assimilate()
@@ -85,8 +84,8 @@ Public Class SelExtOpeningAutoDimHandler
                 Dim SelElIds As New List(Of Autodesk.Revit.DB.ElementId)()
                 ' Elements deleted from the model may remain listed, so only valid ones are
                 ' selected.
-                For Each id As Autodesk.Revit.DB.Element In NewSelOpt.Elems
-                    If id.IsValidObject Then SelElIds.Add(id.Id)
+                For Each el As Autodesk.Revit.DB.Element In NewSelOpt.Elems
+                    If el.IsValidObject Then SelElIds.Add(el.Id)
                 Next
                 uidoc.Selection.SetElementIds(SelElIds)
 
@@ -98,8 +97,7 @@ Public Class SelExtOpeningAutoDimHandler
 
         ElseIf request = SelExtOpeningAutoDimRequest.ShowEditDialog Then
 
-            Dim opt = ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt
-            ExtApp.thisApp.ShowEditExtOpeningAutoDimDialog(app, opt)
+            ExtApp.thisApp.ShowEditExtOpeningAutoDimDialog(app, ExtApp.thisApp.SelExtOpeningAutoDim.SelOpt)
 
             'Exit SelectParamOption Dialog
             ExtApp.thisApp.SelExtOpeningAutoDim.WaitingForRevit = False
@@ -190,8 +188,8 @@ Public Class SelExtOpeningAutoDimHandler
 
         'Refresh Selection
         Dim SelElIds As New List(Of Autodesk.Revit.DB.ElementId)()
-        For Each id As Autodesk.Revit.DB.Element In SelOpt.Elems
-            SelElIds.Add(id.Id)
+        For Each el As Autodesk.Revit.DB.Element In SelOpt.Elems
+            SelElIds.Add(el.Id)
         Next
         uidoc.Selection.SetElementIds(SelElIds)
         uidoc.RefreshActiveView()

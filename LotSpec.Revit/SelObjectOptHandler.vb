@@ -38,8 +38,7 @@ Public Class SelObjectOptHandler
                 ' are drawn.
                 If RefreshSelection(uidoc) Then
                     ' Read after RefreshSelection, which may switch SelOpt when its option was emptied.
-                    Dim Opt = ExtApp.thisApp.SelObjectOpt.SelOpt
-                    RefreshLabels(doc, Opt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelObjectOpt.SelOpt)
                 End If
 
                 tg.Assimilate()
@@ -84,7 +83,6 @@ Public Class SelObjectOptHandler
                     ExtApp.thisApp.SelObjectOpt.Opts.Add(opt)
                 End If
 
-                Dim o = tmpopt
                 ' SelOpt points at the receiving option before tmpopt leaves Opts.
                 ExtApp.thisApp.SelObjectOpt.SelOpt = opt
                 ExtApp.thisApp.SelObjectOpt.Opts.Remove(tmpopt)
@@ -107,8 +105,7 @@ Public Class SelObjectOptHandler
 
         ElseIf request = SelObjectOptRequest.ShowEditDialog Then
 
-            Dim opt = ExtApp.thisApp.SelObjectOpt.SelOpt
-            ExtApp.thisApp.ShowEditObjectOptDialog(app, opt)
+            ExtApp.thisApp.ShowEditObjectOptDialog(app, ExtApp.thisApp.SelObjectOpt.SelOpt)
 
             ' The selection window closes once the edit dialog call returns.
             ExtApp.thisApp.SelObjectOpt.WaitingForRevit = False
@@ -154,16 +151,16 @@ Public Class SelObjectOptHandler
         ' throws.
         Dim emptyopts As New List(Of ObjectOptBase)
         For Each opt As ObjectOpt In opts
-            Dim emptyelems As New List(Of Element)
+            Dim staleElems As New List(Of Element)
             For Each elem As Element In opt.Elems
                 ' OrElse keeps Location from being read on an invalid element, which would
                 ' throw.
                 If Not elem.IsValidObject OrElse elem.Location Is Nothing Then
                     ' Remove element if it is invalid or it does not have a location
-                    emptyelems.Add(elem)
+                    staleElems.Add(elem)
                 End If
             Next
-            For Each elem As Element In emptyelems
+            For Each elem As Element In staleElems
                 opt.Elems.Remove(elem)
             Next
             If opt.Elems.Count < 1 Then
@@ -175,11 +172,11 @@ Public Class SelObjectOptHandler
         Next
 
         If opts.Count > 0 Then
-            Dim optcount As Integer = 0
+            Dim elemCount As Integer = 0
             For Each opt As ObjectOptBase In opts
-                optcount += opt.Elems.Count
+                elemCount += opt.Elems.Count
             Next
-            selobjopt.SelElemCount = optcount
+            selobjopt.SelElemCount = elemCount
         Else
             selobjopt.Close()
             Return False

@@ -34,8 +34,7 @@ Public Class SelPropertyOptHandler
                 ' False means no options remain and the dialog was already closed, so labels are
                 ' not redrawn.
                 If RefreshSelection(uidoc) Then
-                    Dim SelOpt = ExtApp.thisApp.SelPropertyOpt.SelOpt
-                    RefreshLabels(doc, SelOpt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelPropertyOpt.SelOpt)
                 End If
 
                 tg.Assimilate()
@@ -93,8 +92,8 @@ Public Class SelPropertyOptHandler
                 Dim SelElIds As New List(Of Autodesk.Revit.DB.ElementId)()
                 ' Deleted elements can still sit in the list, so only live ones are passed to the
                 ' selection.
-                For Each id As Autodesk.Revit.DB.Element In NewSelOpt.Elems
-                    If id.IsValidObject Then SelElIds.Add(id.Id)
+                For Each el As Autodesk.Revit.DB.Element In NewSelOpt.Elems
+                    If el.IsValidObject Then SelElIds.Add(el.Id)
                 Next
                 uidoc.Selection.SetElementIds(SelElIds)
 
@@ -106,8 +105,7 @@ Public Class SelPropertyOptHandler
 
         ElseIf request = SelPropertyOptRequest.ShowEditDialog Then
 
-            Dim opt = ExtApp.thisApp.SelPropertyOpt.SelOpt
-            ExtApp.thisApp.ShowEditPropertyOptDialog(app, opt)
+            ExtApp.thisApp.ShowEditPropertyOptDialog(app, ExtApp.thisApp.SelPropertyOpt.SelOpt)
 
             'Exit SelectParamOption Dialog
             ExtApp.thisApp.SelPropertyOpt.WaitingForRevit = False
@@ -204,8 +202,8 @@ Public Class SelPropertyOptHandler
         'Refresh Selection
         Dim SelElIds As New List(Of Autodesk.Revit.DB.ElementId)()
         ' Pruning above has already dropped invalid elements, so no IsValidObject check is needed.
-        For Each id As Autodesk.Revit.DB.Element In SelOpt.Elems
-            SelElIds.Add(id.Id)
+        For Each el As Autodesk.Revit.DB.Element In SelOpt.Elems
+            SelElIds.Add(el.Id)
         Next
         uidoc.Selection.SetElementIds(SelElIds)
         uidoc.RefreshActiveView()

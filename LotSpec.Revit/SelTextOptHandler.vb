@@ -38,8 +38,7 @@ Public Class SelTextOptHandler
                 ' are drawn.
                 If RefreshSelection(uidoc) Then
                     ' Read after RefreshSelection, which may switch SelOpt when its option was emptied.
-                    Dim Opt = ExtApp.thisApp.SelTextOpt.SelOpt
-                    RefreshLabels(doc, Opt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelTextOpt.SelOpt)
                 End If
 
                 tg.Assimilate()
@@ -109,8 +108,7 @@ Public Class SelTextOptHandler
 
         ElseIf request = SelTextOptRequest.ShowEditDialog Then
 
-            Dim opt = ExtApp.thisApp.SelTextOpt.SelOpt
-            ExtApp.thisApp.ShowEditTextOptDialog(app, opt)
+            ExtApp.thisApp.ShowEditTextOptDialog(app, ExtApp.thisApp.SelTextOpt.SelOpt)
 
             ' The selection window closes once the edit dialog call returns.
             ExtApp.thisApp.SelTextOpt.WaitingForRevit = False
@@ -156,16 +154,16 @@ Public Class SelTextOptHandler
         ' throws.
         Dim emptyopts As New List(Of ObjectOptBase)
         For Each opt As TextOpt In opts
-            Dim emptyelems As New List(Of Element)
+            Dim staleElems As New List(Of Element)
             For Each elem As Element In opt.Elems
                 ' OrElse keeps Location from being read on an invalid element, which would
                 ' throw.
                 If Not elem.IsValidObject OrElse elem.Location Is Nothing Then
                     ' Remove element if it is invalid or it does not have a location
-                    emptyelems.Add(elem)
+                    staleElems.Add(elem)
                 End If
             Next
-            For Each elem As Element In emptyelems
+            For Each elem As Element In staleElems
                 opt.Elems.Remove(elem)
             Next
             If opt.Elems.Count < 1 Then
@@ -177,11 +175,11 @@ Public Class SelTextOptHandler
         Next
 
         If opts.Count > 0 Then
-            Dim optcount As Integer = 0
+            Dim elemCount As Integer = 0
             For Each opt As ObjectOptBase In opts
-                optcount += opt.Elems.Count
+                elemCount += opt.Elems.Count
             Next
-            seltextopt.SelElemCount = optcount
+            seltextopt.SelElemCount = elemCount
         Else
             seltextopt.Close()
             Return False

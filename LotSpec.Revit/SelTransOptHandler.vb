@@ -30,8 +30,7 @@ Public Class SelTransOptHandler
                 ' When this returns False, the dialog has closed because no options remain, so no
                 ' labels are drawn.
                 If RefreshSelection(uidoc) Then
-                    Dim SelOpt As TransformOpt = ExtApp.thisApp.SelTransformOpt.SelOpt
-                    RefreshLabels(doc, SelOpt)
+                    RefreshLabels(doc, ExtApp.thisApp.SelTransformOpt.SelOpt)
                 End If
 
                 tg.Assimilate()
@@ -83,8 +82,8 @@ Public Class SelTransOptHandler
                 'Refresh Selection
                 Dim SelElIds As New List(Of Autodesk.Revit.DB.ElementId)()
                 ' Skips elements deleted from the model that are still held in the option.
-                For Each id As Autodesk.Revit.DB.Element In NewSelOpt.Elems
-                    If id.IsValidObject Then SelElIds.Add(id.Id)
+                For Each el As Autodesk.Revit.DB.Element In NewSelOpt.Elems
+                    If el.IsValidObject Then SelElIds.Add(el.Id)
                 Next
                 uidoc.Selection.SetElementIds(SelElIds)
 
@@ -95,8 +94,7 @@ Public Class SelTransOptHandler
 
         ElseIf request = SelTransOptRequest.ShowEditDialog Then
 
-            Dim opt = ExtApp.thisApp.SelTransformOpt.SelOpt
-            ExtApp.thisApp.ShowEditTransOptDialog(app, opt)
+            ExtApp.thisApp.ShowEditTransOptDialog(app, ExtApp.thisApp.SelTransformOpt.SelOpt)
 
             'Exit SelectWallTransOpt Dialog
             ExtApp.thisApp.SelTransformOpt.WaitingForRevit = False
@@ -187,8 +185,8 @@ Public Class SelTransOptHandler
 
         'Refresh Selection
         Dim SelElIds As New List(Of Autodesk.Revit.DB.ElementId)()
-        For Each id As Autodesk.Revit.DB.Element In SelOpt.Elems
-            SelElIds.Add(id.Id)
+        For Each el As Autodesk.Revit.DB.Element In SelOpt.Elems
+            SelElIds.Add(el.Id)
         Next
         uidoc.Selection.SetElementIds(SelElIds)
 

@@ -20,7 +20,7 @@ Imports CmnUtils = LotSpec.Common.Utils
 Imports LSC = LotSpec.Common
 Imports LSR = LotSpec.Revit
 
-Imports OBVILOR.Revit.Xray
+Imports CGVisions.Revit.XRAY
 Imports Autodesk.Revit.UI.Selection
 Imports LotSpec.Common.Models
 Imports LotSpec.Revit.Models
@@ -139,11 +139,11 @@ Partial Public Module SolveTools
 
         ElseIf elemProp.StorageType = StorageType.String Then
             'Specific case required for the view
-            If TypeOf (elem) Is View AndAlso elemProp.Id.IntegerValue = -1005112 Then
+            If TypeOf (elem) Is View AndAlso elemProp.Id.IntegerValue = BuiltInParameter.VIEW_NAME Then
                 Dim view As View = CType(elem, View)
                 view.Name = cond.OptValue
 
-            ElseIf TypeOf (elem) Is Level And elemProp.Id.IntegerValue = -1008000 Then
+            ElseIf TypeOf (elem) Is Level And elemProp.Id.IntegerValue = BuiltInParameter.DATUM_TEXT Then
                 'Specific case required for the level
                 Dim lvl As Level = CType(elem, Level)
                 lvl.Name = cond.OptValue
@@ -551,7 +551,7 @@ Partial Public Module SolveTools
                 Dim coll As New FilteredElementCollector(doc)
                 ' False means the filter is not inverted: it keeps the elements on this workset.
                 ' The collector spans the whole document.
-                Dim filter As New ADSK.Revit.DB.ElementWorksetFilter(DirectCast(wsModel.Workset, WorksetPreview).Id, False)
+                Dim filter As New ADSK.Revit.DB.ElementWorksetFilter(wsModel.Workset.Id, False)
 
                 Dim elems As IList(Of Element) = coll.WherePasses(filter).ToElements()
 

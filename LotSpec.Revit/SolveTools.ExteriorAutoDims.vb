@@ -32,7 +32,7 @@ Partial Public Module SolveTools
         If AutoDimOpeningTypeElemId Is Nothing Then AutoDimOpeningTypeElemId = doc.GetDefaultElementTypeId(ElementTypeGroup.LinearDimensionType)
         Dim OpeningDimensionType As DimensionType = doc.GetElement(AutoDimOpeningTypeElemId)
         Dim TickMarkLineStyle As GraphicsStyle = Nothing
-        Dim TickMarkLineStyleElemId As ElementId = GetElemIdProjectSetting(doc, MySchemas.AutoDimTickMarkLineStlyeSchema)
+        Dim TickMarkLineStyleElemId As ElementId = GetElemIdProjectSetting(doc, MySchemas.AutoDimTickMarkLineStyleSchema)
         ' With no tick style setting, the ticks keep the default detail line style.
         If Not TickMarkLineStyleElemId Is Nothing Then TickMarkLineStyle = doc.GetElement(TickMarkLineStyleElemId)
 
@@ -58,23 +58,23 @@ Partial Public Module SolveTools
             ' Only instances whose family is named exactly "AutoDim(LotSpec)" count as
             ' markers.
             Dim AnnoSymlQry As IEnumerable(Of AnnotationSymbol) = fec.Select(Function(AnnoSym As Element) DirectCast(AnnoSym, AnnotationSymbol)).
-            Where(Function(AnnoSym As AnnotationSymbol) (DirectCast(DirectCast(AnnoSym.AnnotationSymbolType, FamilySymbol).Family, Element)).Name = "AutoDim(LotSpec)")
+            Where(Function(AnnoSym As AnnotationSymbol) AnnoSym.AnnotationSymbolType.Family.Name = "AutoDim(LotSpec)")
             Dim AutoDimAnnoSymIdsToDelete As New List(Of ElementId)
             For Each AnnoSym As AnnotationSymbol In AnnoSymlQry
                 ' Every marker is queued for deletion before its flags are checked. Markers
                 ' that are skipped below are still removed and produce no model.
-                AutoDimAnnoSymIdsToDelete.Add(DirectCast(AnnoSym, Element).Id)
+                AutoDimAnnoSymIdsToDelete.Add(AnnoSym.Id)
                 ' Opening and Wall are type parameters, while Front, Back, Left and Right are
                 ' instance parameters. A marker needs at least one of each group set to take
                 ' part.
-                Dim paOpeningSide As Parameter = DirectCast(AnnoSym.AnnotationSymbolType, Element).LookupParameter("Opening")
-                Dim paWallSide As Parameter = DirectCast(AnnoSym.AnnotationSymbolType, Element).LookupParameter("Wall")
+                Dim paOpeningSide As Parameter = AnnoSym.AnnotationSymbolType.LookupParameter("Opening")
+                Dim paWallSide As Parameter = AnnoSym.AnnotationSymbolType.LookupParameter("Wall")
                 If paOpeningSide Is Nothing OrElse paWallSide Is Nothing Then Continue For
                 If (paOpeningSide.AsInteger + paWallSide.AsInteger) <= 0 Then Continue For
-                Dim paFront As Parameter = DirectCast(AnnoSym, Element).LookupParameter("Front")
-                Dim paBack As Parameter = DirectCast(AnnoSym, Element).LookupParameter("Back")
-                Dim paLeft As Parameter = DirectCast(AnnoSym, Element).LookupParameter("Left")
-                Dim paRight As Parameter = DirectCast(AnnoSym, Element).LookupParameter("Right")
+                Dim paFront As Parameter = AnnoSym.LookupParameter("Front")
+                Dim paBack As Parameter = AnnoSym.LookupParameter("Back")
+                Dim paLeft As Parameter = AnnoSym.LookupParameter("Left")
+                Dim paRight As Parameter = AnnoSym.LookupParameter("Right")
                 If paFront Is Nothing OrElse paBack Is Nothing OrElse paLeft Is Nothing OrElse paRight Is Nothing Then Continue For
                 If (paFront.AsInteger + paBack.AsInteger + paLeft.AsInteger + paRight.AsInteger) <= 0 Then Continue For
 
@@ -85,7 +85,7 @@ Partial Public Module SolveTools
 
                 ' Any nonzero value counts as set. One marker can be both wall and opening and
                 ' on several sides, so it can land in several side lists.
-                adms.Add(New AutoDimModel(CInt(paOpeningSide.AsInteger) <> 0, CInt(paWallSide.AsInteger) <> 0, CInt(paFront.AsInteger) <> 0, CInt(paBack.AsInteger) <> 0, CInt(paLeft.AsInteger) <> 0, CInt(paRight.AsInteger) <> 0, AnnoSymPoint))
+                adms.Add(New AutoDimModel(paOpeningSide.AsInteger <> 0, paWallSide.AsInteger <> 0, paFront.AsInteger <> 0, paBack.AsInteger <> 0, paLeft.AsInteger <> 0, paRight.AsInteger <> 0, AnnoSymPoint))
             Next
             doc.Delete(AutoDimAnnoSymIdsToDelete)
 

@@ -27,9 +27,9 @@ Partial Public Module SolveTools
 
             'now gather the objects we need ... 
             'we need detail lines in rooms and in a view with a dim ref name template enabled
-            Dim filter6 As New FilteredElementCollector(doc, view.Id)
-            filter6.OfCategory(BuiltInCategory.OST_Lines).OfType(Of DetailLine)()
-            Dim objects = (From dl In filter6
+            Dim lineFilter As New FilteredElementCollector(doc, view.Id)
+            lineFilter.OfCategory(BuiltInCategory.OST_Lines).OfType(Of DetailLine)()
+            Dim objects = (From dl In lineFilter
                            Where dl.GetEntitySchemaGuids().Contains(sd.GUID)
                            Select dl).ToList
 

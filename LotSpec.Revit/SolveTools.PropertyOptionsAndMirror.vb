@@ -9,14 +9,14 @@ Partial Public Module SolveTools
     ''' Property options of the elements (in view v when given) that carry one; mode leaves out or
     ''' keeps only group instances.
     ''' </summary>
-    Public Function GetPropertyOptions(doc As Document, mode As PropertyOpitonCollectMode, Optional v As View = Nothing) As List(Of PropertyOpt)
+    Public Function GetPropertyOptions(doc As Document, mode As PropertyOptionCollectMode, Optional v As View = Nothing) As List(Of PropertyOpt)
         Dim schema As Schema = MySchemas.PropertyOptionSchema
         Dim coll = If(v Is Nothing, New FilteredElementCollector(doc), New FilteredElementCollector(doc, v.Id))
         coll.WhereElementIsNotElementType()
         Dim pOptions As New List(Of PropertyOpt)
         For Each elem In coll.Where(Function(e) e.GetEntity(schema).IsValid())
-            If mode = PropertyOpitonCollectMode.ExcludeGroups AndAlso TypeOf elem Is Group Then Continue For
-            If mode = PropertyOpitonCollectMode.GroupsOnly AndAlso Not TypeOf elem Is Group Then Continue For
+            If mode = PropertyOptionCollectMode.ExcludeGroups AndAlso TypeOf elem Is Group Then Continue For
+            If mode = PropertyOptionCollectMode.GroupsOnly AndAlso Not TypeOf elem Is Group Then Continue For
             Dim po = GetPropertyOption(doc, elem)
             If po.Conditions.Count > 0 Then pOptions.Add(po)
         Next

@@ -68,43 +68,43 @@ Partial Public Module SolveTools
             po.Conditions = New ObjectModel.ObservableCollection(Of PropertyOptCond)
             For Each entOpt As DB.ExtensibleStorage.Entity In ent.Get(Of Collections.Generic.IList(Of DB.ExtensibleStorage.Entity))("Conditions")
                 ' retrieve text option condition options
-                Dim to_cond As New PropertyOptCond(po, "")
-                to_cond.Rule = entOpt.Get(Of String)("Rule")
-                to_cond.ParameterId = entOpt.Get(Of DB.ElementId)("ParameterId")
+                Dim po_cond As New PropertyOptCond(po, "")
+                po_cond.Rule = entOpt.Get(Of String)("Rule")
+                po_cond.ParameterId = entOpt.Get(Of DB.ElementId)("ParameterId")
                 ' InvalidElementId is stored for "none" and mapped to Nothing, so callers test for
                 ' Nothing rather than InvalidElementId.
-                If to_cond.ParameterId = DB.ElementId.InvalidElementId Then
-                    to_cond.ParameterId = Nothing
+                If po_cond.ParameterId = DB.ElementId.InvalidElementId Then
+                    po_cond.ParameterId = Nothing
                 Else
                     If GetLoadingData Then
                         ' The stored id is read as a BuiltInParameter value, so only built-in
                         ' parameters resolve here.
-                        to_cond.InitialParameter = elem.Parameter(CType(to_cond.ParameterId.IntegerValue, DB.BuiltInParameter))
+                        po_cond.InitialParameter = elem.Parameter(CType(po_cond.ParameterId.IntegerValue, DB.BuiltInParameter))
                     End If
                 End If
-                to_cond.ElementId = entOpt.Get(Of DB.ElementId)("AsElementId")
-                If to_cond.ElementId = DB.ElementId.InvalidElementId Then
-                    to_cond.ElementId = Nothing
+                po_cond.ElementId = entOpt.Get(Of DB.ElementId)("AsElementId")
+                If po_cond.ElementId = DB.ElementId.InvalidElementId Then
+                    po_cond.ElementId = Nothing
                 Else
                     If GetLoadingData Then
-                        Dim ElemValue As DB.Element = doc.GetElement(to_cond.ElementId)
+                        Dim ElemValue As DB.Element = doc.GetElement(po_cond.ElementId)
                         Dim ElType As DB.ElementType = TryCast(ElemValue, DB.ElementType)
                         If ElType IsNot Nothing Then
                             ' Element types show as "Family: Type", for example "Door: 900x2100".
                             ' Other elements show their own name.
-                            to_cond.InitialOptValue = ElType.FamilyName & ": " & ElType.Name
+                            po_cond.InitialOptValue = ElType.FamilyName & ": " & ElType.Name
                         ElseIf ElemValue IsNot Nothing Then
-                            to_cond.InitialOptValue = ElemValue.Name
+                            po_cond.InitialOptValue = ElemValue.Name
                         End If
                     End If
                 End If
-                to_cond.OptValue = entOpt.Get(Of String)("AsString")
+                po_cond.OptValue = entOpt.Get(Of String)("AsString")
                 ' When loading data is off, or no element was resolved, the display value falls
                 ' back to the stored string.
-                If String.IsNullOrEmpty(to_cond.InitialOptValue) Then
-                    to_cond.InitialOptValue = to_cond.OptValue
+                If String.IsNullOrEmpty(po_cond.InitialOptValue) Then
+                    po_cond.InitialOptValue = po_cond.OptValue
                 End If
-                po.Conditions.Add(to_cond)
+                po.Conditions.Add(po_cond)
             Next
         End If
         Return po
@@ -206,8 +206,7 @@ Partial Public Module SolveTools
         If ent.IsValid Then
             ' Each stored option becomes one BatchPropertyOpt, in stored order.
             For Each entOpt As DB.ExtensibleStorage.Entity In ent.Get(Of Collections.Generic.IList(Of DB.ExtensibleStorage.Entity))("Options")
-                Dim bpo As BatchPropertyOpt = GetBatchPropertyOption(doc, entOpt)
-                boList.Add(bpo)
+                boList.Add(GetBatchPropertyOption(doc, entOpt))
             Next
         End If
         Return boList
@@ -246,7 +245,7 @@ Partial Public Module SolveTools
         Dim coll As New DB.FilteredElementCollector(doc)
         ' Uses the first placed instance of the category, not a type, as the sample element for
         ' the property conditions. Elem stays Nothing when the category has no instances.
-        Dim elList As List(Of DB.Element) = coll.OfCategoryId(CType(batchPropertyOption.CategoryId, DB.ElementId)).WhereElementIsNotElementType().ToElements
+        Dim elList As List(Of DB.Element) = coll.OfCategoryId(batchPropertyOption.CategoryId).WhereElementIsNotElementType().ToElements
         If elList.Count > 0 Then
             ' set property option element
             propOpt.Elem = elList(0)
@@ -258,23 +257,23 @@ Partial Public Module SolveTools
             ' retrieve entity
             propOpt.Conditions = New ObjectModel.ObservableCollection(Of PropertyOptCond)
             For Each entCond As DB.ExtensibleStorage.Entity In entOpt.Get(Of Collections.Generic.IList(Of DB.ExtensibleStorage.Entity))("Conditions")
-                Dim to_cond As New PropertyOptCond(propOpt, "")
-                to_cond.Rule = entCond.Get(Of String)("Rule")
-                to_cond.ParameterId = entCond.Get(Of DB.ElementId)("ParameterId")
-                If to_cond.ParameterId = DB.ElementId.InvalidElementId Then
-                    to_cond.ParameterId = Nothing
+                Dim po_cond As New PropertyOptCond(propOpt, "")
+                po_cond.Rule = entCond.Get(Of String)("Rule")
+                po_cond.ParameterId = entCond.Get(Of DB.ElementId)("ParameterId")
+                If po_cond.ParameterId = DB.ElementId.InvalidElementId Then
+                    po_cond.ParameterId = Nothing
                 End If
-                to_cond.ElementId = entCond.Get(Of DB.ElementId)("AsElementId")
-                If to_cond.ElementId = DB.ElementId.InvalidElementId Then
-                    to_cond.ElementId = Nothing
+                po_cond.ElementId = entCond.Get(Of DB.ElementId)("AsElementId")
+                If po_cond.ElementId = DB.ElementId.InvalidElementId Then
+                    po_cond.ElementId = Nothing
                 End If
-                to_cond.OptValue = entCond.Get(Of String)("AsString")
+                po_cond.OptValue = entCond.Get(Of String)("AsString")
                 ' InitialOptValue is not loaded from the model here, so unless something has
                 ' already set it, it equals the stored string.
-                If String.IsNullOrEmpty(to_cond.InitialOptValue) Then
-                    to_cond.InitialOptValue = to_cond.OptValue
+                If String.IsNullOrEmpty(po_cond.InitialOptValue) Then
+                    po_cond.InitialOptValue = po_cond.OptValue
                 End If
-                propOpt.Conditions.Add(to_cond)
+                propOpt.Conditions.Add(po_cond)
             Next
         End If
         batchPropertyOption.PropertyOpt = propOpt

@@ -1,7 +1,7 @@
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Architecture
 Imports Autodesk.Revit.DB.ExtensibleStorage
-Imports QuaveVex.Revit.XRAY
+Imports CGVisions.Revit.XRAY
 Imports LotSpec.Common.Tools
 Imports LotSpec.Revit.Models
 Imports LotSpec.Revit.ProjectTools
@@ -46,7 +46,7 @@ Partial Public Module SolveTools
     ''' </summary>
     Public Sub GetScopeBoxOptElems(ByVal doc As Document, ByVal sbos As List(Of ScopeBoxOpt))
 
-        Dim sbSchema As Schema = MySchemas.SolveViewSchema
+        Dim solveViewSchema As Schema = MySchemas.SolveViewSchema
         ' Views whose names start with "Design for" are skipped, and the match is case-sensitive.
         Dim Views As List(Of ViewPlan) = (From vp As Element In (New FilteredElementCollector(doc).OfClass(GetType(ViewPlan)).ToElements)).Cast(Of ViewPlan).Where(Function(v) Not v.Name.StartsWith("Design for")).ToList
 
@@ -209,14 +209,14 @@ Partial Public Module SolveTools
 
             ' Each stored condition entity becomes one condition. A plane whose id no longer
             ' resolves to an element comes back as Nothing.
-            For Each ents As Entity In elem.GetEntity(sbSchema).Get(Of IList(Of Entity))("Conditions")
+            For Each entCond As Entity In elem.GetEntity(sbSchema).Get(Of IList(Of Entity))("Conditions")
 
                 Dim cond As New ScopeBoxOptCond(sbOpt, "")
-                cond.Rule = ents.Get(Of String)("Rule")
-                cond.FromPlane1 = CType(doc.GetElement(ents.Get(Of ElementId)("FromPlane1")), ReferencePlane)
-                cond.FromPlane2 = CType(doc.GetElement(ents.Get(Of ElementId)("FromPlane2")), ReferencePlane)
-                cond.ToPlane1 = CType(doc.GetElement(ents.Get(Of ElementId)("ToPlane1")), ReferencePlane)
-                cond.ToPlane2 = CType(doc.GetElement(ents.Get(Of ElementId)("ToPlane2")), ReferencePlane)
+                cond.Rule = entCond.Get(Of String)("Rule")
+                cond.FromPlane1 = CType(doc.GetElement(entCond.Get(Of ElementId)("FromPlane1")), ReferencePlane)
+                cond.FromPlane2 = CType(doc.GetElement(entCond.Get(Of ElementId)("FromPlane2")), ReferencePlane)
+                cond.ToPlane1 = CType(doc.GetElement(entCond.Get(Of ElementId)("ToPlane1")), ReferencePlane)
+                cond.ToPlane2 = CType(doc.GetElement(entCond.Get(Of ElementId)("ToPlane2")), ReferencePlane)
 
                 ' Both plane pairs must resolve and both intersections must exist; otherwise
                 ' neither flag is set and neither point is stored.
@@ -278,7 +278,7 @@ Partial Public Module SolveTools
     ''' </summary>
     Public Sub GetScopeBoxOptionViews(ByVal doc As Document, ByRef ScopeBoxOpts As List(Of ScopeBoxOpt))
 
-        Dim sbSchema As Schema = MySchemas.SolveViewSchema
+        Dim solveViewSchema As Schema = MySchemas.SolveViewSchema
 
         Dim Views As List(Of ViewPlan) = (From vp As Element In (New FilteredElementCollector(doc).OfClass(GetType(ViewPlan)).ToElements)).Cast(Of ViewPlan).Where(Function(v) Not v.Name.StartsWith("Design for")).ToList
 
@@ -329,14 +329,14 @@ Partial Public Module SolveTools
         Dim ScopeBoxOpt As New ScopeBoxOpt
         ScopeBoxOpt.ScopeBox = ScopeBoxElem
         ScopeBoxOpt.Conditions = New ObjectModel.ObservableCollection(Of ScopeBoxOptCond)
-        For Each ents As Entity In ScopeBoxElem.GetEntity(MySchemas.ScopeBoxOptionSchema).Get(Of IList(Of Entity))("Conditions")
+        For Each entCond As Entity In ScopeBoxElem.GetEntity(MySchemas.ScopeBoxOptionSchema).Get(Of IList(Of Entity))("Conditions")
 
             Dim con As New ScopeBoxOptCond(ScopeBoxOpt, "")
-            con.Rule = ents.Get(Of String)("Rule")
-            con.FromPlane1 = CType(doc.GetElement(ents.Get(Of ElementId)("FromPlane1")), ReferencePlane)
-            con.FromPlane2 = CType(doc.GetElement(ents.Get(Of ElementId)("FromPlane2")), ReferencePlane)
-            con.ToPlane1 = CType(doc.GetElement(ents.Get(Of ElementId)("ToPlane1")), ReferencePlane)
-            con.ToPlane2 = CType(doc.GetElement(ents.Get(Of ElementId)("ToPlane2")), ReferencePlane)
+            con.Rule = entCond.Get(Of String)("Rule")
+            con.FromPlane1 = CType(doc.GetElement(entCond.Get(Of ElementId)("FromPlane1")), ReferencePlane)
+            con.FromPlane2 = CType(doc.GetElement(entCond.Get(Of ElementId)("FromPlane2")), ReferencePlane)
+            con.ToPlane1 = CType(doc.GetElement(entCond.Get(Of ElementId)("ToPlane1")), ReferencePlane)
+            con.ToPlane2 = CType(doc.GetElement(entCond.Get(Of ElementId)("ToPlane2")), ReferencePlane)
 
             If con.FromPlane1 IsNot Nothing AndAlso con.FromPlane2 IsNot Nothing Then
 
@@ -534,10 +534,10 @@ Partial Public Module SolveTools
 
         For Each elem As Element In elems
 
-            Dim dim1 As ExtOpeningAutoDim = GetExtOpeningAutoDim(doc, elem)
+            Dim eoad As ExtOpeningAutoDim = GetExtOpeningAutoDim(doc, elem)
 
             ' Dimension options with no conditions are dropped.
-            If dim1.Conditions.Count > 0 Then dims.Add(dim1)
+            If eoad.Conditions.Count > 0 Then dims.Add(eoad)
 
         Next
 

@@ -13,8 +13,7 @@ Partial Public Module SolveTools
     '
     Private Sub ExportProjectViews(lspecfile As String, doc As Document, ost As OptSet, ExportViews As List(Of LotSpec.Revit.Models.ViewModel), Mirror As Boolean, pf As LotSpec.Revit.Models.ProjectFile)
         Dim ps As ProjectSettings = LotSpecXml.GetProjectSettings(lspecfile)
-        Dim pathfilename As String = doc.PathName
-        Dim projectfile As New FileInfo(pathfilename)
+        Dim projectfile As New FileInfo(doc.PathName)
 
         Dim exportsettingid As ElementId = GetElemIdProjectSetting(doc, MySchemas.ExportDWGSettingsSchema)
         Dim options As New DWGExportOptions
@@ -124,15 +123,15 @@ Partial Public Module SolveTools
 
         ' Each open document in the same folder as the lspec file gets its own transaction. An
         ' error in one document is ignored so the others still reload.
-        For Each st As Document In doc.Application.Documents
+        For Each openDoc As Document In doc.Application.Documents
             Try
 
-                Dim docfile As New FileInfo(st.PathName)
+                Dim docfile As New FileInfo(openDoc.PathName)
                 ' Folder names are compared without regard to case.
                 If pstartfile.DirectoryName.ToLower = docfile.DirectoryName.ToLower Then
-                    Using t = New Transaction(st, "Reload Option Set CAD Links")
+                    Using t = New Transaction(openDoc, "Reload Option Set CAD Links")
                         t.Start()
-                        Dim cf As New FilteredElementCollector(st)
+                        Dim cf As New FilteredElementCollector(openDoc)
                         cf.OfClass(GetType(CADLinkType))
                         For Each cfile As CADLinkType In cf
                             If cfile.IsExternalFileReference() = False Then
@@ -177,14 +176,14 @@ Partial Public Module SolveTools
         Dim levellist As ICollection(Of ElementId) = New List(Of ElementId)
         ' Only elements whose rule fails, that are unpinned and not nested in another component
         ' are removed. Levels are held back to be handled last.
-        For Each ost As ObjectOpt In GetObjectOptions(doc, Nothing)
-            If OptionRule.SolveRule(OptSels, ost.Rule) = False Then
-                If ost.Elem.Pinned = False Then
-                    If GetSuperComponent(ost.Elem) Is Nothing Then
-                        If TypeOf ost.Elem Is Level Then
-                            levellist.Add(ost.Elem.Id)
+        For Each objOpt As ObjectOpt In GetObjectOptions(doc, Nothing)
+            If OptionRule.SolveRule(OptSels, objOpt.Rule) = False Then
+                If objOpt.Elem.Pinned = False Then
+                    If GetSuperComponent(objOpt.Elem) Is Nothing Then
+                        If TypeOf objOpt.Elem Is Level Then
+                            levellist.Add(objOpt.Elem.Id)
                         Else
-                            deletelist.Add(ost.Elem.Id)
+                            deletelist.Add(objOpt.Elem.Id)
                         End If
                     End If
                 End If
@@ -310,13 +309,13 @@ Partial Public Module SolveTools
     Public Sub SolvePropertyOptions(doc As Document, OptSels As List(Of OptSel))
 
         Dim popt_schema As Schema = MySchemas.PropertyOptionSchema
-        Dim options_collect_mode As PropertyOpitonCollectMode = PropertyOpitonCollectMode.ExcludeGroups
+        Dim options_collect_mode As PropertyOptionCollectMode = PropertyOptionCollectMode.ExcludeGroups
 
         ' Passes alternate between non-group and group-only collection. The loop ends at the first
         ' group-only pass that returns no options.
         While 1 = 1
             Dim property_options As List(Of PropertyOpt) = GetPropertyOptions(doc, options_collect_mode, Nothing)
-            If property_options.Count < 1 AndAlso options_collect_mode = PropertyOpitonCollectMode.GroupsOnly Then Exit While
+            If property_options.Count < 1 AndAlso options_collect_mode = PropertyOptionCollectMode.GroupsOnly Then Exit While
             For Each op As PropertyOpt In property_options
                 ' Earlier deletions or group changes in this method can leave a collected element
                 ' invalid.
@@ -375,8 +374,8 @@ Partial Public Module SolveTools
                                             Dim v As View = TryCast(op.Elem, View)
                                             v.Name = op_cond.OptValue
                                         ElseIf TypeOf op.Elem Is Level And p.Id.IntegerValue = BuiltInParameter.DATUM_TEXT Then
-                                            Dim v As Level = TryCast(op.Elem, Level)
-                                            v.Name = op_cond.OptValue
+                                            Dim lvl As Level = TryCast(op.Elem, Level)
+                                            lvl.Name = op_cond.OptValue
                                         Else
                                             op.Elem.get_Parameter(CType(op_cond.ParameterId.IntegerValue, BuiltInParameter)).Set(op_cond.OptValue)
                                         End If
@@ -393,10 +392,10 @@ Partial Public Module SolveTools
                     ExtApp.thisApp.sl.LotSpecFailureMessages.Add(New LotSpec.Common.Models.FailureMessage(ex.StackTrace, "Error solving property option for Element with Id = " & op.Elem.Id.IntegerValue & " : " & ex.Message))
                 End Try
             Next
-            If options_collect_mode = PropertyOpitonCollectMode.ExcludeGroups Then
-                options_collect_mode = PropertyOpitonCollectMode.GroupsOnly
+            If options_collect_mode = PropertyOptionCollectMode.ExcludeGroups Then
+                options_collect_mode = PropertyOptionCollectMode.GroupsOnly
             Else
-                options_collect_mode = PropertyOpitonCollectMode.ExcludeGroups
+                options_collect_mode = PropertyOptionCollectMode.ExcludeGroups
             End If
         End While
 

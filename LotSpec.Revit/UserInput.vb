@@ -43,8 +43,7 @@ Public Module UserInput
         End Try
 
         For Each ref As Reference In refs
-            Dim elem As Element = doc.GetElement(ref)
-            elems.Add(elem)
+            elems.Add(doc.GetElement(ref))
         Next
 
         Return elems

@@ -92,7 +92,7 @@ Public Class LabelTests
         ProjectTools.SaveScopeBoxOption(doc, sbo, err)
         Assert.Null(err)
         Dim lineStyle = Add(New GraphicsStyle With {.Name = "LotSpec Labels"})
-        SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema, lineStyle.Id)
+        SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema, lineStyle.Id)
 
         Dim commands As (add As IExternalCommand, delete As IExternalCommand)() = {
             (New AddObjectOptionLabels(), New DeleteObjectOptionLabels()), (New AddPropertyOptionLabels(), New DeletePropertyOptionLabels()),

@@ -249,7 +249,7 @@ Public Class OptionTests
         bpo.Filters.Add(New BatchPropertyOptFilter(bpo))
         bpo.PrepareForEdit(doc)
         Dim handler As New BatchOptionBrowserHandler()
-        Edit(Sub() GetType(BatchOptionBrowserHandler).GetMethod("AddPropertOption", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(handler, {doc, bpo}))
+        Edit(Sub() GetType(BatchOptionBrowserHandler).GetMethod("AddPropertyOption", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(handler, {doc, bpo}))
 
         Dim stored = SolveTools.GetBatchPropertyOptions(doc).Single()
         Assert.Equal(bpo.Id.ToString & "|Not Y|True|" & CInt(BuiltInCategory.OST_Walls), String.Join("|", stored.Id, stored.Name, stored.IsDisabled, stored.CategoryId.IntegerValue))

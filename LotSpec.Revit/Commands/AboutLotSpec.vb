@@ -149,8 +149,8 @@ Namespace Commands
 
     Public Function Execute(ByVal commandData As ExternalCommandData, ByRef message As String, ByVal elements As Autodesk.Revit.DB.ElementSet) As Result Implements IExternalCommand.Execute
 
-      Dim PTTB As DockablePaneId = New DockablePaneId(New Guid("{f70319dd-3462-4f3b-b6c2-618ede4c1e83}"))
-      Dim DP As DockablePane = commandData.Application.GetDockablePane(PTTB)
+      Dim paneId As DockablePaneId = New DockablePaneId(New Guid("{f70319dd-3462-4f3b-b6c2-618ede4c1e83}"))
+      Dim DP As DockablePane = commandData.Application.GetDockablePane(paneId)
 
       DP.Show()
 
@@ -187,10 +187,10 @@ Namespace Commands
           Dim ls = ModelPathUtils.ConvertModelPathToUserVisiblePath((RLT.GetExternalFileReference.GetAbsolutePath))
           ' The match is case-insensitive and uses the link's file name without folder or
           ' extension. For a link at "C:\Lots\Lot12.rvt", a project file named "Lot12" matches.
-          Dim HasLinkFiles = projectFiles.Where(Function(pfTmp) pfTmp.FileName.ToLower = System.IO.Path.GetFileNameWithoutExtension(ls).ToLower OrElse
+          Dim matchingFiles = projectFiles.Where(Function(pfTmp) pfTmp.FileName.ToLower = System.IO.Path.GetFileNameWithoutExtension(ls).ToLower OrElse
                                                 (pfTmp.SolvedFileName & LotSpec.Common.LotSpecDefaults.SolvedExtension).ToLower = System.IO.Path.GetFileNameWithoutExtension(ls).ToLower)
 
-          If HasLinkFiles.Count > 0 Then
+          If matchingFiles.Count > 0 Then
             Try
               ' No transaction is opened around Reload, despite the Manual mode.
               Dim res = RLT.Reload()

@@ -2,7 +2,7 @@ Imports Autodesk.Revit.Attributes
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.ExtensibleStorage
 Imports Autodesk.Revit.UI
-Imports CG = QuaveVex.Revit.XRAY
+Imports CG = CGVisions.Revit.XRAY
 Imports System.IO
 Imports System.Windows
 Imports System.Windows.Interop
@@ -42,11 +42,11 @@ Public Class EditSettings
         ' Without lotspec.xml there is nothing to edit. The command either stops with the reason
         ' from IsLotSpecAvailable or creates the file once the user agrees.
         If Not File.Exists(sLotspecXML) Then
-            Dim bAvailable = SettingTools.IsLotSpecAvailable(doc)
+            Dim availability = SettingTools.IsLotSpecAvailable(doc)
             ' Element 0 is read as the availability flag and element 1 as the message shown to the
             ' user.
-            If bAvailable(0) = False Then
-                MessageBox.Show(bAvailable(1), "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
+            If availability(0) = False Then
+                MessageBox.Show(availability(1), "LotSpec", MessageBoxButton.OK, MessageBoxImage.Information)
                 Return Result.Succeeded
             End If
             If MessageBox.Show("Create New 'lotspec.xml' file for active project?", "Create new 'lotspec.xml' file?", MessageBoxButton.YesNo, MessageBoxImage.Warning) _
@@ -105,7 +105,7 @@ Public Class EditSettings
         '##############################################################################################################
         'get unchanging defaults for initial query of FilteredElementCollectors 
 
-        Dim sTextTypeDefaultId As ElementId = doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType)
+        Dim textTypeDefaultId As ElementId = doc.GetDefaultElementTypeId(ElementTypeGroup.TextNoteType)
 
         '##############################################################################################################
         'all text note types
@@ -117,13 +117,13 @@ Public Class EditSettings
         '##############################################################################################################
         'get OptionLabelTextType
 
-        Dim sOptLabelTextTypeId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelTextTypeSchema)
+        Dim optLabelTextTypeId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelTextTypeSchema)
         ' If no stored type exists or the stored one is invalid, the document's default text note
         ' type is used.
-        If sOptLabelTextTypeId Is Nothing OrElse sOptLabelTextTypeId = ElementId.InvalidElementId Then
-            sOptLabelTextTypeId = sTextTypeDefaultId
+        If optLabelTextTypeId Is Nothing OrElse optLabelTextTypeId = ElementId.InvalidElementId Then
+            optLabelTextTypeId = textTypeDefaultId
         End If
-        Dim selectedTextNoteType = settings.TextNoteTypes.Where(Function(elem) elem.Id = sOptLabelTextTypeId)
+        Dim selectedTextNoteType = settings.TextNoteTypes.Where(Function(elem) elem.Id = optLabelTextTypeId)
         ' If the id matches no listed type, OptionLabelTextType stays unset.
         If selectedTextNoteType.Count > 0 Then
             settings.OptionLabelTextType = selectedTextNoteType(0)
@@ -136,13 +136,13 @@ Public Class EditSettings
 
         ' Line styles get no fallback. If the stored id is missing or no longer matches a style,
         ' the property stays unset and is saved back as Nothing.
-        Dim sOptLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema)
+        Dim optLabelLineStyleId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema)
 
-        If sOptLabelLineStyleId IsNot Nothing Then
+        If optLabelLineStyleId IsNot Nothing Then
             For Each elem As Element In settings.LineStyles
                 ' Ids are compared by IntegerValue so that a match depends on the id value and not
                 ' on the ElementId instance.
-                If elem.Id.IntegerValue = sOptLabelLineStyleId.IntegerValue Then
+                If elem.Id.IntegerValue = optLabelLineStyleId.IntegerValue Then
                     settings.OptionLabelLineStyle = elem
                     Exit For
                 End If
@@ -188,9 +188,9 @@ Public Class EditSettings
 
         '##############################################################################################################
 
-        'AutoDimTickMarkLineStlyeSchema
+        'AutoDimTickMarkLineStyleSchema
 
-        Dim tickLineStyle As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.AutoDimTickMarkLineStlyeSchema)
+        Dim tickLineStyle As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.AutoDimTickMarkLineStyleSchema)
 
         If tickLineStyle IsNot Nothing Then
             For Each elem As Element In settings.LineStyles
@@ -202,9 +202,9 @@ Public Class EditSettings
         End If
 
         '##############################################################################################################
-        'IntAutoDimReferenceLineStlyeSchema
+        'IntAutoDimReferenceLineStyleSchema
 
-        Dim intAutoDimReferenceLineStyle As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema)
+        Dim intAutoDimReferenceLineStyle As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema)
 
         If intAutoDimReferenceLineStyle IsNot Nothing Then
             For Each elem As Element In settings.LineStyles
@@ -216,9 +216,9 @@ Public Class EditSettings
         End If
 
         '##############################################################################################################
-        'IntAutoDimPlacementLineStlyeSchema
+        'IntAutoDimPlacementLineStyleSchema
 
-        Dim intAutoDimPlacementLineStyle As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimPlacementLineStlyeSchema)
+        Dim intAutoDimPlacementLineStyle As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.IntAutoDimPlacementLineStyleSchema)
 
         If intAutoDimPlacementLineStyle IsNot Nothing Then
             For Each elem As Element In settings.LineStyles
@@ -240,16 +240,16 @@ Public Class EditSettings
         Dim dimTypes As IEnumerable(Of DimensionType) = dimTypeFec.Cast(Of DimensionType)().Where(Function(dt) dt.StyleType = DimensionStyleType.Linear And dt.GetSimilarTypes.Count > 0).OrderBy(Function(dt) dt.Name)
         settings.DimensionTypes = New ObservableCollection(Of DimensionType)(dimTypes)
 
-        'get intAutoDimInteriorType
+        'get autoDimInteriorType
 
-        Dim intAutoDimInteriorType As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.AutoDimInteriorTypeSchema)
+        Dim autoDimInteriorType As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.AutoDimInteriorTypeSchema)
         ' If nothing valid is stored, the document's default linear dimension type is used. The
         ' same fallback applies to the wall and opening types below.
-        If intAutoDimInteriorType Is Nothing OrElse intAutoDimInteriorType = ElementId.InvalidElementId Then
-            intAutoDimInteriorType = dimTypeDefaultId
+        If autoDimInteriorType Is Nothing OrElse autoDimInteriorType = ElementId.InvalidElementId Then
+            autoDimInteriorType = dimTypeDefaultId
         End If
 
-        Dim selectedDimensionType = settings.DimensionTypes.Where(Function(elem) elem.Id = intAutoDimInteriorType)
+        Dim selectedDimensionType = settings.DimensionTypes.Where(Function(elem) elem.Id = autoDimInteriorType)
         If selectedDimensionType.Count > 0 Then
             settings.AutoDimInteriorType = selectedDimensionType(0)
         End If
@@ -406,9 +406,9 @@ Public Class EditSettings
         '##############################################################################################################
         'set the revit window as the owner of the settings dialog
 
-        Dim WindowHandle As New WindowInteropHelper(settings)
+        Dim helper As New WindowInteropHelper(settings)
         ' Making Revit's main window the owner keeps the dialog in front of Revit and modal to it.
-        WindowHandle.Owner = app.MainWindowHandle
+        helper.Owner = app.MainWindowHandle
 
         'dispay dialog, if click accept button we will get a True
         If settings.ShowDialog() Then
@@ -532,42 +532,42 @@ Public Class EditSettings
 
                 End If
 
-                'save OptionLabelLineStlyeId
-                Dim optionLabelLineStlyeId As ElementId = Nothing
+                'save OptionLabelLineStyleId
+                Dim optionLabelLineStyleId As ElementId = Nothing
                 ' An unset style is saved as Nothing. The same pattern follows for each style and
                 ' dimension type below.
                 If (settings.OptionLabelLineStyle IsNot Nothing) Then
-                    optionLabelLineStlyeId = settings.OptionLabelLineStyle.Id
+                    optionLabelLineStyleId = settings.OptionLabelLineStyle.Id
                 End If
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelLineStlyeSchema, optionLabelLineStlyeId)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.OptionLabelLineStyleSchema, optionLabelLineStyleId)
 
-                'save IntAutoDimReferenceLineStlyeId
+                'save IntAutoDimReferenceLineStyleId
                 Dim intAutoDimReferenceLineStyleId As ElementId = Nothing
                 If (settings.IntAutoDimReferenceLineStyle IsNot Nothing) Then
                     intAutoDimReferenceLineStyleId = settings.IntAutoDimReferenceLineStyle.Id
                 End If
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStlyeSchema, intAutoDimReferenceLineStyleId)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimReferenceLineStyleSchema, intAutoDimReferenceLineStyleId)
 
-                'save IntAutoDimPlacementLineStlyeId
+                'save IntAutoDimPlacementLineStyleId
                 Dim intAutoDimPlacementLineStyleId As ElementId = Nothing
                 If (settings.IntAutoDimPlacementLineStyle IsNot Nothing) Then
                     intAutoDimPlacementLineStyleId = settings.IntAutoDimPlacementLineStyle.Id
                 End If
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimPlacementLineStlyeSchema, intAutoDimPlacementLineStyleId)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.IntAutoDimPlacementLineStyleSchema, intAutoDimPlacementLineStyleId)
 
                 'save autoDimTickMarkLineStyleId
                 Dim autoDimTickMarkLineStyleId As ElementId = Nothing
                 If (settings.AutoDimTickMarkLineStyle IsNot Nothing) Then
                     autoDimTickMarkLineStyleId = settings.AutoDimTickMarkLineStyle.Id
                 End If
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.AutoDimTickMarkLineStlyeSchema, autoDimTickMarkLineStyleId)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.AutoDimTickMarkLineStyleSchema, autoDimTickMarkLineStyleId)
 
                 'save AutoDimInteriorType
-                intAutoDimInteriorType = Nothing
+                autoDimInteriorType = Nothing
                 If (settings.AutoDimInteriorType IsNot Nothing) Then
-                    intAutoDimInteriorType = settings.AutoDimInteriorType.Id
+                    autoDimInteriorType = settings.AutoDimInteriorType.Id
                 End If
-                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.AutoDimInteriorTypeSchema, intAutoDimInteriorType)
+                SettingTools.SaveElemIdProjectSetting(doc, MySchemas.AutoDimInteriorTypeSchema, autoDimInteriorType)
 
                 'save autoDimWallType
                 autoDimWallType = Nothing

@@ -32,12 +32,12 @@ Namespace Commands
             ' is available and if not, do not run command
             Dim lsFileName As String = LotSpecDefaults.GetLotSpecXML(doc)
             If System.IO.File.Exists(lsFileName) = False Then
-                Dim slcLicense = SettingTools.IsLotSpecAvailable(doc)
+                Dim availability = SettingTools.IsLotSpecAvailable(doc)
                 ' Index 0 holds the availability flag and index 1 the message shown to the user.
                 ' The command still returns Succeeded, so Revit reports no error when it stops
                 ' here.
-                If slcLicense(0) = False Then
-                    System.Windows.MessageBox.Show(slcLicense(1), "LotSpec", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Information)
+                If availability(0) = False Then
+                    System.Windows.MessageBox.Show(availability(1), "LotSpec", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Information)
                     Return Result.Succeeded
                 End If
 
@@ -74,22 +74,21 @@ Namespace Commands
             '----------------------------------------------------------------------------
             Dim viewColl As New FilteredElementCollector(doc)
             viewColl.OfClass(GetType(View))
-            Dim viewColl1 As New List(Of Models.ViewModel)
+            Dim templateModels As New List(Of Models.ViewModel)
             For Each v As View In viewColl
                 ' Only view templates are listed. Ordinary views from the same collector are
                 ' skipped.
-                If v.IsTemplate Then viewColl1.Add(New Models.ViewModel(v))
+                If v.IsTemplate Then templateModels.Add(New Models.ViewModel(v))
             Next
-            Dim viewColl2 = viewColl1.OrderBy(Function(vt) vt.ViewTitle)
-            settings.ViewTemplates = New ObjectModel.ObservableCollection(Of Models.ViewModel)(viewColl2.ToList)
+            settings.ViewTemplates = New ObjectModel.ObservableCollection(Of Models.ViewModel)(templateModels.OrderBy(Function(vt) vt.ViewTitle).ToList)
 
             Dim elId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionSetViewTemplateSchema)
             If elId IsNot Nothing Then
-                Dim view0 = From vm As Models.ViewModel In settings.ViewTemplates
-                            Where vm.View.Id.IntegerValue = elId.IntegerValue
+                Dim matchingTemplates = From vm As Models.ViewModel In settings.ViewTemplates
+                                        Where vm.View.Id.IntegerValue = elId.IntegerValue
                 ' A stored id that no longer matches any template leaves SelViewTemplate as
                 ' Nothing, so the blank entry below becomes the selection.
-                If view0.Count > 0 Then settings.SelViewTemplate = view0(0)
+                If matchingTemplates.Count > 0 Then settings.SelViewTemplate = matchingTemplates(0)
             End If
 
             ' The blank entry is inserted after the lookup, so it can never match a stored id. It
@@ -105,18 +104,17 @@ Namespace Commands
             '----------------------------------------------------------------------------
             Dim elColl As New FilteredElementCollector(doc)
             elColl.OfCategory(BuiltInCategory.OST_VolumeOfInterest)
-            Dim elColl1 As New List(Of Models.ElementModel)
+            Dim scopeBoxModels As New List(Of Models.ElementModel)
             For Each el As Element In elColl
-                elColl1.Add(New Models.ElementModel(el))
+                scopeBoxModels.Add(New Models.ElementModel(el))
             Next
-            Dim elColl2 = elColl1.OrderBy(Function(em) em.ElementName)
-            settings.ScopeBoxTemplates = New ObjectModel.ObservableCollection(Of Models.ElementModel)(elColl2.ToList)
+            settings.ScopeBoxTemplates = New ObjectModel.ObservableCollection(Of Models.ElementModel)(scopeBoxModels.OrderBy(Function(em) em.ElementName).ToList)
 
             Dim scopeBoxId As ElementId = SettingTools.GetElemIdProjectSetting(doc, MySchemas.OptionSetScopeBoxSchema)
             If scopeBoxId IsNot Nothing Then
-                Dim elem0 = From em As Models.ElementModel In settings.ScopeBoxTemplates
-                            Where em.Element.Id.IntegerValue = scopeBoxId.IntegerValue
-                If elem0.Count > 0 Then settings.SelScopeBoxTemplate = elem0(0)
+                Dim matchingScopeBoxes = From em As Models.ElementModel In settings.ScopeBoxTemplates
+                                         Where em.Element.Id.IntegerValue = scopeBoxId.IntegerValue
+                If matchingScopeBoxes.Count > 0 Then settings.SelScopeBoxTemplate = matchingScopeBoxes(0)
             End If
 
             ' Same pattern as view templates. The blank "no scope box" entry sits at index 0 and
@@ -373,23 +371,22 @@ Namespace Commands
             End If
             If selElems Is Nothing OrElse selElems.Count < 1 Then Return Result.Cancelled
 
-            Dim objOptColl As List(Of Models.PropertyOpt) = ProjectTools.GetDistinctPropertyOptions(doc, selElems)
-            If objOptColl.Count = 1 Then
+            Dim propOptColl As List(Of Models.PropertyOpt) = ProjectTools.GetDistinctPropertyOptions(doc, selElems)
+            If propOptColl.Count = 1 Then
                 Dim selElemIds As New List(Of Autodesk.Revit.DB.ElementId)
                 For Each el As Element In selElems
                     selElemIds.Add(el.Id)
                 Next
                 uidoc.Selection.SetElementIds(selElemIds)
                 uidoc.RefreshActiveView()
-                ExtApp.thisApp.ShowEditPropertyOptDialog(commandData.Application, objOptColl(0))
+                ExtApp.thisApp.ShowEditPropertyOptDialog(commandData.Application, propOptColl(0))
             Else
                 ' Options are sorted by category name, then by element count. Each option's Elem
                 ' must therefore have a non-null Category, or the sort throws.
-                Dim objOptColl2 = objOptColl _
+                propOptColl = propOptColl _
                     .OrderBy(Function(opt) opt.Elem.Category.Name) _
-                    .ThenBy(Function(opt) opt.Elems.Count)
-                objOptColl = objOptColl2.ToList
-                ExtApp.thisApp.ShowSelPropertyOptDialog(commandData.Application, objOptColl, selElems.Count)
+                    .ThenBy(Function(opt) opt.Elems.Count).ToList
+                ExtApp.thisApp.ShowSelPropertyOptDialog(commandData.Application, propOptColl, selElems.Count)
             End If
 
             Return Result.Succeeded

@@ -27,14 +27,14 @@ Namespace Commands
             Dim _uiapp As UIApplication = _uidoc.Application
             Dim _doc As Document = _uidoc.Document
 
-            Dim x = New Views.ManageLinks(_doc)
+            Dim win = New Views.ManageLinks(_doc)
             ' Setting Owner to Revit's main window keeps the dialog above Revit and lets
             ' CenterOwner center it there.
-            Dim helper = New WindowInteropHelper(x)
+            Dim helper = New WindowInteropHelper(win)
             helper.Owner = _uiapp.MainWindowHandle
             ' ShowDialog blocks until the window closes, so the dialog's document edits run while
             ' this command is still executing.
-            x.ShowDialog()
+            win.ShowDialog()
 
             ' Succeeded is returned whatever the user did in the dialog.
             Return Result.Succeeded

@@ -114,9 +114,9 @@ Namespace Commands
         End If
 
         'make a copy of the file 
-        Dim srcRvt = New FileInfo(lspecFile)
+        Dim lspecFileInfo = New FileInfo(lspecFile)
         ' The solved folder sits beside lotspec.xml; Create does nothing when it already exists.
-        Dim solvedDir = New DirectoryInfo(srcRvt.DirectoryName & "\" & LotSpec.Common.LotSpecDefaults.SolvedCategory)
+        Dim solvedDir = New DirectoryInfo(lspecFileInfo.DirectoryName & "\" & LotSpec.Common.LotSpecDefaults.SolvedCategory)
         solvedDir.Create()
 
         Dim solvedName As String = ""

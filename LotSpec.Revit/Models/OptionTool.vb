@@ -17,7 +17,7 @@ End Enum
 ''' instances only (the solver alternates the last two, since solving a group can bring new
 ''' members with options).
 ''' </summary>
-Public Enum PropertyOpitonCollectMode
+Public Enum PropertyOptionCollectMode
     All
     ExcludeGroups
     GroupsOnly

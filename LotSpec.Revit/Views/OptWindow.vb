@@ -188,7 +188,7 @@ Public MustInherit Class SelOptWindow
     End Property
 
     Private Sub RaiseRequest(name As String)
-        If m_ExEvent IsNot Nothing Then Raise(Handler, m_ExEvent, [Enum].Parse(CObj(Handler.request).GetType(), name))
+        If m_ExEvent IsNot Nothing Then Raise(Handler, m_ExEvent, [Enum].Parse(Handler.request.GetType(), name))
     End Sub
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded

@@ -22,10 +22,10 @@ Friend Module OptionRuleCheck
     ''' when all are valid. Empty rules are skipped with allowEmpty.
     ''' </summary>
     Friend Function FirstInvalidRule(lspecFile As String, rules As IEnumerable(Of String), allowEmpty As Boolean) As Tuple(Of String, String)
-        Dim x As XDocument = LotSpecXml.GetXdoc(lspecFile)
+        Dim xdoc As XDocument = LotSpecXml.GetXdoc(lspecFile)
         For Each rule In rules
             If allowEmpty AndAlso String.IsNullOrWhiteSpace(rule) Then Continue For
-            Dim bad As String = New LotSpec.Common.Models.OptRule(x, rule).ValidRule(x)
+            Dim bad As String = New LotSpec.Common.Models.OptRule(xdoc, rule).ValidRule(xdoc)
             If bad IsNot Nothing Then Return Tuple.Create(rule, bad)
         Next
         Return Nothing
