@@ -212,7 +212,7 @@ Namespace Commands
   End Class
 
   <Transaction(TransactionMode.Manual)>
-  Public Class UpdateRealtiveLinkPaths
+  Public Class UpdateRelativeLinkPaths
     Implements IExternalCommand
     Public Function Execute(ByVal commandData As ExternalCommandData, ByRef message As String, ByVal elements As Autodesk.Revit.DB.ElementSet) As Result Implements IExternalCommand.Execute
 

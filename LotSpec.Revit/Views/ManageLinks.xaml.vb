@@ -98,7 +98,7 @@ Public Class ManageLinks
     ''' <summary>
     ''' The parameter is not used; the buttons pass no CommandParameter.
     ''' </summary>
-    Private Sub SelectAllCADLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub SelectAllCADLinksCommand_Execute(obj As Object)
         Me.dgCADLinks.SelectAll()
         ' Focus puts the grid in front so the selection shows as active.
         Me.dgCADLinks.Focus()
@@ -115,7 +115,7 @@ Public Class ManageLinks
         If dgCADLinks.SelectedItems.Count > 0 Then Return True Else Return False
     End Function
 
-    Private Sub ReloadCADLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub ReloadCADLinksCommand_Execute(obj As Object)
         ' All reloads share one transaction and so one undo step. If one throws, Commit is skipped
         ' and disposing the transaction rolls back the earlier ones.
         Using doc_trans = New Transaction(doc, "Reload CAD Links")
@@ -138,7 +138,7 @@ Public Class ManageLinks
         If dgCADLinks.SelectedItems.Count > 0 Then Return True Else Return False
     End Function
 
-    Private Sub RemoveCADLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub RemoveCADLinksCommand_Execute(obj As Object)
         Using doc_trans = New Transaction(doc, "Remove CAD Links")
             doc_trans.Start()
             Dim ids As New List(Of ElementId)
@@ -166,7 +166,7 @@ Public Class ManageLinks
         Return True
     End Function
 
-    Private Sub SelectAllRevitLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub SelectAllRevitLinksCommand_Execute(obj As Object)
         Me.dgRevitLinks.SelectAll()
         Me.dgRevitLinks.Focus()
     End Sub
@@ -181,7 +181,7 @@ Public Class ManageLinks
         If dgRevitLinks.SelectedItems.Count > 0 Then Return True Else Return False
     End Function
 
-    Private Sub ReloadRevitLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub ReloadRevitLinksCommand_Execute(obj As Object)
         ' Revit link reloads run with no transaction open. The Try wraps the whole loop, so the
         ' first failure stops later reloads, earlier ones stay, and the list still refreshes.
         Try
@@ -204,7 +204,7 @@ Public Class ManageLinks
         If dgRevitLinks.SelectedItems.Count > 0 Then Return True Else Return False
     End Function
 
-    Private Sub UnloadRevitLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub UnloadRevitLinksCommand_Execute(obj As Object)
         For Each link As RevitLinkModel In dgRevitLinks.SelectedItems
             ' Runs with no transaction open and no callback for unsaved link changes.
             link.RevitLinkType.Unload(Nothing)
@@ -222,7 +222,7 @@ Public Class ManageLinks
         If dgRevitLinks.SelectedItems.Count > 0 Then Return True Else Return False
     End Function
 
-    Private Sub RemoveRevitLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub RemoveRevitLinksCommand_Execute(obj As Object)
         ' The title shows how many links will go, and the text warns that undo cannot restore
         ' them.
         Dim dialog = New TaskDialog("Remove (" & dgRevitLinks.SelectedItems.Count & ") Links?") With {
@@ -260,7 +260,7 @@ Public Class ManageLinks
         Return True
     End Function
 
-    Private Sub InsertRevitLinksCommand_Execute(cond As GlobalParameterOptCond)
+    Private Sub InsertRevitLinksCommand_Execute(obj As Object)
         ' Index 0 is tested as the availability flag and index 1 is shown as the message.
         Dim LsStatus = SettingTools.IsLotSpecAvailable(doc)
         If LsStatus(0) = False Then
