@@ -13,12 +13,9 @@ Public Class IdleSolveHandler
     Implements IExternalEventHandler
 
     Public Sub Execute(app As UIApplication) Implements IExternalEventHandler.Execute
-        Dim uiApp As UIApplication = app.ActiveUIDocument.Application
-        Dim uiDoc As UIDocument = app.ActiveUIDocument
-        Dim doc As Document = uiDoc.Document
+        Dim doc As Document = app.ActiveUIDocument.Document
 
-        Dim filePath As String = ServerTools.GetSetting("DispatchQueueFolder")
-        Dim diQueue As DirectoryInfo = New DirectoryInfo(filePath)
+        Dim diQueue As New DirectoryInfo(ServerTools.GetSetting("DispatchQueueFolder"))
 
         If Not diQueue.Exists Then Exit Sub
 
@@ -82,8 +79,7 @@ Public Class IdleSolveHandler
                                                   Where gs.Code = opt.OptGroup.Code
                                                   Select gs
 
-                                Dim optSelCount As Integer = existingSel.Count
-                                If optSelCount < 1 Then optsEmpty.Add(New OptSel(opt.OptGroup.Code, ""))
+                                If existingSel.Count < 1 Then optsEmpty.Add(New OptSel(opt.OptGroup.Code, ""))
 
 
                             End If
@@ -115,11 +111,11 @@ Public Class IdleSolveHandler
 
                         'Set all views to visible.
                         For Each vp As ViewPlan In vplans
-                            uiApp.ActiveUIDocument.ActiveView = vp
+                            app.ActiveUIDocument.ActiveView = vp
                         Next
 
                         'Reset active view.
-                        uiApp.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
+                        app.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
 
                         SetSolveLog(New SolveLog(SolveRequest.SolveProject))
                         SolveTools.SolveProject(docSolve, xmlFilePath, opts, isMirror, False, Nothing, Nothing, New List(Of ViewModel))
@@ -206,13 +202,9 @@ Public Class IdleSolveHandler
                             End If
                         Next
 
-                        Try
-                            Dim osOpts As New SaveAsOptions
-                            osOpts.OverwriteExistingFile = True
-                            docSolve.SaveAs(fiSolveFile.FullName, osOpts) ' Save SOLVED file.
-                        Catch ex2 As Exception
-                            Throw
-                        End Try
+                        Dim saveOpts As New SaveAsOptions
+                        saveOpts.OverwriteExistingFile = True
+                        docSolve.SaveAs(fiSolveFile.FullName, saveOpts) ' Save SOLVED file.
 
                         ' Export x-ray
                         Try
@@ -234,10 +226,10 @@ Public Class IdleSolveHandler
 
                         Try
                             Dim sb As New StringBuilder
-                            sb.AppendLine($"<b>" & note.JobType.ToString & " Job Complete: </b>" & note.JobName & "<br /><br />")
+                            sb.AppendLine("<b>" & note.JobType.ToString & " Job Complete: </b>" & note.JobName & "<br /><br />")
                             sb.AppendLine($"<b>Job Folder: </b><br /><a href={String.Concat(note.JobDirectory.FullName, "\SOLVED").Replace(" ", "%20")}>{note.JobDirectory.FullName}\SOLVED</a><br /><br />")
                             If outputFiles.Count > 0 Then
-                                sb.AppendLine($"<b>Output Files:</b><br />")
+                                sb.AppendLine("<b>Output Files:</b><br />")
                                 For Each file As String In outputFiles
                                     sb.AppendLine($"<a href={file.Replace(" ", "%20")}>{file}</a><br />")
                                 Next
@@ -262,7 +254,7 @@ Public Class IdleSolveHandler
                         DispatchTools.FailJob(note, diQueue, ex.Message)
                         CloseSolvedDocument(app, doc, docSolve)
                         Dim sb As New StringBuilder
-                        sb.AppendLine($"<b>" & note.JobType.ToString & " Job Failed: </b>" & note.JobName & "<br /><br />")
+                        sb.AppendLine("<b>" & note.JobType.ToString & " Job Failed: </b>" & note.JobName & "<br /><br />")
                         sb.AppendLine($"<b>Job Folder: </b><br /><a href={String.Concat(note.JobDirectory.FullName, "\SOLVED").Replace(" ", "%20")}>{note.JobDirectory.FullName}\SOLVED</a><br /><br />")
 
                         Dim useSSL As Boolean = False
@@ -286,14 +278,14 @@ Public Class IdleSolveHandler
 
                     Try
                         '' File to solve.
-                        Dim fiXml As String = note.LotSpecFile.FullName
+                        Dim xmlFilePath As String = note.LotSpecFile.FullName
 
                         For Each item As SolveItem In note.SolveItems
                             If Not Path.GetExtension(item.SourceFile.FilePath) = ".rvt" Then Continue For
 
                             Dim fiProjFile As New FileInfo(item.SourceFile.FilePath)
 
-                            Dim optSels As List(Of OptSel) = LotSpecXml.GetDefaultOptSetOptSels(fiXml, True)
+                            Dim optSels As List(Of OptSel) = LotSpecXml.GetDefaultOptSetOptSels(xmlFilePath, True)
                             For Each opt As OptSel In item.OptSet.OptSels.ToList
                                 optSels.Add(opt)
 
@@ -303,8 +295,7 @@ Public Class IdleSolveHandler
                                                       Where osTmp.Code = opt.OptGroup.Code
                                                       Select osTmp
 
-                                    Dim optSelCount As Integer = existingSel.ToList.Count
-                                    If optSelCount < 1 Then optSels.Add(New OptSel(opt.OptGroup.Code, opt.OptGroup.Name))
+                                    If existingSel.Count < 1 Then optSels.Add(New OptSel(opt.OptGroup.Code, opt.OptGroup.Name))
 
                                 End If
 
@@ -316,8 +307,7 @@ Public Class IdleSolveHandler
                             If Not diLot.Exists Then diLot.Create
 
                             Dim fiSolveFile As New FileInfo($"{diLot.FullName}\{Path.GetFileNameWithoutExtension(fiProjFile.FullName)}-{item.OptSet.Code}.rvt")
-                            Dim fiCopyFile As New FileInfo(fiProjFile.FullName)
-                            fiCopyFile.CopyTo(fiSolveFile.FullName, True)
+                            fiProjFile.CopyTo(fiSolveFile.FullName, True)
 
                             docSolve = app.OpenAndActivateDocument(fiSolveFile.FullName).Document
 
@@ -338,16 +328,14 @@ Public Class IdleSolveHandler
                                 Dim solveEx = vw.GetEntity(exportedSch)
                                 If Not solveEx.IsValid Then Continue For
 
-                                Dim optEx As Entity = vw.GetEntity((optionsetsSch))
+                                Dim optEx As Entity = vw.GetEntity(optionsetsSch)
                                 If optEx.IsValid Then
                                     Dim oSets As IList(Of String) = optEx.Get(Of IList(Of String))("OptionSets")
 
                                     Dim exList = From oSt As String In oSets
                                                  Where oSt = item.OptSet.Code
 
-                                    Dim idCount As Integer = exList.Count
-
-                                    If idCount > 0 Then asExports.Add(New ViewModel(vw))
+                                    If exList.Count > 0 Then asExports.Add(New ViewModel(vw))
                                 End If
 
                             Next
@@ -356,7 +344,7 @@ Public Class IdleSolveHandler
 
                             For Each vm As ViewModel In asExports
                                 Dim v As View = docSolve.GetElement(New ElementId(vm.ViewId))
-                                If TypeOf (v) Is ViewPlan Then planExports.Add(New ViewModel(v))
+                                If TypeOf v Is ViewPlan Then planExports.Add(New ViewModel(v))
                             Next
 
                             'Clean up set solve views.
@@ -386,25 +374,25 @@ Public Class IdleSolveHandler
                             End If
 
 
-                            Dim fcTemp2 As New FilteredElementCollector(docSolve)
+                            Dim fcViewPlans As New FilteredElementCollector(docSolve)
 
-                            fcTemp2.OfClass(GetType(ViewPlan))
-                            Dim vpsTemp As List(Of Element) = fcTemp2.ToElements()
+                            fcViewPlans.OfClass(GetType(ViewPlan))
+                            Dim vpsTemp As List(Of Element) = fcViewPlans.ToElements()
                             Dim vplans = (From vp As ViewPlan In vpsTemp
                                           Where Not vp.IsTemplate And
                                   vp.GetEntity(solveSch).IsValid).ToList
 
                             'Set all views to visible.
                             For Each vp As ViewPlan In vplans
-                                uiApp.ActiveUIDocument.ActiveView = vp
+                                app.ActiveUIDocument.ActiveView = vp
                             Next
 
                             'Reset active view.
-                            uiApp.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
+                            app.ActiveUIDocument.ActiveView = docSolve.GetElement(idDisplayView)
 
 
                             SetSolveLog(New SolveLog(SolveRequest.SolveOptionSets))
-                            SolveTools.SolveProject(docSolve, fiXml, optSels, False, False, item.OptSet, New ProjectFile(fiProjFile.FullName, Path.GetFileNameWithoutExtension(fiProjFile.Name), "", "", ""), asExports)
+                            SolveTools.SolveProject(docSolve, xmlFilePath, optSels, False, False, item.OptSet, New ProjectFile(fiProjFile.FullName, Path.GetFileNameWithoutExtension(fiProjFile.Name), "", "", ""), asExports)
 
                             docSolve.Save()
 
@@ -413,7 +401,7 @@ Public Class IdleSolveHandler
 
                                     If Not diXray.Exists Then diXray.Create
 
-                                    SolveTools.XrayCollect(docSolve, $"{diXray.FullName}\{Path.GetFileNameWithoutExtension(fiSolveFile.FullName)}.xml", item.OptSet, LotSpecXml.GetProjectSettings(fiXml))
+                                    SolveTools.XrayCollect(docSolve, $"{diXray.FullName}\{Path.GetFileNameWithoutExtension(fiSolveFile.FullName)}.xml", item.OptSet, LotSpecXml.GetProjectSettings(xmlFilePath))
 
                                 End If
                             Catch ex As Exception
@@ -426,11 +414,7 @@ Public Class IdleSolveHandler
 
                             End If
 
-                            Try
-                                docSolve.Save() ' Save SOLVED file.
-                            Catch ex2 As Exception
-                                Throw
-                            End Try
+                            docSolve.Save() ' Save SOLVED file.
 
                             ' Return to job
                             CloseSolvedDocument(app, doc, docSolve)
@@ -479,32 +463,26 @@ Public Class IdleSolveHandler
 
     Private Sub ExportIFCViews(doc As Document, fiSolveFile As FileInfo)
 
-        Try
+        Using t As New Transaction(doc, "Export IFC")
+            t.Start()
+            Dim ifcOpts As New IFCExportOptions
+            ifcOpts.FileVersion = IFCVersion.IFCBCA
+            ifcOpts.SpaceBoundaryLevel = 1
+            ifcOpts.WallAndColumnSplitting = True
+            ifcOpts.AddOption("ExportVisibleElementsInView", "True")
+            ifcOpts.AddOption("ExportInternalRevitPropertySets", "True")
+            ifcOpts.AddOption("ExportIFCCommonPropertySets", "True")
+            ifcOpts.AddOption("TessellationLevelOfDetail", "0.5")
+            ifcOpts.AddOption("UseActiveViewGeometry", "True")
+            ifcOpts.AddOption("UseFamilyAndTypeNameForReference", "True")
 
-            Using t As New Transaction(doc, "Export IFC")
-                t.Start()
-                Dim ifcOpts As New IFCExportOptions
-                ifcOpts.FileVersion = IFCVersion.IFCBCA
-                ifcOpts.SpaceBoundaryLevel = 1
-                ifcOpts.WallAndColumnSplitting = True
-                ifcOpts.AddOption("ExportVisibleElementsInView", "True")
-                ifcOpts.AddOption("ExportInternalRevitPropertySets", "True")
-                ifcOpts.AddOption("ExportIFCCommonPropertySets", "True")
-                ifcOpts.AddOption("TessellationLevelOfDetail", "0.5")
-                ifcOpts.AddOption("UseActiveViewGeometry", "True")
-                ifcOpts.AddOption("UseFamilyAndTypeNameForReference", "True")
-
-                For Each vm As ViewModel In SettingTools.GetExportIFCViews(doc, False)
-                    ifcOpts.FilterViewId = vm.View.Id
-                    doc.Export(fiSolveFile.DirectoryName, Path.GetFileNameWithoutExtension(fiSolveFile.FullName) & "." & vm.View.Name, ifcOpts)
+            For Each vm As ViewModel In SettingTools.GetExportIFCViews(doc, False)
+                ifcOpts.FilterViewId = vm.View.Id
+                doc.Export(fiSolveFile.DirectoryName, Path.GetFileNameWithoutExtension(fiSolveFile.FullName) & "." & vm.View.Name, ifcOpts)
 
 
-                Next
-            End Using
-
-        Catch ex As Exception
-            Throw
-        End Try
+            Next
+        End Using
 
     End Sub
 
